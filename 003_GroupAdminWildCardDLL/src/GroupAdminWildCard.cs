@@ -1,0 +1,1224 @@
+using System;
+using System.Data;
+using System.Data.SqlClient;
+using System.Data.Common;
+using Microsoft.Practices.EnterpriseLibrary.Data;
+using System.Collections.Generic;
+using System.Linq;
+using System.IO;
+using Microsoft.Win32;
+
+namespace GroupAdminWildCard_DLL
+{
+    /// <summary>
+    /// Applies wildcard rules from tblWildcard to features, servers, users and hosts, and adds
+    /// matches to the rule's group. The pattern fields hold state for the rule being processed, so
+    /// one instance must not run two processes at once.
+    /// </summary>
+    public class GroupAdminWildCard
+    {
+        // create sql query
+        string strQuery = string.Empty;
+
+        string strWildcard = string.Empty;
+        string strWildcardName = string.Empty;
+        string strStarPosition = string.Empty;
+        string strItem = string.Empty;
+
+        /// <summary>
+        /// iStarCount and iQuestCount are not used by the matching below; star counting uses the
+        /// local istar.
+        /// </summary>
+        int iStarCount;
+        int iQuestCount;
+
+        /// <summary>
+        /// Matching mode for the current rule: 1 means both '?' and '*', 2 means '?' only or no
+        /// wildcard, and 3 means '*' only. It is set for every non-blank pattern before the item
+        /// loop reads it.
+        /// </summary>
+        int iCase;
+
+        #region Logging
+
+        /// <summary>
+        /// Log errors in to a file if logging is enabled in registry
+        /// </summary>
+        /// <param name="ErrorMessage">Error message from exception</param>
+        private void DebugLog(string ErrorMessage)
+        {
+            try
+            {
+                // For checking whether debug log is needed
+                bool boolDebugLog = false;
+                string TEMP = null;
+
+                boolDebugLog = false;
+                // When the key is absent, Close on the null reference throws into the outer catch,
+                // so nothing is written.
+                RegistryKey regKeyHMPQReading = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\FENROTOR World\FENROTOR FlexReport Core");
+
+                if (regKeyHMPQReading != null)
+                {
+                    try
+                    {
+                        // The value must be an integer text such as "0" or "1". Other text throws
+                        // inside the inner catch, and logging stays off.
+                        string strDebugLog = regKeyHMPQReading.GetValue("DebugLog", "0").ToString();
+                        boolDebugLog = Convert.ToBoolean(Convert.ToInt32(strDebugLog));
+
+                        TEMP = regKeyHMPQReading.GetValue("temp", "").ToString();
+                    }
+                    catch
+                    {
+                        // If Reg Key access fails then ignore Debug Log. Anyway this reading is done to generate debug log.
+                    }
+                }
+
+                regKeyHMPQReading.Close();
+
+                if (boolDebugLog == true)
+                {
+                    // Write message to the log file
+                    if (TEMP == null)
+                    {
+                        TEMP = Path.GetTempPath();
+                    }
+                    else
+                    {
+                        // Environment variables in the configured folder are expanded, and the
+                        // folder is given exactly one trailing backslash. For example, "C:\Logs\\"
+                        // becomes "C:\Logs\" before the file name is appended.
+                        TEMP = Path.GetFullPath(Environment.ExpandEnvironmentVariables(TEMP)).TrimEnd(new char[] { '\\' }) + @"\";
+                    }
+
+                    // The file is opened in append mode and closed after each line, so repeated
+                    // calls add to one file.
+                    using (StreamWriter DBLOG = new StreamWriter(TEMP + "FENROTORFlexReportDebug.log", true))
+                    {
+                        DBLOG.WriteLine(System.DateTime.Now.ToString() + " " + ErrorMessage);
+                    }
+                }
+            }
+            catch
+            {
+            }
+        }
+        #endregion
+
+        /// <summary>
+        /// Proceesing the cWildCard
+        /// </summary>
+        public void GroupAdminWildcardProcess()
+        {
+            DataSet dsWildcard = null;
+            DataSet dsReferDB = null;
+
+            try
+            {
+                DebugLog("GroupAdminWildcardProcess started");
+
+                // Uses the default database from the Enterprise Library configuration.
+                Database dbFlexReportCore = DatabaseFactory.CreateDatabase();
+                DebugLog("GroupAdminWildcardProcess db created");
+
+                strQuery = "SELECT ItemType,Wildcard,ItemGroup FROM tblWildcard";
+                DbCommand dbCommandWildcard = dbFlexReportCore.GetSqlStringCommand(strQuery);
+                // A timeout of 0 means the command waits with no limit. The same setting is used
+                // for every command in this job.
+                dbCommandWildcard.CommandTimeout = 0;
+                dsWildcard = dbFlexReportCore.ExecuteDataSet(dbCommandWildcard);
+
+                DebugLog("GroupAdminWildcardProcess strQuery executed, count=" + dsWildcard.Tables[0].Rows.Count.ToString());
+                // With no rules, nothing is queried or inserted.
+                if (dsWildcard.Tables[0].Rows.Count > 0)
+                {
+                    foreach (DataRow drWildcard in dsWildcard.Tables[0].Rows)
+                    {
+                        List<string> arrayWord = new List<string>();
+                        string Wildcharacter = string.Empty;
+                        string DupWildcharacter = string.Empty;
+
+                        strWildcard = string.Empty;
+                        bool IsStarPositioned = false;
+                        strWildcardName = string.Empty;
+
+                        int istar = 0;
+
+                        // Leading and trailing spaces of the stored pattern are ignored. A blank
+                        // pattern is skipped and adds nothing.
+                        strWildcard = drWildcard["Wildcard"].ToString().Trim();
+                        if (strWildcard.Equals(string.Empty))
+                        {
+                            continue;
+                        }
+
+                        // Patterns with both '?' and '*' are split into tokens: each run of
+                        // literal text (which may hold '?') becomes one entry, and each '*'
+                        // becomes its own "*" entry. For example "A?*BC**D" gives ["A?", "*",
+                        // "BC", "*", "D"] with istar = 2. The split loop is repeated in the
+                        // '*'-only branch below, so a change to one should be made to both.
+                        if (strWildcard.Contains("?") && strWildcard.Contains("*"))
+                        {
+                            iCase = 1;
+                            istar = 0;
+                            for (int i = 0; i < strWildcard.Length; i++)
+                            {
+                                if (strWildcard[i].Equals(Convert.ToChar("*")))
+                                {
+                                    if (arrayWord.Count > 0)
+                                    {
+                                        // A '*' right after another kept '*' with no text between
+                                        // them is dropped. This is how "**" collapses to a single
+                                        // token and why istar counts kept stars, not raw ones.
+                                        if (!arrayWord[arrayWord.Count - 1].Equals("*"))
+                                        {
+                                            if (!Wildcharacter.Equals(string.Empty))
+                                            {
+                                                arrayWord.Add(Wildcharacter);
+                                                Wildcharacter = string.Empty;
+                                            }
+                                            arrayWord.Add(Convert.ToString(strWildcard[i]));
+                                            istar = istar + 1;
+                                        }
+                                        else if (!Wildcharacter.Equals(string.Empty))
+                                        {
+                                            arrayWord.Add(Wildcharacter);
+                                            Wildcharacter = string.Empty;
+                                            arrayWord.Add(Convert.ToString(strWildcard[i]));
+                                            istar = istar + 1;
+                                        }
+                                    }
+                                    else
+                                    {
+                                        // To Add the Star character if it is first character
+                                        if (!Wildcharacter.Equals(string.Empty))
+                                        {
+                                            arrayWord.Add(Wildcharacter);
+                                            Wildcharacter = string.Empty;
+                                        }
+                                        arrayWord.Add(Convert.ToString(strWildcard[i]));
+                                        istar = istar + 1;
+                                    }
+                                }
+                                else
+                                {
+                                    Wildcharacter = Wildcharacter + strWildcard[i];
+                                }
+                                // Holds the last character seen. After the loop it tells whether
+                                // the pattern ended in a star or in text.
+                                DupWildcharacter = Convert.ToString(strWildcard[i]);
+                            }
+                            // Any trailing literal text after the last star becomes the final
+                            // token. A pattern ending in '*' leaves the buffer empty, so its last
+                            // token stays "*".
+                            if (!Wildcharacter.Trim().Equals(string.Empty))
+                            {
+                                arrayWord.Add(Wildcharacter);
+                            }
+                            else
+                            {
+                                // Reached only when the buffer is empty or blank. A blank buffer
+                                // can only come from trailing spaces inside the text, which Trim
+                                // on the column value has already removed. arrayWord is not empty
+                                // here because the pattern holds a '*'.
+                                if (!DupWildcharacter.Trim().Equals(string.Empty))
+                                {
+                                    if (!arrayWord[arrayWord.Count - 1].Equals("*"))
+                                    {
+                                        arrayWord.Add(DupWildcharacter);
+                                    }
+                                }
+                            }
+                        }
+                        else if (strWildcard.Contains("?"))
+                        {
+                            iCase = 2;
+                        }
+                        else if (strWildcard.Contains("*"))
+                        {
+                            iCase = 3;
+                            istar = 0;
+                            for (int i = 0; i < strWildcard.Length; i++)
+                            {
+                                if (strWildcard[i].Equals(Convert.ToChar("*")))
+                                {
+                                    if (arrayWord.Count > 0)
+                                    {
+                                        if (!arrayWord[arrayWord.Count - 1].Equals("*"))
+                                        {
+                                            if (!Wildcharacter.Equals(string.Empty))
+                                            {
+                                                arrayWord.Add(Wildcharacter);
+                                                Wildcharacter = string.Empty;
+                                            }
+                                            arrayWord.Add(Convert.ToString(strWildcard[i]));
+                                            istar = istar + 1;
+                                        }
+                                        else if (!Wildcharacter.Equals(string.Empty))
+                                        {
+                                            arrayWord.Add(Wildcharacter);
+                                            Wildcharacter = string.Empty;
+                                            arrayWord.Add(Convert.ToString(strWildcard[i]));
+                                            istar = istar + 1;
+                                        }
+                                    }
+                                    else
+                                    {
+                                        // To Add the Star character if it is first character
+                                        if (!Wildcharacter.Equals(string.Empty))
+                                        {
+                                            arrayWord.Add(Wildcharacter);
+                                            Wildcharacter = string.Empty;
+                                        }
+                                        arrayWord.Add(Convert.ToString(strWildcard[i]));
+                                        istar = istar + 1;
+                                    }
+                                }
+                                else
+                                {
+                                    Wildcharacter = Wildcharacter + strWildcard[i];
+                                }
+                                DupWildcharacter = Convert.ToString(strWildcard[i]);
+                            }
+                            if (!Wildcharacter.Trim().Equals(string.Empty))
+                            {
+                                arrayWord.Add(Wildcharacter);
+                            }
+                            else
+                            {
+                                if (!DupWildcharacter.Trim().Equals(string.Empty))
+                                {
+                                    if (!arrayWord[arrayWord.Count - 1].Equals("*"))
+                                    {
+                                        arrayWord.Add(DupWildcharacter);
+                                    }
+                                }
+                            }
+                        }
+                        else
+                        {
+                            iCase = 2;
+                        }
+
+
+                        // The reference query depends on ItemType. Each query aliases its column
+                        // to ItemName, so the matching loop below can read every table the same
+                        // way.
+                        if (drWildcard["ItemType"].ToString() == "Feature")
+                        {
+                            strQuery = "SELECT AppName AS ItemName FROM tblAppName";
+                        }
+                        else if (drWildcard["ItemType"].ToString() == "Server")
+                        {
+                            strQuery = "SELECT ServerName AS ItemName FROM tblServerNames";
+                        }
+                        else if (drWildcard["ItemType"].ToString() == "User")
+                        {
+                            strQuery = "SELECT UserName AS ItemName FROM tblUserDetails";
+                        }
+                        else if(drWildcard["ItemType"].ToString() == "Host" || drWildcard["ItemType"].ToString() == "HostIPv4" || drWildcard["ItemType"].ToString() == "HostIPv6")
+                        {
+                            // "Host" matches against HostName. "HostIPv4" and "HostIPv6" are used
+                            // directly as column names, so the ItemType text must equal a column
+                            // in tblHostDetails.
+                            string strTableColumn = drWildcard["ItemType"].ToString().Trim() == "Host" ? "HostName" : drWildcard["ItemType"].ToString().Trim();
+                            if(drWildcard["ItemType"].ToString() == "HostIPv4" || drWildcard["ItemType"].ToString() == "HostIPv6")
+                            {
+                                // For address types, HostName is also selected, because the group
+                                // junction stores host names and not the matched address.
+                                strQuery = "SELECT " + strTableColumn +" AS ItemName,HostName FROM tblHostDetails";
+                            }
+                            else
+                            {
+                                strQuery = "SELECT " + strTableColumn + " AS ItemName FROM tblHostDetails";
+                            }
+                        }
+                        DbCommand dbCommandReferTable = dbFlexReportCore.GetSqlStringCommand(strQuery);
+                        dbCommandReferTable.CommandTimeout = 0;
+                        // The reference table is read again for each rule, even when two rules
+                        // share an ItemType.
+                        dsReferDB = dbFlexReportCore.ExecuteDataSet(dbCommandReferTable);
+
+                        foreach (DataRow drReferDB in dsReferDB.Tables[0].Rows)
+                        {
+                            strItem = string.Empty;
+                            // Reset for every item, so a match on one item never carries over to
+                            // the next.
+                            IsStarPositioned = false;
+                            // Items are trimmed before matching. An empty item is never matched in
+                            // any case.
+                            strItem = drReferDB["ItemName"].ToString().Trim();
+
+                            // For Case  *ABC*   ,   A_BC* ,   A_BC?    *ABC??
+                            if (iCase == 1)
+                            {
+                                if (strItem != string.Empty)
+                                {
+                                    // Items that start with the raw pattern text, wildcard
+                                    // characters included, are left out of case 1 matching. The
+                                    // comparison ignores case.
+                                    if (strItem.IndexOf(strWildcard, 0, StringComparison.CurrentCultureIgnoreCase) != 0)
+                                    {
+                                        if (arrayWord.Count > 0)
+                                        {
+                                            if (strItem.Length >= 0)
+                                            {
+                                                // One star: a leading "*" means only the last token
+                                                // is checked as a suffix; a trailing "*" means only
+                                                // the first token is checked as a prefix. Otherwise
+                                                // the pattern is prefix*suffix, and both ends must
+                                                // match.
+                                                if (istar == 1)
+                                                {
+                                                    if (arrayWord[0].Equals("*"))
+                                                    {
+                                                        // A suffix with '?' is taken from the item at the
+                                                        // same length and compared position by position. For
+                                                        // example, for "*?D" and item "ABCD", the tail "CD"
+                                                        // is checked against "?D".
+                                                        if (arrayWord[arrayWord.Count - 1].Contains(Convert.ToChar("?")))
+                                                        {
+                                                            string strTempWord = string.Empty;
+                                                            if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                            {
+                                                                // The length check above keeps this Substring start
+                                                                // at zero or more. An item shorter than the suffix
+                                                                // stays unmatched.
+                                                                strTempWord = strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length);
+                                                                IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]);
+                                                            }
+                                                        }
+                                                        else
+                                                        {
+                                                            if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                            {
+                                                                // Literal suffixes compare with the current culture
+                                                                // and ignore case. The '?' path in StringCheckMethod
+                                                                // compares characters exactly and is case-sensitive.
+                                                                if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
+                                                                {
+                                                                    IsStarPositioned = true;
+                                                                }
+                                                            }
+                                                        }
+                                                    }
+                                                    else if (arrayWord[arrayWord.Count - 1].Equals("*"))
+                                                    {
+                                                        if (arrayWord[0].Contains(Convert.ToChar("?")))
+                                                        {
+                                                            string strTempWord = string.Empty;
+                                                            if (strItem.Length >= arrayWord[0].Length)
+                                                            {
+                                                                strTempWord = strItem.Substring(0, arrayWord[0].Length);
+                                                                IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[0]);
+                                                            }
+                                                        }
+                                                        else
+                                                        {
+                                                            if (strItem.Length >= arrayWord[0].Length)
+                                                            {
+                                                                if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
+                                                                {
+                                                                    IsStarPositioned = true;
+                                                                }
+                                                            }
+                                                        }
+                                                    }
+                                                    else
+                                                    {
+                                                        if (arrayWord[0].Contains(Convert.ToChar("?")))
+                                                        {
+                                                            string strTempWord = string.Empty;
+                                                            if (strItem.Length >= arrayWord[0].Length)
+                                                            {
+                                                                strTempWord = strItem.Substring(0, arrayWord[0].Length);
+                                                                IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[0]);
+                                                            }
+                                                        }
+                                                        else
+                                                        {
+                                                            if (strItem.Length >= arrayWord[0].Length)
+                                                            {
+                                                                if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
+                                                                {
+                                                                    IsStarPositioned = true;
+                                                                }
+                                                            }
+                                                        }
+                                                        // The suffix is only tested after the prefix has
+                                                        // matched. The flag is cleared first so that the
+                                                        // result reflects both ends.
+                                                        if (IsStarPositioned == true)
+                                                        {
+                                                            IsStarPositioned = false;
+                                                            if (arrayWord[arrayWord.Count - 1].Contains(Convert.ToChar("?")))
+                                                            {
+                                                                string strTempWord = string.Empty;
+                                                                if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                                {
+                                                                    strTempWord = strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length);
+                                                                    IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]);
+                                                                }
+                                                            }
+                                                            else
+                                                            {
+                                                                if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                                {
+                                                                    if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
+                                                                    {
+                                                                        IsStarPositioned = true;
+                                                                    }
+                                                                }
+                                                            }
+                                                        }
+                                                    }
+                                                }
+                                                else if (istar == 2)
+                                                {
+                                                    // Two stars at both ends ("*X*"): the middle token
+                                                    // can appear anywhere in the item. A middle token
+                                                    // with '?' is searched with ContainStringCheckMethod
+                                                    // starting at position 0.
+                                                    if (arrayWord[0].Equals("*") && arrayWord[arrayWord.Count - 1].Equals("*"))
+                                                    {
+                                                        if (arrayWord[1].Contains(Convert.ToChar("?")))
+                                                        {
+                                                            IsStarPositioned = ContainStringCheckMethod(strItem, arrayWord[1],0);
+                                                        }
+                                                        else
+                                                        {
+                                                            if (strItem.Length >= arrayWord[1].Length)
+                                                            {
+                                                                // String.Contains is ordinal and case-sensitive,
+                                                                // unlike the culture-aware, case-ignoring prefix and
+                                                                // suffix compares.
+                                                                if (strItem.Contains(arrayWord[1]))
+                                                                {
+                                                                    IsStarPositioned = true;
+                                                                }
+                                                            }
+                                                        }
+                                                    }
+                                                    else if (arrayWord[0].Equals("*") && !arrayWord[arrayWord.Count - 1].Equals("*"))
+                                                    {
+                                                        if (arrayWord[1].Contains(Convert.ToChar("?")))
+                                                        {
+                                                            IsStarPositioned = ContainStringCheckMethod(strItem, arrayWord[1],0);
+                                                        }
+                                                        else
+                                                        {
+                                                            if (strItem.Length >= arrayWord[1].Length)
+                                                            {
+                                                                if (strItem.Contains(arrayWord[1]))
+                                                                {
+                                                                    IsStarPositioned = true;
+                                                                }
+                                                            }
+                                                        }
+                                                        if (IsStarPositioned == true)
+                                                        {
+                                                            IsStarPositioned = false;
+                                                            if (arrayWord[arrayWord.Count - 1].Contains(Convert.ToChar("?")))
+                                                            {
+                                                                string strTempWord = string.Empty;
+                                                                if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                                {
+                                                                    strTempWord = strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length);
+                                                                    IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]);
+                                                                }
+                                                            }
+                                                            else
+                                                            {
+                                                                if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                                {
+                                                                    if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
+                                                                    {
+                                                                        IsStarPositioned = true;
+                                                                    }
+                                                                }
+                                                            }
+                                                        }
+                                                    }
+                                                    else if (!arrayWord[0].Equals("*") && arrayWord[arrayWord.Count - 1].Equals("*"))
+                                                    {
+                                                        if (arrayWord[0].Contains(Convert.ToChar("?")))
+                                                        {
+                                                            string strTempWord = string.Empty;
+                                                            if (strItem.Length >= arrayWord[0].Length)
+                                                            {
+                                                                strTempWord = strItem.Substring(0, arrayWord[0].Length);
+                                                                IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[0]);
+                                                            }
+                                                        }
+                                                        else
+                                                        {
+                                                            if (strItem.Length >= arrayWord[0].Length)
+                                                            {
+                                                                if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
+                                                                {
+                                                                    IsStarPositioned = true;
+                                                                }
+                                                            }
+                                                        }
+                                                        if (IsStarPositioned == true)
+                                                        {
+                                                            IsStarPositioned = false;
+                                                            if (arrayWord[2].Contains(Convert.ToChar("?")))
+                                                            {
+                                                                IsStarPositioned = ContainStringCheckMethod(strItem, arrayWord[2],0);
+                                                            }
+                                                            else
+                                                            {
+                                                                if (strItem.Length >= arrayWord[2].Length)
+                                                                {
+                                                                    if (strItem.Contains(arrayWord[2]))
+                                                                    {
+                                                                        IsStarPositioned = true;
+                                                                    }
+                                                                }
+                                                            }
+                                                        }
+                                                    }
+
+                                                }
+                                                else if (istar >= 3)
+                                                {
+                                                    // For three or more stars, index is the first token
+                                                    // that the loop below checks with a contains test.
+                                                    // It stays -1 when a required prefix or suffix
+                                                    // fails, so the item is rejected.
+                                                    int index = -1;
+                                                    // Both ends are stars, so the literals sit at odd
+                                                    // indexes starting at 1. Stepping by two skips the
+                                                    // "*" entries.
+                                                    if (arrayWord[0].Equals("*") && arrayWord[arrayWord.Count - 1].Equals("*"))
+                                                    {
+                                                        index = 1;
+                                                    }
+                                                    else if (!arrayWord[0].Equals("*") && !arrayWord[arrayWord.Count - 1].Equals("*"))
+                                                    {
+                                                        if (arrayWord[0].Contains(Convert.ToChar("?")))
+                                                        {
+                                                            string strTempWord = string.Empty;
+                                                            if (strItem.Length >= arrayWord[0].Length)
+                                                            {
+                                                                strTempWord = strItem.Substring(0, arrayWord[0].Length);
+                                                                IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[0]);
+                                                            }
+                                                        }
+                                                        else
+                                                        {
+                                                            if (strItem.Length >= arrayWord[0].Length)
+                                                            {
+                                                                if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
+                                                                {
+                                                                    IsStarPositioned = true;
+                                                                }
+                                                            }
+                                                        }
+                                                        // Form "X*...*Y": after the prefix matches, the
+                                                        // suffix is checked too. Only then does index become
+                                                        // 2, the first inner literal. The suffix token is
+                                                        // checked again by the loop as a contains test.
+                                                        if (IsStarPositioned == true)
+                                                        {
+                                                            index = -1;
+                                                            if (arrayWord[arrayWord.Count - 1].Contains(Convert.ToChar("?")))
+                                                            {
+                                                                string strTempWord = string.Empty;
+                                                                if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                                {
+                                                                    strTempWord = strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length);
+                                                                    if (StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]))
+                                                                    {
+                                                                        index = 2;
+                                                                    }
+                                                                }
+                                                            }
+                                                            else
+                                                            {
+                                                                if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                                {
+                                                                    if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
+                                                                    {
+                                                                        index = 2;
+                                                                    }
+                                                                }
+                                                            }
+                                                        }
+                                                    }
+                                                    else if (arrayWord[0].Equals("*") && !arrayWord[arrayWord.Count - 1].Equals("*"))
+                                                    {
+                                                        if (arrayWord[arrayWord.Count - 1].Contains(Convert.ToChar("?")))
+                                                        {
+                                                            string strTempWord = string.Empty;
+                                                            if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                            {
+                                                                strTempWord = strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length);
+                                                                if (StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]))
+                                                                {
+                                                                    index = 1;
+                                                                }
+                                                            }
+                                                        }
+                                                        else
+                                                        {
+                                                            if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                            {
+                                                                if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
+                                                                {
+                                                                    index = 1;
+                                                                }
+                                                            }
+                                                        }
+                                                    }
+                                                    else if (!arrayWord[0].Equals("*") && arrayWord[arrayWord.Count - 1].Equals("*"))
+                                                    {
+                                                        if (arrayWord[0].Contains(Convert.ToChar("?")))
+                                                        {
+                                                            string strTempWord = string.Empty;
+                                                            if (strItem.Length >= arrayWord[0].Length)
+                                                            {
+                                                                strTempWord = strItem.Substring(0, arrayWord[0].Length);
+                                                                if (StringCheckMethod(strTempWord, arrayWord[0]))
+                                                                {
+                                                                    index = 0;
+                                                                }
+                                                            }
+                                                        }
+                                                        else
+                                                        {
+                                                            if (strItem.Length >= arrayWord[0].Length)
+                                                            {
+                                                                if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
+                                                                {
+                                                                    index = 0;
+                                                                }
+                                                            }
+                                                        }
+                                                    }
+                                                    if (index >= 0)
+                                                    {
+                                                        // Each token is tested for presence anywhere in the
+                                                        // item. Their order and any overlap are not checked.
+                                                        // For example, "*B*A*C*" accepts "ABC".
+                                                        for (; index < arrayWord.Count; index = index + 2)
+                                                        {
+                                                            // A token with '?' sets the flag without breaking
+                                                            // out. The next literal token can then override it,
+                                                            // and the last token checked decides the result.
+                                                            if (arrayWord[index].Contains(Convert.ToChar("?")))
+                                                            {
+                                                                IsStarPositioned = ContainStringCheckMethod(strItem, arrayWord[index], 0);
+                                                            }
+                                                            else
+                                                            {
+                                                                if (strItem.Contains(arrayWord[index]))
+                                                                {
+                                                                    IsStarPositioned = true;
+                                                                }
+                                                                else
+                                                                {
+                                                                    IsStarPositioned = false;
+                                                                    break;
+                                                                }
+                                                            }
+                                                        }
+                                                    }
+                                                    else
+                                                    {
+                                                        IsStarPositioned = false;
+                                                    }
+                                                }
+                                            }
+                                        }                                  
+                                    }
+                                }
+                            }
+                            // For Case  ABC  or  ABC__
+                            else if (iCase == 2)
+                            {
+                                // Case 2 needs the item and the pattern to have the same length.
+                                // Each '?' matches any one character, and every other character
+                                // must be equal, case-sensitive. For example, "AB?D" matches
+                                // "ABXD" but not "abXD" or "ABXDE".
+                                if (!strItem.Equals(string.Empty))
+                                {
+                                    if (strItem.Length >= 0)
+                                    {
+                                        // Items of a different length are never matched, so "?"
+                                        // alone only matches one-character items.
+                                        if ((strItem.Length).Equals(strWildcard.Length))
+                                        {
+                                            for (int ic = 0; ic < strItem.Length; ic++)
+                                            {
+                                                if (!strWildcard[ic].Equals(Convert.ToChar("?")))
+                                                {
+                                                    if (strItem[ic].Equals(strWildcard[ic]))
+                                                    {
+                                                        IsStarPositioned = true;
+                                                        continue;
+                                                    }
+                                                }
+
+                                                if (strWildcard[ic].Equals(Convert.ToChar("?")))
+                                                {
+                                                    IsStarPositioned = true;
+                                                }
+                                                else if (!strWildcard[ic].Equals(Convert.ToChar("?")))
+                                                {
+                                                    IsStarPositioned = false;
+                                                    break;
+                                                }
+                                            }
+                                        }
+                                    }
+                                }
+                            }
+                            // For Case 1 :   *AB*CD*   2: A*BC*DF*   3: A*BC*DE***   4:  B*CD*
+                            else if (iCase == 3)
+                            {
+                                if (strItem != string.Empty)
+                                {
+                                    if (arrayWord.Count > 0)
+                                    {
+                                        if (strItem.Length >= 0)
+                                        {
+                                            // For '*'-only patterns, istar == 1 is prefix-only,
+                                            // suffix-only or prefix*suffix. For example, "AB*CD"
+                                            // needs "AB" at the start and "CD" at the end, so
+                                            // "ABCD" matches. Prefix and suffix may share
+                                            // characters: "ABC" matches "AB*BC".
+                                            if (istar == 1)
+                                            {
+                                                if (arrayWord[0].Equals("*"))
+                                                {
+                                                    if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                    {
+                                                        if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
+                                                        {
+                                                            IsStarPositioned = true;
+                                                        }
+                                                    }
+                                                }
+                                                else if (arrayWord[arrayWord.Count - 1].Equals("*"))
+                                                {
+                                                    if (strItem.Length >= arrayWord[0].Length)
+                                                    {
+                                                        if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
+                                                        {
+                                                            IsStarPositioned = true;
+                                                        }
+                                                    }
+                                                }
+                                                else
+                                                {
+                                                    if (strItem.Length >= arrayWord[0].Length)
+                                                    {
+                                                        if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
+                                                        {
+                                                            if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                            {
+                                                                if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
+                                                                {
+                                                                    IsStarPositioned = true;
+                                                                }
+                                                            }
+                                                        }
+                                                    }
+                                                }
+                                            }
+                                            else if (istar == 2)
+                                            {
+                                                if (arrayWord[0].Equals("*") && arrayWord[arrayWord.Count - 1].Equals("*"))
+                                                {
+                                                    if (strItem.Length >= arrayWord[1].Length)
+                                                    {
+                                                        if (strItem.Contains(arrayWord[1]))
+                                                        {
+                                                            IsStarPositioned = true;
+                                                        }
+                                                    }
+                                                }
+                                                else if (arrayWord[0].Equals("*") && !arrayWord[arrayWord.Count - 1].Equals("*"))
+                                                {
+                                                    // Form "*X*Y": X must appear somewhere and Y must be
+                                                    // the suffix. The length guard keeps the Substring
+                                                    // start at zero or more.
+                                                    if (strItem.Length >= arrayWord[1].Length && strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                    {
+                                                        if (strItem.Contains(arrayWord[1]))
+                                                        {
+                                                            if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
+                                                            {
+                                                                IsStarPositioned = true;
+                                                            }
+                                                        }
+                                                    }
+                                                }
+                                                else if (!arrayWord[0].Equals("*") && arrayWord[arrayWord.Count - 1].Equals("*"))
+                                                {
+                                                    // Form "X*Y*": X is a case-ignoring prefix and Y
+                                                    // only needs to appear somewhere, case-sensitive.
+                                                    if (strItem.Length >= arrayWord[0].Length && strItem.Length >= arrayWord[2].Length)
+                                                    {
+                                                        if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0],StringComparison.CurrentCultureIgnoreCase))
+                                                        {
+                                                            if (strItem.Contains(arrayWord[2]))
+                                                            {
+                                                                IsStarPositioned = true;
+                                                            }
+                                                        }
+                                                    }
+                                                }
+                                            }
+                                            else if (istar >= 3)
+                                            {
+                                                int index = -1;
+                                                if (arrayWord[0].Equals("*") && arrayWord[arrayWord.Count - 1].Equals("*"))
+                                                {
+                                                    index = 1;
+                                                }
+                                                else if (!arrayWord[0].Equals("*") && !arrayWord[arrayWord.Count - 1].Equals("*"))
+                                                {
+                                                    // Form "X*...*Y": both ends must match before the
+                                                    // inner literals are checked, starting from index 2.
+                                                    if (strItem.Length >= arrayWord[0].Length && strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                    {
+                                                        if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0],StringComparison.CurrentCultureIgnoreCase))
+                                                        {
+                                                            if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
+                                                            {
+                                                                index = 2;
+                                                            }
+                                                        }
+                                                    }
+                                                }
+                                                else if (arrayWord[0].Equals("*") && !arrayWord[arrayWord.Count - 1].Equals("*"))
+                                                {
+                                                    if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                    {
+                                                        if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1],StringComparison.CurrentCultureIgnoreCase))
+                                                        {
+                                                            index = 1;
+                                                        }
+                                                    }
+                                                }
+                                                else if (!arrayWord[0].Equals("*") && arrayWord[arrayWord.Count - 1].Equals("*"))
+                                                {
+                                                    if (strItem.Length >= arrayWord[0].Length)
+                                                    {
+                                                        if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0],StringComparison.CurrentCultureIgnoreCase))
+                                                        {
+                                                            index = 0;
+                                                        }
+                                                    }
+                                                }
+                                                // The loop skips tokens longer than the item, so
+                                                // they leave the flag unchanged. When every token is
+                                                // longer than the item, the flag keeps its starting
+                                                // value of false.
+                                                if (index >= 0)
+                                                {
+                                                    for (; index < arrayWord.Count; index = index + 2)
+                                                    {
+                                                        if (strItem.Length >= arrayWord[index].Length)
+                                                        {
+                                                            if (strItem.Contains(arrayWord[index]))
+                                                            {
+                                                                IsStarPositioned = true;
+                                                            }
+                                                            else
+                                                            {
+                                                                IsStarPositioned = false;
+                                                                break;
+                                                            }
+                                                        }
+                                                    }
+                                                }
+                                                else
+                                                {
+                                                    IsStarPositioned = false;
+                                                }
+                                            }
+                                        }
+                                    }
+                                }
+                            }
+
+                            // Matched items are added to the rule's group only when the junction
+                            // row is not already there. Re-running the job does not create
+                            // duplicates for pairs that already exist.
+                            if (IsStarPositioned == true)
+                            {
+                                // To check whether reference table value is already present in junction table
+                                string strCheck = string.Empty;
+
+                                if (drWildcard["ItemType"].ToString() == "Feature")
+                                {
+                                    // Feature and Server junctions are keyed by group name, so the
+                                    // ItemGroup text is used directly as a parameter.
+                                    strCheck = "SELECT COUNT(AppName) FROM tblAppGroupsJunction WHERE AppName=@ItemName AND AppGroupName=@ItemGroup";
+                                    strQuery = "INSERT INTO tblAppGroupsJunction (AppName,AppGroupName) VALUES(@ItemName,@ItemGroup)";
+                                }
+                                else if (drWildcard["ItemType"].ToString() == "Server")
+                                {
+                                    strCheck = "SELECT COUNT(ServerName) FROM tblServerGroupsJunction WHERE ServerName=@ItemName AND ServerGroupName=@ItemGroup";
+                                    strQuery = "INSERT INTO tblServerGroupsJunction (ServerName,ServerGroupName) VALUES(@ItemName,@ItemGroup)";
+                                }
+                                else if (drWildcard["ItemType"].ToString() == "User")
+                                {
+                                    // User groups are keyed by GroupId. The id is looked up by
+                                    // name, and a missing, NULL or zero id skips the insert for
+                                    // this item.
+                                    strCheck = "SELECT GroupId FROM tblGroups WHERE GroupName=@ItemGroup";
+                                    DbCommand dbCommandPubGrpDiff = dbFlexReportCore.GetSqlStringCommand(strCheck);
+                                    dbCommandPubGrpDiff.CommandTimeout = 0;
+                                    dbFlexReportCore.AddInParameter(dbCommandPubGrpDiff, "@ItemGroup", DbType.String, drWildcard["ItemGroup"].ToString());
+                                    object objGroupId = dbFlexReportCore.ExecuteScalar(dbCommandPubGrpDiff);
+                                    if (objGroupId != null && !objGroupId.Equals(DBNull.Value) && !objGroupId.Equals(0))
+                                    {
+                                        // The id is cast to int and written into the SQL text, so
+                                        // the GroupId column must return an int; any other type
+                                        // makes the cast throw. The unused @ItemGroup parameter
+                                        // added later does not appear in this text.
+                                        strCheck = "SELECT COUNT(UserName) FROM tblUserNameGroup WHERE UserName=@ItemName AND GroupId=" + (int)objGroupId;
+                                        strQuery = "INSERT INTO tblUserNameGroup (UserName,GroupId) VALUES(@ItemName," + (int)objGroupId + ")";
+                                    }
+                                    else
+                                    {
+                                        strCheck = string.Empty;
+                                    }
+                                }
+                                else if(drWildcard["ItemType"].ToString() == "Host" || drWildcard["ItemType"].ToString() == "HostIPv4" || drWildcard["ItemType"].ToString() == "HostIPv6")
+                                {
+                                    // Host groups follow the same id lookup as users, using
+                                    // tblHostGroups and HostGroupId.
+                                    strCheck = "SELECT HostGroupId FROM tblHostGroups WHERE HostGroupName=@ItemGroup";
+                                    DbCommand dbCommandPubGrpDiff = dbFlexReportCore.GetSqlStringCommand(strCheck);
+                                    dbCommandPubGrpDiff.CommandTimeout = 0;
+                                    dbFlexReportCore.AddInParameter(dbCommandPubGrpDiff, "@ItemGroup", DbType.String, drWildcard["ItemGroup"].ToString());
+                                    object objGroupId = dbFlexReportCore.ExecuteScalar(dbCommandPubGrpDiff);
+
+                                    // For address rules the match was made on the address, but the
+                                    // junction stores the host name, so strItem is swapped here.
+                                    // Every later use of strItem in this iteration refers to the
+                                    // host name.
+                                    if (drWildcard["ItemType"].ToString() == "HostIPv4" || drWildcard["ItemType"].ToString() == "HostIPv6")
+                                    {
+                                        strItem = drReferDB["HostName"].ToString().Trim();
+                                    }
+
+                                    // An address with no host name cannot be stored, so the row is
+                                    // skipped.
+                                    if(!string.IsNullOrEmpty(strItem))
+                                    {
+                                        if (objGroupId != null && !objGroupId.Equals(DBNull.Value) && !objGroupId.Equals(0))
+                                        {
+                                            strCheck = "SELECT COUNT(HostName) FROM tblUserNameHostGroup WHERE HostName=@ItemName AND HostGroupId=" + (int)objGroupId;
+                                            strQuery = "INSERT INTO tblUserNameHostGroup (HostName,HostGroupId) VALUES(@ItemName," + (int)objGroupId + ")";
+                                        }
+                                        else
+                                        {
+                                            strCheck = string.Empty;
+                                        }
+                                    }
+                                    else
+                                    {
+                                        strCheck = string.Empty;
+                                    }
+                                }
+
+                                // An empty strCheck means "do not insert": the group id was
+                                // missing or the host name was empty. An ItemType not listed above
+                                // also leaves it empty.
+                                if (strCheck != string.Empty)
+                                {
+                                    DbCommand dbCommandCheck = dbFlexReportCore.GetSqlStringCommand(strCheck);
+                                    dbCommandCheck.CommandTimeout = 0;
+                                    dbFlexReportCore.AddInParameter(dbCommandCheck, "@ItemName", DbType.String, strItem);
+                                    dbFlexReportCore.AddInParameter(dbCommandCheck, "@ItemGroup", DbType.String, drWildcard["ItemGroup"].ToString());
+                                    object objExists = dbFlexReportCore.ExecuteScalar(dbCommandCheck);
+                                    // COUNT returns a boxed int, so Equals(0) is true only for an
+                                    // int zero. A non-zero count means the pair already exists,
+                                    // and nothing is inserted.
+                                    if (objExists.Equals(DBNull.Value) || objExists.Equals(0))
+                                    {
+                                        DbCommand dbCommandDtadminCommand = dbFlexReportCore.GetSqlStringCommand(strQuery);
+                                        dbCommandDtadminCommand.CommandTimeout = 0;
+                                        dbFlexReportCore.AddInParameter(dbCommandDtadminCommand, "@ItemName", DbType.String, strItem);
+                                        dbFlexReportCore.AddInParameter(dbCommandDtadminCommand, "@ItemGroup", DbType.String, drWildcard["ItemGroup"].ToString());
+                                        dbFlexReportCore.ExecuteNonQuery(dbCommandDtadminCommand);
+                                    }
+                                    else
+                                    {
+                                        // strQuery is a field shared across steps and rules. It is
+                                        // rewritten before every use, so clearing it here has no
+                                        // effect on the next reference query.
+                                        strQuery = string.Empty;
+                                    }
+                                }
+                            }
+                        }
+                    }
+                }
+            }
+            catch (System.ArgumentOutOfRangeException ex)
+            {
+                throw ex;
+            }
+            catch (System.SystemException ex)
+            {
+                throw ex;
+            }
+            catch (Exception ex)
+            {
+                throw ex;
+            }
+            // Reached only when processing finishes without an exception, so a missing "ended"
+            // line in the log marks a failed run.
+            DebugLog("GroupAdminWildcardProcess ended");
+        }
+
+        /// <summary>
+        /// Only Wildcard '?' Check
+        /// </summary>
+        /// <param name="strWordTemp"></param>
+        /// <param name="strArrayWord"></param>
+        /// <returns></returns>
+        private bool StringCheckMethod(string strWordTemp, string strArrayWord)
+        {
+            bool Isflag = false;
+            for (int iCount = 0; iCount < strWordTemp.Length; iCount++)
+            {
+                if (!strArrayWord[iCount].Equals(Convert.ToChar("?")))
+                {
+                    if (strWordTemp[iCount].Equals(strArrayWord[iCount]))
+                    {
+                        Isflag = true;
+                        continue;
+                    }
+                }
+                if (strArrayWord[iCount].Equals(Convert.ToChar("?")))
+                {
+                    Isflag = true;
+                }
+                else if (!strArrayWord[iCount].Equals(Convert.ToChar("?")))
+                {
+                    Isflag = false;
+                    break;
+                }
+            }
+            return Isflag;
+        }
+
+        /// <summary>
+        /// String middle position Contains  '?'check
+        /// </summary>
+        /// <param name="strWordTemp"></param>
+        /// <param name="strArrayWord"></param>
+        /// <param name="iPosition"></param>
+        /// <returns></returns>
+        private bool ContainStringCheckMethod(string strWordTemp, string strArrayWord, int iPosition)
+        {
+            bool Isflag;
+            try
+            {
+                Isflag = false;
+                int iCountWordCount = 0;
+                int iPositionWordCount = iPosition;
+                if (strWordTemp.Length >= strArrayWord.Length)
+                {
+                    // Finds the first non-'?' pattern character and the first place in the item,
+                    // from iPosition on, where that character occurs.
+                    while (iCountWordCount < strArrayWord.Length)
+                    {
+                        if (!strArrayWord[iCountWordCount].Equals(Convert.ToChar("?")))
+                        {
+                            while (iPositionWordCount < strWordTemp.Length)
+                            {
+                                if (strWordTemp[iPositionWordCount].Equals(strArrayWord[iCountWordCount]))
+                                {
+                                    Isflag = true;
+                                    break;
+                                }
+                                iPositionWordCount++;
+                            }
+                            if (Isflag == false)
+                            {
+                                break;
+                            }
+                        }
+                        if (Isflag == true)
+                        {
+                            break;
+                        }
+                        iCountWordCount++;
+                    }
+
+                    if (Isflag == true)
+                    {
+                        // Only a tail strictly longer than the pattern is tried. A tail of exactly
+                        // the pattern length gives false.
+                        if (strWordTemp.Substring((iPositionWordCount), (strWordTemp.Length) - (iPositionWordCount)).Length > strArrayWord.Length)
+                        {
+                            Isflag = InternalStringCheckMethod(strWordTemp.Substring((iPositionWordCount), (strWordTemp.Length) - (iPositionWordCount)), strArrayWord);
+                            if (!Isflag)
+                            {
+                                // On a failed compare, the search is repeated from the next
+                                // character. Each call moves one position right, so the recursion
+                                // depth can grow with the item's length.
+                                if (iPositionWordCount < strWordTemp.Length && (strWordTemp.Length - (iPositionWordCount)) >= strArrayWord.Length)
+                                {
+                                    Isflag = ContainStringCheckMethod(strWordTemp, strArrayWord, ++iPositionWordCount);
+                                }
+                            }
+                        }
+                        else
+                        {
+                            Isflag = false;
+                        }
+                    }
+                }
+            }
+            catch
+            {
+                Isflag = false;
+            }
+            return Isflag;
+        }
+
+        /// <summary>
+        /// Prefixe String extracted from full string
+        /// </summary>
+        /// <param name="strWordTemp"></param>
+        /// <param name="strArrayWord"></param>
+        /// <returns></returns>
+        private bool InternalStringCheckMethod(string strWordTemp, string strArrayWord)
+        {
+            bool Isflag = false;
+            int iCount = 0;
+            if (strWordTemp.Length >= strArrayWord.Length)
+            {
+                for (; iCount < strArrayWord.Length; iCount++)
+                {
+                    if (!strArrayWord[iCount].Equals(Convert.ToChar("?")))
+                    {
+                        if (strWordTemp[iCount].Equals(strArrayWord[iCount]))
+                        {
+                            Isflag = true;
+                            continue;
+                        }
+                    }
+                    if (!strArrayWord[iCount].Equals(Convert.ToChar("?")))
+                    {
+                        Isflag = false;
+                        break;
+                    }
+                }
+            }
+            return Isflag;
+        }
+    }
+}
