@@ -23,7 +23,6 @@ namespace VertexDLL
             ArrayList FileContent = new ArrayList();
             DataTable dt = new DataTable();
             DataSet MainDataSet = new DataSet();
-            dt.TableName = "VertexOutPut";
             string FeatureName=string.Empty;
             string UserName=string.Empty;
             string HostName=string.Empty;
@@ -60,6 +59,7 @@ namespace VertexDLL
                 // DataSet holding one empty table. A null FilePath throws NullReferenceException
                 // at Trim.
                 dt =GetDataTableForOutPut1();
+                dt.TableName = "VertexOutPut";
                 if (FileContent.Count > 0)
                 {
                     for (i = 0; i < FileContent.Count; i++)
