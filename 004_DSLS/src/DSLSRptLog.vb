@@ -8,7 +8,7 @@ Public Class DSLSRptLog
     ''' lines after the stored DSLSLastRowID/strDSLSLastRowString marker are parsed, and the marker
     ''' is then updated. With bOnlyDenials True, no paired checkout table is built.
     ''' </summary>
-    Public Function LoadFromDSLSRptLog(ByVal strFullpath As String, ByVal bDSLSCompleteLog As Boolean, ByRef DSLSLastRowID As Long, ByRef strDSLSLastRowString As String, Optional ByVal bOnlyDenials As Boolean = False) As DataSet
+    Public Function DataSet_Import_SuppLog(ByVal strFullpath As String, ByVal bDSLSCompleteLog As Boolean, ByRef DSLSLastRowID As Long, ByRef strDSLSLastRowString As String, Optional ByVal bOnlyDenials As Boolean = False) As DataSet
 
         ' ReadWrite sharing lets the file be opened while the license server still has it open for
         ' writing.
@@ -176,6 +176,7 @@ Public Class DSLSRptLog
 
                             ' Only a timeout sets a reason, so clear it for every matched line.
                             sDSLSReason = ""
+                            sAction = ""
 
                             If Not bOnlyDenials Then
                                 ' The timeout text does not contain "detached from client", so at
@@ -282,6 +283,7 @@ Public Class DSLSRptLog
                                         sDSLSUser = strTimeStamp.Substring(iPosIn + 1 + "from client".Length(), iPosOut)
                                         ' Denial lines carry no server.
                                         sDSLSServer = ""
+                                        sDSLSState = sAction
 
                                         sDSLSLicenses = "1"
 
