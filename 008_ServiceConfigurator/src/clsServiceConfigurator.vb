@@ -51,8 +51,8 @@ Public Class clsServiceConfigurator
 
                 ' Takes the text after the first '=' of the second part. For example,
                 ' "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=C:\r.mdb" gives "C:\r.mdb".
-                If (n.Attributes.Item("name").Value = "FENROTOR_FlexReport_Config.My.MySettings.FENROTORFlexReport_NET_ConnectionString") Then
-                    stringOne = n.Attributes.Item("connectionString").Value
+                If (n.Attributes("name").Value = "FENROTOR_FlexReport_Config.My.MySettings.FENROTORFlexReport_NET_ConnectionString") Then
+                    stringOne = n.Attributes("connectionString").Value
                     Dim arrStringOne As Array = stringOne.Split(";")
                     Dim strCombined As String = arrStringOne(0).ToString()
                     Dim StrSecond1 As String = arrStringOne(1).ToString()
@@ -62,7 +62,7 @@ Public Class clsServiceConfigurator
                     ' The expected order is server, catalog, user, password, integrated security,
                     ' the same order UpdateInstance writes. A value that contains ';' shifts every
                     ' later part, and one that contains '=' is cut at it.
-                    strFirst = n.Attributes.Item("connectionString").Value
+                    strFirst = n.Attributes("connectionString").Value
                     Dim arrFirst As Array = strFirst.Split(";")
                     Dim strServerPart As String = arrFirst(0).ToString()
                     Dim Sql1Sequence As Array = strServerPart.Split("=")
@@ -88,7 +88,7 @@ Public Class clsServiceConfigurator
                 ElseIf (n.Attributes("name").Value = "Connectionstring") Then
                     ' The Windows entry has three parts: server, catalog and integrated security,
                     ' for example "...;Integrated Security=true;".
-                    strSecond = n.Attributes.Item("connectionString").Value
+                    strSecond = n.Attributes("connectionString").Value
                     Dim arrFirstSecond As Array = strSecond.Split(";")
                     Dim strServerWindows As String = arrFirstSecond(0).ToString()
                     Dim sharpServerwindows As Array = strServerWindows.Split("=")
@@ -157,10 +157,10 @@ Public Class clsServiceConfigurator
             Dim nodeEn As XmlNode
             For Each nodeEn In node
                 If (nodeEn.Attributes("key").Value = "ChartInfoURL") Then
-                    stringOne = nodeEn.Attributes.Item("value").Value.Substring((nodeEn.Attributes.Item("value").Value.IndexOf("/", 7)))
+                    stringOne = nodeEn.Attributes("value").Value.Substring((nodeEn.Attributes("value").Value.IndexOf("/", 7)))
                     stringOne = stringOne.Substring(1)
                     stringOne = "http://" & ipaddress & "/" & stringOne
-                    nodeEn.Attributes.Item("value").Value = stringOne
+                    nodeEn.Attributes("value").Value = stringOne
                 End If
 
             Next nodeEn
@@ -170,13 +170,13 @@ Public Class clsServiceConfigurator
             End If
             Dim NodeServices As XmlNode = NodeServiceModel.SelectSingleNode("//services")
 
-            If (IsDBNull(NodeServices)) Then
+            If (NodeServices IsNot Nothing) Then
                 Dim nodeServiceItem As XmlNode
                 For Each nodeServiceItem In NodeServices
-                    strOne = nodeServiceItem("endpoint").Attributes.Item("address").Value.Substring((nodeServiceItem("endpoint").Attributes.Item("address").Value.IndexOf("/", 7)))
+                    strOne = nodeServiceItem("endpoint").Attributes("address").Value.Substring((nodeServiceItem("endpoint").Attributes("address").Value.IndexOf("/", 7)))
                     strOne = strOne.Substring(1)
                     strOne = "http://" & ipaddress & "/" & strOne
-                    nodeServiceItem("endpoint").Attributes.Item("address").Value = strOne
+                    nodeServiceItem("endpoint").Attributes("address").Value = strOne
                 Next
             End If
             ' Written only after every edit has succeeded.
@@ -235,26 +235,26 @@ Public Class clsServiceConfigurator
             connectionstring = "server=" & servername & ";Initial Catalog=" & DBName & ";User ID=" & username & ";Password=" & pwd & ";Integrated Security=false;"
             Dim node As XmlNode
             For Each node In root
-                If (node.Attributes.Item("name").Value = "ConnectionStringServer") Then
-                    node.Attributes.Item("connectionString").Value = connectionstring
+                If (node.Attributes("name").Value = "ConnectionStringServer") Then
+                    node.Attributes("connectionString").Value = connectionstring
                 End If
             Next
 
             Dim Rootuser As XmlNode = xmlDoc.SelectSingleNode("configuration/dataConfiguration")
             ' defaultDatabase names the entry that ReadDefaultConnectionString reports. If
             ' dataConfiguration is missing, this throws before anything is saved.
-            Rootuser.Attributes.Item("defaultDatabase").Value = "ConnectionStringServer"
+            Rootuser.Attributes("defaultDatabase").Value = "ConnectionStringServer"
         Else
             connectionstring = "server=" & servername & ";Initial Catalog=" & DBName & ";Integrated Security=true;"
             Dim nodecount As Integer = root.ChildNodes.Count
             Dim node1 As XmlNode
             For Each node1 In root
-                If (node1.Attributes.Item("name").Value = "Connectionstring") Then
-                    node1.Attributes.Item("connectionString").Value = connectionstring
+                If (node1.Attributes("name").Value = "Connectionstring") Then
+                    node1.Attributes("connectionString").Value = connectionstring
                 End If
             Next
             Dim RootUser1 As XmlNode = xmlDoc.SelectSingleNode("configuration/dataConfiguration")
-            RootUser1.Attributes.Item("defaultDatabase").Value = "Connectionstring"
+            RootUser1.Attributes("defaultDatabase").Value = "Connectionstring"
         End If
 
         ' Saves the whole document. Nothing is written if an earlier step throws.
@@ -273,12 +273,12 @@ Public Class clsServiceConfigurator
         connstringmdb = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + mdbPath + ""
         Dim node As XmlNode
         For Each node In root
-            If (node.Attributes.Item("name").Value = "FENROTOR_FlexReport_Config.My.MySettings.FENROTORFlexReport_NET_ConnectionString") Then
-                node.Attributes.Item("connectionString").Value = connstringmdb
+            If (node.Attributes("name").Value = "FENROTOR_FlexReport_Config.My.MySettings.FENROTORFlexReport_NET_ConnectionString") Then
+                node.Attributes("connectionString").Value = connstringmdb
             End If
         Next
         Dim rootuser As XmlNode = xmlDoc.SelectSingleNode("configuration/dataConfiguration")
-        rootuser.Attributes.Item("defaultDatabase").Value = "FENROTOR_FlexReport_Config.My.MySettings.FENROTORFlexReport_NET_ConnectionString"
+        rootuser.Attributes("defaultDatabase").Value = "FENROTOR_FlexReport_Config.My.MySettings.FENROTORFlexReport_NET_ConnectionString"
         xmlDoc.Save(AppDomain.CurrentDomain.BaseDirectory() & "//FENROTOR FlexReport Config.exe.config")
     End Sub
     ''' <summary>
@@ -294,7 +294,7 @@ Public Class clsServiceConfigurator
                 Return True
             End If
         Next
-        Return True
+        Return False
     End Function
     ''' <summary>
     ''' Returns defaultDatabase only when it is one of the three known entry names. Any other value,
@@ -313,12 +313,12 @@ Public Class clsServiceConfigurator
         Try
             ''sometimes the name of the default connection string is changed by the client machine
             ''this handled the reading of that changed names
-            If (nodes.Attributes.Item("defaultDatabase").Value = "FENROTOR_FlexReport_Config.My.MySettings.FENROTORFlexReport_NET_ConnectionString") Then
-                strDefaultConnectionString = nodes.Attributes.Item("defaultDatabase").Value.ToString
-            ElseIf (nodes.Attributes.Item("defaultDatabase").Value = "ConnectionStringServer") Then
-                strDefaultConnectionString = nodes.Attributes.Item("defaultDatabase").Value.ToString
-            ElseIf (nodes.Attributes.Item("defaultDatabase").Value = "Connectionstring") Then
-                strDefaultConnectionString = nodes.Attributes.Item("defaultDatabase").Value.ToString
+            If (nodes.Attributes("defaultDatabase").Value = "FENROTOR_FlexReport_Config.My.MySettings.FENROTORFlexReport_NET_ConnectionString") Then
+                strDefaultConnectionString = nodes.Attributes("defaultDatabase").Value.ToString
+            ElseIf (nodes.Attributes("defaultDatabase").Value = "ConnectionStringServer") Then
+                strDefaultConnectionString = nodes.Attributes("defaultDatabase").Value.ToString
+            ElseIf (nodes.Attributes("defaultDatabase").Value = "Connectionstring") Then
+                strDefaultConnectionString = nodes.Attributes("defaultDatabase").Value.ToString
             End If
         Catch ex As Exception
 
