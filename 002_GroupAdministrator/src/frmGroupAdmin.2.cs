@@ -7,7 +7,6 @@ using System.Windows.Forms;
 using DevComponents.DotNetBar;
 using Xceed.UI;
 using Microsoft.Win32;
-using Evsarix.FltPln.Roamer.GroupAccess;
 using Xceed.Grid;
 using System.IO;
 
@@ -228,7 +227,7 @@ namespace Group_Administrator
                     DataSet dsAppName = objclsGroupAdminData.GetAppNameList();
                     if (dsAppName.Tables[0].Rows.Count > 0)
                     {
-                        foreach (DataRow dr in dsAppName.Tables[0].Rows)
+                        foreach (System.Data.DataRow dr in dsAppName.Tables[0].Rows)
                         {
                             lBoxFeatureName.Items.Add(dr["AppName"]);
                         }
@@ -236,7 +235,7 @@ namespace Group_Administrator
                     DataSet dsAppGroupName = objclsGroupAdminData.GetAppGroupList();
                     if (dsAppGroupName.Tables[0].Rows.Count > 0)
                     {
-                        foreach (DataRow dr1 in dsAppGroupName.Tables[0].Rows)
+                        foreach (System.Data.DataRow dr1 in dsAppGroupName.Tables[0].Rows)
                         {
                             lBoxFeatureGroup.Items.Add(dr1["AppGroupName"]);
                         }
@@ -252,7 +251,7 @@ namespace Group_Administrator
                     DataSet dsServerName = objclsGroupAdminData.GetServerNameList();
                     if (dsServerName.Tables[0].Rows.Count > 0)
                     {
-                        foreach (DataRow dr in dsServerName.Tables[0].Rows)
+                        foreach (System.Data.DataRow dr in dsServerName.Tables[0].Rows)
                         {
                             lBoxServerName.Items.Add(dr["ServerName"]);
                         }
@@ -260,7 +259,7 @@ namespace Group_Administrator
                     DataSet dsServerGroupName = objclsGroupAdminData.GetServerGroupList();
                     if (dsServerGroupName.Tables[0].Rows.Count > 0)
                     {
-                        foreach (DataRow dr1 in dsServerGroupName.Tables[0].Rows)
+                        foreach (System.Data.DataRow dr1 in dsServerGroupName.Tables[0].Rows)
                         {
                             lBoxServerGroup.Items.Add(dr1["ServerGroupName"]);
                         }

@@ -9,7 +9,7 @@ using DevComponents.DotNetBar;
 using Xceed.Grid;
 using Xceed.Grid.Editors;
 using Xceed.Editors;
-using GroupAdminWildCard;
+using GroupAdminWildCard_DLL;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 
 namespace Group_Administrator

@@ -5,7 +5,6 @@ namespace Group_Administrator
 {
     partial class frmGroupAdmin
     {
-        private bool bNewRowAddCheck = false;
         private void dataRowTemplate1_CellValueChanged(object sender, EventArgs e)
         {
             try
@@ -34,33 +33,6 @@ namespace Group_Administrator
                 DevComponents.DotNetBar.MessageBoxEx.Show(this, ex.Message, "FENROTOR Group Admin", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
             }
         }
-        private Xceed.Grid.GridControl gridGroupAdmin;
-        private Xceed.Grid.DataRow dataRowTemplate1;
-        private DevComponents.DotNetBar.RibbonBar ribBarFeatureGroup;
-        private DevComponents.Editors.IntegerInput IntInputFeatureGroup;
-        private System.Windows.Forms.ListBox lBoxFeatureGroup;
-        private DevComponents.DotNetBar.RibbonBar ribBarFeatureName;
-        private DevComponents.Editors.IntegerInput IntInputFeatureName;
-        private System.Windows.Forms.ListBox lBoxFeatureName;
-        private DevComponents.DotNetBar.RibbonBar ribBarServerGroup;
-        private DevComponents.Editors.IntegerInput IntInputServerGroup;
-        private System.Windows.Forms.ListBox lBoxServerGroup;
-        private DevComponents.DotNetBar.RibbonBar ribBarServerName;
-        private DevComponents.Editors.IntegerInput IntInputServerName;
-        private System.Windows.Forms.ListBox lBoxServerName;
-        private DevComponents.DotNetBar.RibbonBar ribBarHostGroup;
-        private DevComponents.Editors.IntegerInput IntInputHostGroup;
-        private System.Windows.Forms.ListBox lBoxHostGroup;
-        private DevComponents.DotNetBar.RibbonBar ribBarHostName;
-        private DevComponents.Editors.IntegerInput IntInputHostName;
-        private System.Windows.Forms.ListBox lBoxHostName;
-        private DevComponents.DotNetBar.RibbonBar ribBarUserGroup;
-        private DevComponents.Editors.IntegerInput IntInputUserGroup;
-        private System.Windows.Forms.ListBox lBoxUserGroup;
-        private DevComponents.DotNetBar.RibbonBar ribBarUserName;
-        private DevComponents.Editors.IntegerInput IntInputUserName;
-        private System.Windows.Forms.ListBox lBoxUserName;
-
 
         private void IntInputFeatureName_ValueChanged_1(object sender, EventArgs e)
         {
@@ -189,8 +161,5 @@ namespace Group_Administrator
                 DevComponents.DotNetBar.MessageBoxEx.Show(this, ex.Message, "FENROTOR Group Admin", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
             }
         }
-        #region Variables Members
-        string strCurrentItem;
-        #endregion
     }
 }
