@@ -408,9 +408,7 @@ namespace Group_Administrator
                                                 // Create null objects
                                                 string strWildcardNameHidden = string.Empty;
                                                 // A null hidden cell, as on a row not yet saved, is
-                                                // sent as an empty previous value. On this grid
-                                                // nothing below writes the hidden cells after the
-                                                // call.
+                                                // sent as an empty previous value.
                                                 string strGroupNameHidden = string.Empty;
 
                                                 if (dr.Cells["Wildcard Hidden"].Value != null)
@@ -438,6 +436,8 @@ namespace Group_Administrator
                                                                                             strGroupNameHidden,
                                                                                             strWildcardNameHidden,
                                                                                             string.Empty);
+                                                dr.Cells["Wildcard Hidden"].Value = dr.Cells["Wildcard"].Value.ToString().Trim();
+                                                dr.Cells["Item Group Hidden"].Value = dr.Cells["Item Group"].Value.ToString().Trim();
                                             }
                                         }
                                         // The commit is reached only when every qualifying row
@@ -805,6 +805,8 @@ namespace Group_Administrator
                                                                                             strGroupNameHidden,
                                                                                             strWildcardNameHidden,
                                                                                             string.Empty);
+                                                dr.Cells["Wildcard Hidden"].Value = dr.Cells["Wildcard"].Value.ToString().Trim();
+                                                dr.Cells["Item Group Hidden"].Value = dr.Cells["Item Group"].Value.ToString().Trim();
 
                                                 
                                             }
@@ -1201,6 +1203,8 @@ namespace Group_Administrator
                                                                                              strGroupNameHidden,
                                                                                              strWildcardNameHidden,
                                                                                              string.Empty);
+                                                dr.Cells["Wildcard Hidden"].Value = dr.Cells["Wildcard"].Value.ToString().Trim();
+                                                dr.Cells["Item Group Hidden"].Value = dr.Cells["Item Group"].Value.ToString().Trim();
 
                                         
                                             }
@@ -1428,6 +1432,8 @@ namespace Group_Administrator
 
                                                 dr.Cells["Host Name Hidden"].Value =
                                                     dr.Cells["Host Name"].Value.ToString().Trim();
+                                                dr.Cells["Host IPv4 Hidden"].Value = strHostIpv4;
+                                                dr.Cells["Host IPv6 Hidden"].Value = strHostIpv6;
                                             }
                                         }
 
@@ -1499,6 +1505,7 @@ namespace Group_Administrator
                                                                                                         "Override Available Licenses"
                                                                                                         ].Value),
                                                                                                 strHostGroupNameHidden);
+                                                dr.Cells["Host Group Name Hidden"].Value = dr.Cells["Host Group Name"].Value.ToString().Trim();
                                             }
                                         }
                                         objHostGroupAddOrUpdate.Commit();
@@ -1681,6 +1688,9 @@ namespace Group_Administrator
                                                                                             strGroupNameHidden,
                                                                                             strWildcardNameHidden,
                                                                                             strWildcardItemType_Hidden);
+                                                dr.Cells["Wildcard Hidden"].Value = dr.Cells["Wildcard"].Value.ToString().Trim();
+                                                dr.Cells["Item Group Hidden"].Value = dr.Cells["Item Group"].Value.ToString().Trim();
+                                                dr.Cells["Item Type Hidden"].Value = strWildcardItemType;
                                             }
                                         }
                                         objWildcardHostAddOrUpdate.Commit();

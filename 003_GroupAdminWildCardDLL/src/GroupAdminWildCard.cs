@@ -474,7 +474,7 @@ namespace GroupAdminWildCard_DLL
                                                         }
                                                     }
                                                 }
-                                                else if (istar == 2)
+                                                else if (istar == 2 && (arrayWord[0].Equals("*") || arrayWord[arrayWord.Count - 1].Equals("*")))
                                                 {
                                                     // Two stars at both ends ("*X*"): the middle token
                                                     // can appear anywhere in the item. A middle token
@@ -490,10 +490,7 @@ namespace GroupAdminWildCard_DLL
                                                         {
                                                             if (strItem.Length >= arrayWord[1].Length)
                                                             {
-                                                                // String.Contains is ordinal and case-sensitive,
-                                                                // unlike the culture-aware, case-ignoring prefix and
-                                                                // suffix compares.
-                                                                if (strItem.Contains(arrayWord[1]))
+                                                                if (strItem.IndexOf(arrayWord[1], StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                                 {
                                                                     IsStarPositioned = true;
                                                                 }
@@ -510,7 +507,7 @@ namespace GroupAdminWildCard_DLL
                                                         {
                                                             if (strItem.Length >= arrayWord[1].Length)
                                                             {
-                                                                if (strItem.Contains(arrayWord[1]))
+                                                                if (strItem.IndexOf(arrayWord[1], StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                                 {
                                                                     IsStarPositioned = true;
                                                                 }
@@ -572,7 +569,7 @@ namespace GroupAdminWildCard_DLL
                                                             {
                                                                 if (strItem.Length >= arrayWord[2].Length)
                                                                 {
-                                                                    if (strItem.Contains(arrayWord[2]))
+                                                                    if (strItem.IndexOf(arrayWord[2], StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                                     {
                                                                         IsStarPositioned = true;
                                                                     }
@@ -582,9 +579,9 @@ namespace GroupAdminWildCard_DLL
                                                     }
 
                                                 }
-                                                else if (istar >= 3)
+                                                else if (istar >= 2)
                                                 {
-                                                    // For three or more stars, index is the first token
+                                                    // For three or more stars, or "X*Y*Z", index is the first token
                                                     // that the loop below checks with a contains test.
                                                     // It stays -1 when a required prefix or suffix
                                                     // fails, so the item is rejected.
@@ -714,7 +711,7 @@ namespace GroupAdminWildCard_DLL
                                                             }
                                                             else
                                                             {
-                                                                if (strItem.Contains(arrayWord[index]))
+                                                                if (strItem.IndexOf(arrayWord[index], StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                                 {
                                                                     IsStarPositioned = true;
                                                                 }
@@ -829,13 +826,13 @@ namespace GroupAdminWildCard_DLL
                                                     }
                                                 }
                                             }
-                                            else if (istar == 2)
+                                            else if (istar == 2 && (arrayWord[0].Equals("*") || arrayWord[arrayWord.Count - 1].Equals("*")))
                                             {
                                                 if (arrayWord[0].Equals("*") && arrayWord[arrayWord.Count - 1].Equals("*"))
                                                 {
                                                     if (strItem.Length >= arrayWord[1].Length)
                                                     {
-                                                        if (strItem.Contains(arrayWord[1]))
+                                                        if (strItem.IndexOf(arrayWord[1], StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                         {
                                                             IsStarPositioned = true;
                                                         }
@@ -848,7 +845,7 @@ namespace GroupAdminWildCard_DLL
                                                     // start at zero or more.
                                                     if (strItem.Length >= arrayWord[1].Length && strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
                                                     {
-                                                        if (strItem.Contains(arrayWord[1]))
+                                                        if (strItem.IndexOf(arrayWord[1], StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                         {
                                                             if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
                                                             {
@@ -860,12 +857,12 @@ namespace GroupAdminWildCard_DLL
                                                 else if (!arrayWord[0].Equals("*") && arrayWord[arrayWord.Count - 1].Equals("*"))
                                                 {
                                                     // Form "X*Y*": X is a case-ignoring prefix and Y
-                                                    // only needs to appear somewhere, case-sensitive.
+                                                    // only needs to appear somewhere, also ignoring case.
                                                     if (strItem.Length >= arrayWord[0].Length && strItem.Length >= arrayWord[2].Length)
                                                     {
                                                         if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0],StringComparison.CurrentCultureIgnoreCase))
                                                         {
-                                                            if (strItem.Contains(arrayWord[2]))
+                                                            if (strItem.IndexOf(arrayWord[2], StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                             {
                                                                 IsStarPositioned = true;
                                                             }
@@ -873,7 +870,7 @@ namespace GroupAdminWildCard_DLL
                                                     }
                                                 }
                                             }
-                                            else if (istar >= 3)
+                                            else if (istar >= 2)
                                             {
                                                 int index = -1;
                                                 if (arrayWord[0].Equals("*") && arrayWord[arrayWord.Count - 1].Equals("*"))
@@ -925,7 +922,7 @@ namespace GroupAdminWildCard_DLL
                                                     {
                                                         if (strItem.Length >= arrayWord[index].Length)
                                                         {
-                                                            if (strItem.Contains(arrayWord[index]))
+                                                            if (strItem.IndexOf(arrayWord[index], StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                             {
                                                                 IsStarPositioned = true;
                                                             }
@@ -1159,9 +1156,8 @@ namespace GroupAdminWildCard_DLL
 
                     if (Isflag == true)
                     {
-                        // Only a tail strictly longer than the pattern is tried. A tail of exactly
-                        // the pattern length gives false.
-                        if (strWordTemp.Substring((iPositionWordCount), (strWordTemp.Length) - (iPositionWordCount)).Length > strArrayWord.Length)
+                        // Only a tail at least as long as the pattern is tried.
+                        if (strWordTemp.Substring((iPositionWordCount), (strWordTemp.Length) - (iPositionWordCount)).Length >= strArrayWord.Length)
                         {
                             Isflag = InternalStringCheckMethod(strWordTemp.Substring((iPositionWordCount), (strWordTemp.Length) - (iPositionWordCount)), strArrayWord);
                             if (!Isflag)

@@ -7,10 +7,12 @@ using DevComponents.DotNetBar;
 using Group_Administrator;
 using Xceed.Grid;
 using Xunit;
+using static GroupAdministrator.Tests.FormDriver;
 
 namespace GroupAdministrator.Tests
 {
-    public class FormTests : IClassFixture<StandIn>
+    [Collection("Group Administrator database")]
+    public class FormTests
     {
         private readonly StandIn standIn;
 
@@ -37,39 +39,6 @@ namespace GroupAdministrator.Tests
                 Assert.Contains(grid.DataRows, row => "CAD_SOLVER".Equals(row.Cells["Feature Name"].Value) && "solver".Equals(row.Cells["Feature Description"].Value));
                 form.Close();
             }
-        }
-
-        private static IEnumerable<Control> Controls(Control parent)
-        {
-            foreach (Control child in parent.Controls)
-            {
-                yield return child;
-                foreach (Control inner in Controls(child))
-                    yield return inner;
-            }
-        }
-
-        /// <summary>
-        /// Runs the action and returns the message boxes it showed over the form, closing each so the
-        /// test goes on.
-        /// </summary>
-        private static List<Form> Run(Form form, Action action)
-        {
-            var shown = new List<Form>();
-            using (var timer = new Timer { Interval = 100 })
-            {
-                timer.Tick += (sender, e) =>
-                {
-                    foreach (Form other in Application.OpenForms.Cast<Form>().Where(other => other != form).ToList())
-                    {
-                        shown.Add(other);
-                        other.Close();
-                    }
-                };
-                timer.Start();
-                action();
-            }
-            return shown;
         }
     }
 }

@@ -1,12 +1,22 @@
 using System;
+using System.Collections.Generic;
 using System.Configuration;
 using System.Data.SqlClient;
 using System.Diagnostics;
 using System.IO;
 using System.Threading;
+using Xunit;
 
 namespace GroupAdministrator.Tests
 {
+    /// <summary>
+    /// The test classes share the stand-in on one port (and WinForms), so they run one after another.
+    /// </summary>
+    [CollectionDefinition("Group Administrator database")]
+    public class DatabaseCollection : ICollectionFixture<StandIn>
+    {
+    }
+
     /// <summary>
     /// Starts the SQL Server stand-in on the schema, on the port of the test's App.config, whose
     /// default database the form's Enterprise Library calls reach.
@@ -50,6 +60,26 @@ namespace GroupAdministrator.Tests
                 connection.Open();
                 command.ExecuteNonQuery();
             }
+        }
+
+        /// <summary>The rows of a query, each as its values joined by commas, in order.</summary>
+        public string[] Table(string sql)
+        {
+            var rows = new List<string>();
+            using (var connection = new SqlConnection(ConfigurationManager.ConnectionStrings["ConnectionStringServer"].ConnectionString))
+            using (var command = new SqlCommand(sql, connection))
+            {
+                connection.Open();
+                using (SqlDataReader reader = command.ExecuteReader())
+                    while (reader.Read())
+                    {
+                        var row = new object[reader.FieldCount];
+                        reader.GetValues(row);
+                        rows.Add(string.Join(",", row));
+                    }
+            }
+            rows.Sort(StringComparer.Ordinal);
+            return rows.ToArray();
         }
 
         public void Dispose()

@@ -1,0 +1,158 @@
+using System;
+using System.Collections.Generic;
+using System.Configuration;
+using System.Data.SqlClient;
+using System.Linq;
+using System.Windows.Forms;
+using Group_Administrator;
+using GroupAdminWildCard_DLL;
+using Xunit;
+using static GroupAdministrator.Tests.FormDriver;
+
+namespace GroupAdministrator.Tests
+{
+    /// <summary>
+    /// "Update from Wildcards": the rules in tblWildcard add the names they match to their groups.
+    /// </summary>
+    [Collection("Group Administrator database")]
+    public class WildcardUpdateTests
+    {
+        private readonly StandIn standIn;
+
+        public WildcardUpdateTests(StandIn standIn)
+        {
+            this.standIn = standIn;
+            foreach (string table in new[] { "tblWildcard", "tblAppName", "tblServerNames", "tblUserDetails", "tblHostDetails", "tblGroups", "tblHostGroups",
+                "tblAppGroupsJunction", "tblServerGroupsJunction", "tblUserNameGroup", "tblUserNameHostGroup" })
+                standIn.Execute("DELETE FROM " + table);
+        }
+
+        [Fact]
+        public void UpdateFromWildcardsAddsTheMatchedMembersOfEveryKind()
+        {
+            Rule("Feature", "CAD*", "CAD tools");
+            Rule("Server", "*.lab", "Lab servers");
+            Rule("User", "dev?", "Developers");
+            Rule("Host", "ws*", "Workstations");
+            Rule("HostIPv4", "10.1.*", "Net 10");
+            Rule("HostIPv6", "fe80:*", "Link local");
+            foreach (string name in new[] { "CAD_PLOT", "CAD_VIEW", "SIM_RUN" })
+                standIn.Execute("INSERT INTO tblAppName (AppName) VALUES (@name)", new SqlParameter("@name", name));
+            foreach (string name in new[] { "lic1.lab", "lic2.prod" })
+                standIn.Execute("INSERT INTO tblServerNames (ServerName) VALUES (@name)", new SqlParameter("@name", name));
+            foreach (string name in new[] { "dev1", "dev22", "tester" })
+                standIn.Execute("INSERT INTO tblUserDetails (UserName) VALUES (@name)", new SqlParameter("@name", name));
+            standIn.Execute("INSERT INTO tblGroups (GroupName) VALUES (@name)", new SqlParameter("@name", "Developers"));
+            foreach (string name in new[] { "Workstations", "Net 10", "Link local" })
+                standIn.Execute("INSERT INTO tblHostGroups (HostGroupName) VALUES (@name)", new SqlParameter("@name", name));
+            Host("ws01", "192.168.1.5", null);
+            Host("build01", "10.1.0.7", "fe80::1");
+            Host("db01", "10.2.0.9", "2001:db8::9");
+
+            using (var form = new frmGroupAdmin())
+            {
+                List<Form> messages = Run(form, form.Show);
+                Button update = Controls(form).OfType<Button>().Single(button => button.Text == "Update from Wildcards");
+                messages.AddRange(Run(form, update.PerformClick));
+
+                Assert.Empty(messages);
+                Assert.Equal(new[] { "CAD tools|CAD_PLOT", "CAD tools|CAD_VIEW" }, Rows("SELECT AppGroupName, AppName FROM tblAppGroupsJunction"));
+                Assert.Equal(new[] { "Lab servers|lic1.lab" }, Rows("SELECT ServerGroupName, ServerName FROM tblServerGroupsJunction"));
+                Assert.Equal(new[] { "Developers|dev1" }, Rows("SELECT g.GroupName, j.UserName FROM tblUserNameGroup j JOIN tblGroups g ON g.GroupId = j.GroupId"));
+                Assert.Equal(new[] { "Link local|build01", "Net 10|build01", "Workstations|ws01" },
+                    Rows("SELECT g.HostGroupName, j.HostName FROM tblUserNameHostGroup j JOIN tblHostGroups g ON g.HostGroupId = j.HostGroupId"));
+                form.Close();
+            }
+        }
+
+        /// <summary>
+        /// Each rule's group is named after its pattern. Text between stars matches without regard to case,
+        /// as the prefix and suffix compares (and the database's names) do; each '?' stands for one character.
+        /// </summary>
+        [Fact]
+        public void PatternsMatchTheirNamesAndASecondRunAddsNothing()
+        {
+            var expected = new Dictionary<string, string[]>
+            {
+                { "CAD*", new[] { "CAD_PLOT", "CAD_VIEW", "cad_mesh" } },
+                { "*cad", new[] { "SIM_CAD" } },
+                { "*cad*", new[] { "CAD_PLOT", "CAD_VIEW", "MY_CAD_V5", "PRO_CAD_X", "SIM_CAD", "cad_mesh" } },
+                { "SIM*cad*", new[] { "SIM_CAD" } },
+                { "*_cad*_x", new[] { "PRO_CAD_X" } },
+                { "PRO*CAD*X", new[] { "PRO_CAD_X" } },
+                { "P?O*CAD*X", new[] { "PRO_CAD_X" } },
+                { "*A*_*X*", new[] { "PRO_CAD_X" } },
+                { "CAD_V???", new[] { "CAD_VIEW" } },
+                { "???", new[] { "ABC", "XYZ" } },
+                { "*_V?", new[] { "MY_CAD_V5" } },
+                { "*_V?*", new[] { "CAD_VIEW", "MY_CAD_V5" } },
+                { "*A?C*", new[] { "ABC" } },
+                { "S?M*", new[] { "SIM_CAD" } },
+                { "*Q*", new string[0] },
+            };
+            foreach (string pattern in expected.Keys)
+                Rule("Feature", pattern, pattern);
+            foreach (string name in new[] { "CAD_PLOT", "CAD_VIEW", "cad_mesh", "SIM_CAD", "MY_CAD_V5", "PRO_CAD_X", "ABC", "XYZ" })
+                standIn.Execute("INSERT INTO tblAppName (AppName) VALUES (@name)", new SqlParameter("@name", name));
+
+            new GroupAdminWildCard().GroupAdminWildcardProcess();
+            new GroupAdminWildCard().GroupAdminWildcardProcess();
+
+            List<string> rows = Rows("SELECT AppGroupName, AppName FROM tblAppGroupsJunction");
+            Func<string, string> matched = pattern => string.Join(" ", rows.Where(row => row.StartsWith(pattern + "|")).Select(row => row.Substring(pattern.Length + 1)));
+            List<string> wrong = expected.Where(rule => matched(rule.Key) != string.Join(" ", rule.Value.OrderBy(name => name, StringComparer.Ordinal)))
+                .Select(rule => rule.Key + " matched [" + matched(rule.Key) + "]").ToList();
+            Assert.True(wrong.Count == 0, string.Join("; ", wrong));
+        }
+
+        /// <summary>
+        /// User and host rules find their group's id by name; an address rule stores the host's name.
+        /// </summary>
+        [Fact]
+        public void UserAndHostRulesNeedTheirGroupAndAnAddress()
+        {
+            Rule("User", "a*", "Known");
+            Rule("User", "b*", "Unknown");
+            Rule("HostIPv4", "10.*", "Addressed");
+            standIn.Execute("INSERT INTO tblGroups (GroupName) VALUES (@name)", new SqlParameter("@name", "Known"));
+            standIn.Execute("INSERT INTO tblHostGroups (HostGroupName) VALUES (@name)", new SqlParameter("@name", "Addressed"));
+            foreach (string name in new[] { "alice", "bob" })
+                standIn.Execute("INSERT INTO tblUserDetails (UserName) VALUES (@name)", new SqlParameter("@name", name));
+            Host("h1", "10.0.0.1", null);
+            Host("h2", null, "fe80::2");
+
+            new GroupAdminWildCard().GroupAdminWildcardProcess();
+
+            Assert.Equal(new[] { "Known|alice" }, Rows("SELECT g.GroupName, j.UserName FROM tblUserNameGroup j JOIN tblGroups g ON g.GroupId = j.GroupId"));
+            Assert.Equal(new[] { "Addressed|h1" }, Rows("SELECT g.HostGroupName, j.HostName FROM tblUserNameHostGroup j JOIN tblHostGroups g ON g.HostGroupId = j.HostGroupId"));
+        }
+
+        private void Rule(string itemType, string wildcard, string itemGroup)
+        {
+            standIn.Execute("INSERT INTO tblWildcard (ItemType, Wildcard, ItemGroup) VALUES (@type, @wildcard, @group)",
+                new SqlParameter("@type", itemType), new SqlParameter("@wildcard", wildcard), new SqlParameter("@group", itemGroup));
+        }
+
+        private void Host(string name, string ipv4, string ipv6)
+        {
+            standIn.Execute("INSERT INTO tblHostDetails (HostName, HostIPv4, HostIPv6) VALUES (@name, @ipv4, @ipv6)", new SqlParameter("@name", name),
+                new SqlParameter("@ipv4", (object)ipv4 ?? DBNull.Value), new SqlParameter("@ipv6", (object)ipv6 ?? DBNull.Value));
+        }
+
+        /// <summary>The rows of a two-column query as "first|second", sorted.</summary>
+        private static List<string> Rows(string sql)
+        {
+            var rows = new List<string>();
+            using (var connection = new SqlConnection(ConfigurationManager.ConnectionStrings["ConnectionStringServer"].ConnectionString))
+            using (var command = new SqlCommand(sql, connection))
+            {
+                connection.Open();
+                using (SqlDataReader reader = command.ExecuteReader())
+                    while (reader.Read())
+                        rows.Add(reader.GetString(0) + "|" + reader.GetString(1));
+            }
+            rows.Sort(StringComparer.Ordinal);
+            return rows;
+        }
+    }
+}
