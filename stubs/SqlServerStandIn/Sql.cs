@@ -123,11 +123,11 @@ namespace SqlServerStandIn
                 return Regex.Replace(statement, @"\b(n?varchar|n?char|n?text)\b(\s*\(\s*\w+\s*\))?", "$0 COLLATE NOCASE", IgnoreCase);
             }
             Match top;
-            while ((top = Regex.Match(Mask(statement), @"\bTOP\s*\(?\s*(\d+)\s*\)?", IgnoreCase)).Success)
+            string mask;
+            while ((top = Regex.Match(mask = Mask(statement), @"\bTOP\s*\(?\s*(\d+)\s*\)?", IgnoreCase)).Success)
             {
                 // The SELECT that holds TOP ends at the end of the statement or at the parenthesis that
                 // closes around it.
-                string mask = Mask(statement);
                 int after = top.Index + top.Length, end = after, depth = 0;
                 for (; end < mask.Length; end++)
                 {

@@ -24,12 +24,6 @@ namespace Xceed.Grid
 
     public class InitializingNewDataRowEventArgs : EventArgs
     {
-        public InitializingNewDataRowEventArgs(DataRow dataRow)
-        {
-            DataRow = dataRow;
-        }
-
-        public DataRow DataRow { get; }
     }
 
     public delegate void InitializingNewDataRowEventHandler(object sender, InitializingNewDataRowEventArgs e);
@@ -193,9 +187,9 @@ namespace Xceed.Grid
             }
         }
 
-        internal void OnInitializingNewDataRow(DataRow row)
+        internal void OnInitializingNewDataRow()
         {
-            InitializingNewDataRow?.Invoke(this, new InitializingNewDataRowEventArgs(row));
+            InitializingNewDataRow?.Invoke(this, new InitializingNewDataRowEventArgs());
         }
 
         internal bool IsEditing(CellRow row)

@@ -181,7 +181,7 @@ namespace Xceed.Grid
         }
 
         public string Title { get; }
-        public Type DataType { get; }
+        internal Type DataType { get; }
         public int Index => Grid == null ? -1 : Grid.Columns.IndexOf(this);
         public event EventHandler WidthChanged;
 
@@ -278,7 +278,7 @@ namespace Xceed.Grid.Collections
         {
             var row = new DataRow();
             Add(row);
-            grid.OnInitializingNewDataRow(row);
+            grid.OnInitializingNewDataRow();
             return row;
         }
 

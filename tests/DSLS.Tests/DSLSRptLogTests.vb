@@ -6,12 +6,12 @@ Imports Xunit
 ''' </summary>
 Public Class DSLSRptLogTests
 
-    Private Const OutJdoe As String = "2015/01/19 08:00:01:125 I srvlic01 MD2 license granted to client jdoe |PC042| (APP V5)"
-    Private Const InJdoe As String = "2015/01/19 09:10:00:000 I srvlic01 MD2 license detached from client jdoe |PC042| (APP V5)"
-    Private Const OutAsmith As String = "2015/01/19 10:00:00:000 I srvlic01 MD2 license granted to client asmith |PC017| (APP V5)"
-    Private Const Heartbeat As String = "2015/01/19 09:30:00:000 I srvlic01 server heartbeat ok"
-    Private Const DenyKim As String = "2015/01/19 09:15:10:500 W srvlic01 LICENSESERV HD2 not granted, no more available license from client kim |PC007|"
-    Private Const DenyLee As String = "2015/01/19 10:06:00:000 W srvlic01 LICENSESERV HD2 not granted, no more available license from client lee |PC011|"
+    Friend Const OutJdoe As String = "2015/01/19 08:00:01:125 I srvlic01 MD2 license granted to client jdoe |PC042| (APP V5)"
+    Friend Const InJdoe As String = "2015/01/19 09:10:00:000 I srvlic01 MD2 license detached from client jdoe |PC042| (APP V5)"
+    Friend Const OutAsmith As String = "2015/01/19 10:00:00:000 I srvlic01 MD2 license granted to client asmith |PC017| (APP V5)"
+    Friend Const Heartbeat As String = "2015/01/19 09:30:00:000 I srvlic01 server heartbeat ok"
+    Friend Const DenyKim As String = "2015/01/19 09:15:10:500 W srvlic01 LICENSESERV HD2 not granted, no more available license from client kim |PC007|"
+    Friend Const DenyLee As String = "2015/01/19 10:06:00:000 W srvlic01 LICENSESERV HD2 not granted, no more available license from client lee |PC011|"
 
     Private Shared Function Read(ByVal lines As String(), ByVal firstRead As Boolean, ByRef lastRow As Long, ByRef lastRowString As String, ByVal onlyDenials As Boolean) As DataSet
         Dim dir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())

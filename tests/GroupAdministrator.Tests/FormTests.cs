@@ -1,11 +1,6 @@
-using System;
 using System.Collections.Generic;
 using System.Data.SqlClient;
-using System.Linq;
 using System.Windows.Forms;
-using DevComponents.DotNetBar;
-using Group_Administrator;
-using Xceed.Grid;
 using Xunit;
 using static GroupAdministrator.Tests.FormDriver;
 
@@ -27,18 +22,13 @@ namespace GroupAdministrator.Tests
             standIn.Execute("INSERT INTO tblAppName (AppName, Description, MaxLic) VALUES (@name, @description, @maxLic)",
                 new SqlParameter("@name", "CAD_SOLVER"), new SqlParameter("@description", "solver"), new SqlParameter("@maxLic", 4));
 
-            using (var form = new frmGroupAdmin())
-            {
-                List<Form> messages = Run(form, form.Show);
-                Button feature = Controls(form).OfType<Button>().Single(button => button.Text == "Feature" && button.Parent is RibbonBar);
-                messages.AddRange(Run(form, feature.PerformClick));
-                GridControl grid = Controls(form).OfType<GridControl>().Single();
+            Form form = Open();
+            List<Form> messages = Click(form, "Feature");
 
-                Assert.Empty(messages);
-                Assert.True(grid.Visible);
-                Assert.Contains(grid.DataRows, row => "CAD_SOLVER".Equals(row.Cells["Feature Name"].Value) && "solver".Equals(row.Cells["Feature Description"].Value));
-                form.Close();
-            }
+            Assert.Empty(messages);
+            Assert.True(Grid(form).Visible);
+            Assert.Contains(Rows(form), row => "CAD_SOLVER".Equals(row["Feature Name"]) && "solver".Equals(row["Feature Description"]));
+            Close(form);
         }
     }
 }

@@ -1,10 +1,8 @@
 using System;
 using System.Collections.Generic;
-using System.Configuration;
 using System.Data.SqlClient;
 using System.Linq;
 using System.Windows.Forms;
-using Group_Administrator;
 using GroupAdminWildCard_DLL;
 using Xunit;
 using static GroupAdministrator.Tests.FormDriver;
@@ -49,20 +47,16 @@ namespace GroupAdministrator.Tests
             Host("build01", "10.1.0.7", "fe80::1");
             Host("db01", "10.2.0.9", "2001:db8::9");
 
-            using (var form = new frmGroupAdmin())
-            {
-                List<Form> messages = Run(form, form.Show);
-                Button update = Controls(form).OfType<Button>().Single(button => button.Text == "Update from Wildcards");
-                messages.AddRange(Run(form, update.PerformClick));
+            Form form = Open();
+            List<Form> messages = Click(form, "Update from Wildcards");
 
-                Assert.Empty(messages);
-                Assert.Equal(new[] { "CAD tools|CAD_PLOT", "CAD tools|CAD_VIEW" }, Rows("SELECT AppGroupName, AppName FROM tblAppGroupsJunction"));
-                Assert.Equal(new[] { "Lab servers|lic1.lab" }, Rows("SELECT ServerGroupName, ServerName FROM tblServerGroupsJunction"));
-                Assert.Equal(new[] { "Developers|dev1" }, Rows("SELECT g.GroupName, j.UserName FROM tblUserNameGroup j JOIN tblGroups g ON g.GroupId = j.GroupId"));
-                Assert.Equal(new[] { "Link local|build01", "Net 10|build01", "Workstations|ws01" },
-                    Rows("SELECT g.HostGroupName, j.HostName FROM tblUserNameHostGroup j JOIN tblHostGroups g ON g.HostGroupId = j.HostGroupId"));
-                form.Close();
-            }
+            Assert.Empty(messages);
+            Assert.Equal(new[] { "CAD tools,CAD_PLOT", "CAD tools,CAD_VIEW" }, standIn.Table("SELECT AppGroupName, AppName FROM tblAppGroupsJunction"));
+            Assert.Equal(new[] { "Lab servers,lic1.lab" }, standIn.Table("SELECT ServerGroupName, ServerName FROM tblServerGroupsJunction"));
+            Assert.Equal(new[] { "Developers,dev1" }, standIn.Table("SELECT g.GroupName, j.UserName FROM tblUserNameGroup j JOIN tblGroups g ON g.GroupId = j.GroupId"));
+            Assert.Equal(new[] { "Link local,build01", "Net 10,build01", "Workstations,ws01" },
+                standIn.Table("SELECT g.HostGroupName, j.HostName FROM tblUserNameHostGroup j JOIN tblHostGroups g ON g.HostGroupId = j.HostGroupId"));
+            Close(form);
         }
 
         /// <summary>
@@ -98,8 +92,8 @@ namespace GroupAdministrator.Tests
             new GroupAdminWildCard().GroupAdminWildcardProcess();
             new GroupAdminWildCard().GroupAdminWildcardProcess();
 
-            List<string> rows = Rows("SELECT AppGroupName, AppName FROM tblAppGroupsJunction");
-            Func<string, string> matched = pattern => string.Join(" ", rows.Where(row => row.StartsWith(pattern + "|")).Select(row => row.Substring(pattern.Length + 1)));
+            string[] rows = standIn.Table("SELECT AppGroupName, AppName FROM tblAppGroupsJunction");
+            Func<string, string> matched = pattern => string.Join(" ", rows.Where(row => row.StartsWith(pattern + ",")).Select(row => row.Substring(pattern.Length + 1)));
             List<string> wrong = expected.Where(rule => matched(rule.Key) != string.Join(" ", rule.Value.OrderBy(name => name, StringComparer.Ordinal)))
                 .Select(rule => rule.Key + " matched [" + matched(rule.Key) + "]").ToList();
             Assert.True(wrong.Count == 0, string.Join("; ", wrong));
@@ -123,8 +117,8 @@ namespace GroupAdministrator.Tests
 
             new GroupAdminWildCard().GroupAdminWildcardProcess();
 
-            Assert.Equal(new[] { "Known|alice" }, Rows("SELECT g.GroupName, j.UserName FROM tblUserNameGroup j JOIN tblGroups g ON g.GroupId = j.GroupId"));
-            Assert.Equal(new[] { "Addressed|h1" }, Rows("SELECT g.HostGroupName, j.HostName FROM tblUserNameHostGroup j JOIN tblHostGroups g ON g.HostGroupId = j.HostGroupId"));
+            Assert.Equal(new[] { "Known,alice" }, standIn.Table("SELECT g.GroupName, j.UserName FROM tblUserNameGroup j JOIN tblGroups g ON g.GroupId = j.GroupId"));
+            Assert.Equal(new[] { "Addressed,h1" }, standIn.Table("SELECT g.HostGroupName, j.HostName FROM tblUserNameHostGroup j JOIN tblHostGroups g ON g.HostGroupId = j.HostGroupId"));
         }
 
         private void Rule(string itemType, string wildcard, string itemGroup)
@@ -137,22 +131,6 @@ namespace GroupAdministrator.Tests
         {
             standIn.Execute("INSERT INTO tblHostDetails (HostName, HostIPv4, HostIPv6) VALUES (@name, @ipv4, @ipv6)", new SqlParameter("@name", name),
                 new SqlParameter("@ipv4", (object)ipv4 ?? DBNull.Value), new SqlParameter("@ipv6", (object)ipv6 ?? DBNull.Value));
-        }
-
-        /// <summary>The rows of a two-column query as "first|second", sorted.</summary>
-        private static List<string> Rows(string sql)
-        {
-            var rows = new List<string>();
-            using (var connection = new SqlConnection(ConfigurationManager.ConnectionStrings["ConnectionStringServer"].ConnectionString))
-            using (var command = new SqlCommand(sql, connection))
-            {
-                connection.Open();
-                using (SqlDataReader reader = command.ExecuteReader())
-                    while (reader.Read())
-                        rows.Add(reader.GetString(0) + "|" + reader.GetString(1));
-            }
-            rows.Sort(StringComparer.Ordinal);
-            return rows;
         }
     }
 }
