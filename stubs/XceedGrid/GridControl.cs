@@ -374,7 +374,7 @@ namespace Xceed.Grid
 
         private void OnViewCellValueChanged(object sender, DataGridViewCellEventArgs e)
         {
-            if (syncing || e.RowIndex < 0 || e.ColumnIndex < 0)
+            if (syncing || e.RowIndex < 0 || e.ColumnIndex < 0 || ShowsNullTextOnly(e.RowIndex, e.ColumnIndex))
                 return;
             if (e.RowIndex < DataRows.Count)
             {
@@ -396,8 +396,24 @@ namespace Xceed.Grid
                 view.Rows[e.RowIndex].HeaderCell.Value = null;
                 view.Rows[view.Rows.Add()].HeaderCell.Value = "*";
             });
+            // The cell the user changed holds its value before the row's first change event.
+            ReadViewValue(e.RowIndex, e.ColumnIndex);
             for (int column = 0; column < view.Columns.Count; column++)
-                ReadViewValue(e.RowIndex, column);
+                if (column != e.ColumnIndex && !ShowsNullTextOnly(e.RowIndex, column))
+                    ReadViewValue(e.RowIndex, column);
+        }
+
+        /// <summary>
+        /// A drop-down cell left as it was writes back the NullText it showed; the cell only showed
+        /// it, so it holds no value, and the view keeps none.
+        /// </summary>
+        private bool ShowsNullTextOnly(int rowIndex, int columnIndex)
+        {
+            DataGridViewCell cellView = view.Rows[rowIndex].Cells[columnIndex];
+            if (cellView.Value == null || !Equals(cellView.Value, Columns[columnIndex].NullText) || rowIndex < DataRows.Count && DataRows[rowIndex].Cells[columnIndex].Value != null)
+                return false;
+            Quietly(() => cellView.Value = null);
+            return true;
         }
 
         private void ReadViewValue(int rowIndex, int columnIndex)

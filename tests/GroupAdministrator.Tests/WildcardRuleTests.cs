@@ -50,10 +50,21 @@ namespace GroupAdministrator.Tests
         [Fact]
         public void HostRulesNeedAWildcardAndTakeTheirItemType()
         {
+            // On an empty list the new row's Item Type is current and shows "Host"; a pattern typed
+            // first, then the group, makes a Host rule without a message.
+            standIn.Execute("DELETE FROM tblWildcard WHERE ItemType NOT IN ('Feature', 'Server', 'User')");
             standIn.Execute("INSERT INTO tblHostGroups (HostGroupName) VALUES ('WH_G')");
+            Form form = Open();
+            ClickTab(form, "Host Group", "Host");
+            Click(form, "Wildcard Host");
+            var shown = Add(form, "Wildcard", "wh_first*", "Item Group", "WH_G");
+            shown.AddRange(Click(form, "Save"));
+            Assert.Empty(Messages(shown));
+            Close(form);
+
             standIn.Execute("INSERT INTO tblWildcard (ItemType, Wildcard, ItemGroup) VALUES ('HostIPv6', 'wh_old*', 'WH_G'), ('Host', 'wh_gone*', 'WH_G')");
             AddEditDelete("Host", "wh_", "Item Type", "HostIPv4");
-            Assert.Equal(new[] { "HostIPv4,wh_new*,WH_G", "HostIPv6,wh_edit?,WH_G" }, standIn.Table("SELECT ItemType, Wildcard, ItemGroup FROM tblWildcard WHERE Wildcard LIKE 'wh%'"));
+            Assert.Equal(new[] { "Host,wh_first*,WH_G", "HostIPv4,wh_new*,WH_G", "HostIPv6,wh_edit?,WH_G" }, standIn.Table("SELECT ItemType, Wildcard, ItemGroup FROM tblWildcard WHERE Wildcard LIKE 'wh%'"));
         }
 
         /// <summary>
