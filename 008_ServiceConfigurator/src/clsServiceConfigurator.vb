@@ -25,9 +25,9 @@ Public Class clsServiceConfigurator
     Public docName As String = String.Empty
 
     ''' <summary>
-    ''' Values are taken by position between the ';' separators, not by key. Any exception is
-    ''' swallowed, so fields parsed before the failure keep their new values and the rest keep their
-    ''' old ones.
+    ''' Values are taken by position between the ';' separators, not by key. A missing
+    ''' connectionStrings section throws; any other exception is swallowed, so fields parsed before
+    ''' the failure keep their new values and the rest keep their old ones.
     ''' </summary>
     Public Sub ReadConfigValue(ByVal strDBPath As String)
         Dim configDoc As New XmlDocument
@@ -41,7 +41,7 @@ Public Class clsServiceConfigurator
         strSecond = String.Empty
         strThird = String.Empty
 
-        If (configDoc.Equals(DBNull.Value)) Then
+        If (nodes Is Nothing) Then
             Throw New System.Exception("ConnectionStrings section not found")
         End If
 
@@ -224,7 +224,7 @@ Public Class clsServiceConfigurator
         ' InstanceExists reloads xmlDoc itself, so the edits below apply to the document it
         ' loaded.
         If (InstanceExists("ConnectionStringServer", foldername) = False) Then
-            Throw New ArgumentException("name", "<ConnectionStringServer> does not exist in the configuration. Update failed.")
+            Throw New ArgumentException("<ConnectionStringServer> does not exist in the configuration. Update failed.", "name")
         End If
 
         Dim root As XmlNode = xmlDoc.SelectSingleNode("configuration/connectionStrings")
