@@ -41,6 +41,7 @@ namespace SLM
                         if (sLine != null)
                             aLines.Add(sLine);
                     }
+                    sr.Close();
 
                     i = 0;
                     if (CompleteLog == false)
@@ -52,9 +53,13 @@ namespace SLM
                             i = Convert.ToInt32(LastrowID);
                         else
                         {
-                            sr.Close();
                             return new DataSet();
                         }
+
+                        // A Sentinel header before the starting line still sets the format.
+                        for (int k = 0; k < i; k++)
+                            if (aLines[k].ToString().Contains("Sentinel Protection Server") == true)
+                                blnSNP = true;
                     }
 
                     dt1 = GetDataTableForOutPut1();
@@ -125,7 +130,9 @@ namespace SLM
 
                                     string strDayOfWeek = "";
                                     string strIN = "";
-                                   if (oArr.Length > 0)
+                                    // A line with fewer fields than a record (8 Sentinel, 16 plain)
+                                    // gives no row.
+                                   if (oArr.Length > (blnSNP ? 7 : 15))
                                     {
 
                                         // The event code is field 1 of a comma-split Sentinel
@@ -241,7 +248,7 @@ namespace SLM
                                                     else
                                                         oNextArr = sBuffer.Split(' ');
 
-                                                    if (oNextArr.Length > 0)
+                                                    if (oNextArr.Length > (blnSNP ? 7 : 15))
                                                     {
                                                         string strNextDayOfWeek = "";
                                                         if (blnSNP == true)
@@ -292,9 +299,9 @@ namespace SLM
                             if (sHostName != "" && sFeature != "" && sUserName != "")
                             {
                                 DataRow oRow = dt1.NewRow();
-                                oRow[0] = sHostName;
-                                oRow[1] = sFeature;
-                                oRow[2] = sUserName;
+                                oRow[0] = sFeature;
+                                oRow[1] = sUserName;
+                                oRow[2] = sHostName;
 
                                 // A date that fails to parse is ignored and leaves that cell
                                 // DBNull, so one bad date does not stop the run.
@@ -333,10 +340,10 @@ namespace SLM
                                     if (sInDate.Trim() != "" && sOutDate.Trim().Equals("") == true)
                                     {
                                         DataRow oRow4 = dt4.NewRow();
-                                        oRow4[0] = sHostName;
-                                        oRow4[1] = sFeature;
-                                        oRow4[2] = sUserName;
-                                        oRow4[3] = Convert.ToDateTime(sInDate, ci);
+                                        oRow4[0] = sFeature;
+                                        oRow4[1] = sUserName;
+                                        oRow4[2] = sHostName;
+                                        oRow4[3] = oRow[3];
                                         dt4.Rows.Add(oRow4);
                                     }
                                 }
@@ -357,8 +364,6 @@ namespace SLM
                         oRow3[2] = aLines[aLines.Count - 1].ToString(); ;
                         dt3.Rows.Add(oRow3);
                     }
-
-                    sr.Close();
                 }
 
 

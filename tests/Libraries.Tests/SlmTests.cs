@@ -10,11 +10,9 @@ public class SlmTests
     const string BobOut = "a b c Mon Jan 5 10:05:00 2015 x host2 y 0 z w FEAT_B bob";
     const string AliceIn = "a b c Mon Jan 5 11:00:00 2015 x host1 y 1 z w FEAT_A alice";
 
-    // Host, feature and user are checked as a set, as the column names do not follow the values.
-    static void AssertNames(DataRow row, params string[] names)
+    static void AssertNames(DataRow row, string host, string feature, string user)
     {
-        foreach (string name in names)
-            Assert.Contains(name, row.ItemArray);
+        Assert.Equal(new object[] { host, feature, user }, new[] { row["HostName"], row["Feature"], row["UserName"] });
     }
 
     [Fact]
@@ -56,6 +54,10 @@ public class SlmTests
         Assert.Equal(new DateTime(2015, 1, 5, 10, 0, 0), session["Data_Out"]);
         Assert.Equal(new DateTime(2015, 1, 5, 11, 0, 0), session["Data_In"]);
         Assert.Empty(ds.Tables["OutPut4"].Rows);
+
+        // Resuming past the header still splits on commas.
+        session = Assert.Single(new ClsSLM().ReadData(file, false, 1, "").Tables["OutPut1"].Rows.Cast<DataRow>());
+        Assert.Equal(new DateTime(2015, 1, 5, 11, 0, 0), session["Data_In"]);
     }
 
     [Fact]
@@ -85,6 +87,22 @@ public class SlmTests
 
         Assert.Empty(ds.Tables["OutPut1"].Rows);
         Assert.Equal(3L, ds.Tables["OutPut3"].Rows[0]["LastRowId"]);
+    }
+
+    [Fact]
+    public void ShortDatedLineAndBadDate_DoNotAbortTheRead()
+    {
+        string file = TempInput.Write("slm.log", AliceOut,
+            "Mon Jan 5 10:30:00 2015 server on host1 restarted for alice", AliceIn,
+            "a b c Mon Jan 5 25:00:00 2015 x host2 y 0 z w FEAT_B bob");
+
+        DataSet ds = new ClsSLM().ReadData(file, true, 0, "");
+
+        Assert.Equal(2, ds.Tables["OutPut1"].Rows.Count);
+        Assert.Equal(new DateTime(2015, 1, 5, 11, 0, 0), ds.Tables["OutPut1"].Rows[0]["Data_In"]);
+        DataRow open = Assert.Single(ds.Tables["OutPut4"].Rows.Cast<DataRow>());
+        AssertNames(open, "host2", "FEAT_B", "bob");
+        Assert.Equal(DBNull.Value, open["Data_Out"]);
     }
 
     [Fact]
