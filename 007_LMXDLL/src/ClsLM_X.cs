@@ -274,12 +274,12 @@ namespace LM_X_DLL
 				string[] Lines;
 				StringBuilder stXmlFile = new StringBuilder();
 				Lines = File.ReadAllLines(TempPath);
-				//Only lines holding markup are kept, so that plain-text output can be read as XML.
+				//Only lines holding markup are kept, without their indentation, so that plain-text output can be read as XML.
 				foreach (var line in Lines)
 				{
 					if (line.Contains("<") && line.Contains(">"))
 					{
-						stXmlFile.Append(line + "\n");
+						stXmlFile.Append(line.Trim() + "\n");
 					}
 				}
 				// Markup lines are re-split on '\n', so the trailing separator leaves one empty
@@ -314,8 +314,8 @@ namespace LM_X_DLL
 						}
 						strTag = "</" + strTag + ">";
 						// The search starts after the current line and requires an exact match
-						// with "</TAG>". Indentation or trailing text on the closing line will not
-						// match, so the opening tag will be self-closed.
+						// with "</TAG>". Trailing text on the closing line will not match, so the
+						// opening tag will be self-closed.
 						for (int j = i+1; j < Lines.Length; j++)
 						{
 							if (Lines[j].Equals(strTag))

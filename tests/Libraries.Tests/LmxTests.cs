@@ -69,6 +69,25 @@ public class LmxTests
     }
 
     [Fact]
+    public void Correction_KeepsIndentedLines()
+    {
+        string file = TempInput.Write("lmx.xml",
+            "<LM-X>",
+            "  <LICENSE_PATH HOST=\"6200@lmxsrv\">",
+            "    <FEATURE NAME=\"featA\" USED_LICENSES=\"1\" TOTAL_LICENSES=\"10\">",
+            "\t\t<USER NAME=\"alice\" HOST=\"host1\"/>",
+            "    </FEATURE>",
+            "    <FEATURE NAME=\"featB\" USED_LICENSES=\"0\" TOTAL_LICENSES=\"5\"/>",
+            "  </LICENSE_PATH>",
+            "</LM-X>");
+
+        DataSet ds = Read(file);
+
+        Assert.Equal(new[] { "featA", "featB" }, ds.Tables[0].Rows.Cast<DataRow>().Select(r => r["Feature"]));
+        Assert.Equal(new object[] { "6200@lmxsrv", "featA", "alice", "host1" }, Assert.Single(ds.Tables[1].Rows.Cast<DataRow>()).ItemArray.Take(4));
+    }
+
+    [Fact]
     public void EmptyFileIsNoXmlAndBlankPathGivesNoTables()
     {
         Assert.Throws<XmlException>(() => Read(TempInput.Write("empty.xml")));
