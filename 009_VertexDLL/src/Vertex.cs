@@ -72,7 +72,7 @@ namespace VertexDLL
                             {
                                 i++;
                                 RemoveString = string.Empty;
-                                RemoveString = FileContent[i].ToString();
+                                RemoveString = FileContent[i].ToString().Trim();
                                 // The loop reads feature/count pairs until it meets a blank line
                                 // or the "Current license usage:" header. Blank lines were dropped
                                 // at load, so in practice only the header stops it. If the header
@@ -149,11 +149,13 @@ namespace VertexDLL
                                                 {
                                                     // This keeps the text after the first backslash and
                                                     // drops the last character, which is the trailing
-                                                    // comma. For "DOMAIN\jdoe," the result is "jdoe". A
-                                                    // user with no backslash and not "<userUnknown>,"
-                                                    // keeps the UserName of an empty string that was set
-                                                    // above.
+                                                    // comma. For "DOMAIN\jdoe," the result is "jdoe".
                                                     UserName = SpaceSeprator[2].Substring(SpaceSeprator[2].IndexOf('\\') + 1, SpaceSeprator[2].Length - (SpaceSeprator[2].IndexOf('\\') + 1) - 1);
+                                                }
+                                                else
+                                                {
+                                                    // A user with no domain, "jdoe,", is kept without its comma.
+                                                    UserName = SpaceSeprator[2].TrimEnd(',');
                                                 }
 
                                                 Seprator = SpaceSeprator[3].Trim();

@@ -29,6 +29,23 @@ public class VertexTests
     }
 
     [Fact]
+    public void IndentedAvailabilityLines_KeepTheirFeatures()
+    {
+        string file = TempInput.Write("vertex.txt",
+            "Total number of available licenses:",
+            "   FEAT_A 5",
+            "   FEAT_B 2",
+            "Current license usage:",
+            "FEAT_A:",
+            "   1 license  DOM\\alice,  host1(10.0.0.1:1001)");
+
+        DataTable table = new Vertex().GetData(file).Tables[0];
+
+        Assert.Equal(new object[] { "FEAT_A", "5", "alice", "host1", "10.0.0.1", "1001" }, table.Rows[0].ItemArray);
+        Assert.Equal(new object[] { "FEAT_B", "2", "", "", "", "" }, table.Rows[1].ItemArray);
+    }
+
+    [Fact]
     public void UsageHeaderAsLastLine_GivesOneRowPerFeature()
     {
         string file = TempInput.Write("vertex.txt", "Total number of available licenses:", "FEAT_A 5", "Current license usage:");
