@@ -19,6 +19,7 @@ namespace LicmanDLL
                 ArrayList ObjAryListAllValue = new ArrayList();
                 Hashtable hTable = new Hashtable();
                 Hashtable hTableLicuse = new Hashtable();
+                Hashtable hTableClosed = new Hashtable();
                 DataTable ObjDataTableForOutPut1 = new DataTable();
                 //Features In Use
                 DataTable ObjDataTableForOutPut2 = new DataTable();
@@ -49,17 +50,19 @@ namespace LicmanDLL
                 // holds four empty tables.
                 if (FilePath.Trim() != string.Empty)
                 {
-                    StreamReader StrRead = new StreamReader(FilePath, System.Text.Encoding.Default);
-                    string LineValue = string.Empty;
-                    while ((LineValue = StrRead.ReadLine()) != null)
+                    using (StreamReader StrRead = new StreamReader(FilePath, System.Text.Encoding.Default))
                     {
-                        // Empty lines are dropped before any row is counted. Every row index here,
-                        // including the saved LastrowID, counts non-empty lines only.
-                        if (LineValue != null)
-                            if (LineValue != string.Empty)
-                                ObjAryListAllValue.Add(LineValue);
+                        string LineValue = string.Empty;
+                        while ((LineValue = StrRead.ReadLine()) != null)
+                        {
+                            // Empty lines are dropped before any row is counted. Every row index here,
+                            // including the saved LastrowID, counts non-empty lines only.
+                            if (LineValue != null)
+                                if (LineValue != string.Empty)
+                                    ObjAryListAllValue.Add(LineValue);
+                        }
+                        StrRead.Close();
                     }
-                    StrRead.Close();
                     numRows = 0;
                     // Table 2 reuses the layout of table 1 because it lists full request lines,
                     // restricted to those still holding a licence.
@@ -71,11 +74,12 @@ namespace LicmanDLL
                     if (CompleteLog == false)
                     {
                         // A saved position at or past the current line count means nothing new has
-                        // been appended. Table 4 is then left out of the result, and tables 1 to 3
-                        // come back empty.
+                        // been appended. All four tables then come back without rows. When the line
+                        // before the saved position is not the saved LastRowString, the log was
+                        // replaced, so it is read again from its first line.
                         if (LastrowID >= ObjAryListAllValue.Count)
                             HasNewRows = false;
-                        else
+                        else if (LastrowID > 0 && ObjAryListAllValue[Convert.ToInt32(LastrowID) - 1].ToString() == LastRowString)
                             numRows = Convert.ToInt32(LastrowID);
                     }
                 }
@@ -108,9 +112,9 @@ namespace LicmanDLL
                             StrSplit = TempStrValue.Split(' ');
                         }
 
-                        // Any line that cannot be parsed, including a join past the last line,
-                        // adds nothing to the tables and is skipped silently. The loop then goes
-                        // on with the next line.
+                        // Any line that cannot be parsed adds nothing to the tables and is skipped
+                        // silently. The loop then goes on with the next line. A join past the last
+                        // line above is not caught here and leaves GetData.
                         try
                         {
                             // Fields are separated by single spaces only after RemoveExtraSpace,
@@ -207,11 +211,13 @@ namespace LicmanDLL
                                         StrUseNoLic1 = StrSplit1[8].Trim();
                                     }
 
-                                    // Only the earliest matching close is used, because of the
-                                    // break. A later close for the same key is left for a later
+                                    // Only the earliest matching close not yet claimed is used,
+                                    // because of the break. Its row index goes into hTableClosed,
+                                    // so a later close for the same key is left for a later
                                     // opening line to claim.
-                                    if (StrHostname1.Equals(StrHostname) && StrUserName1.Equals(StrUserName) && ProcessNumber1.Equals(ProcessNumber) && ModuleNumber1.Equals(ModuleNumber) && RequestDate1.Equals("0"))
+                                    if (StrHostname1.Equals(StrHostname) && StrUserName1.Equals(StrUserName) && ProcessNumber1.Equals(ProcessNumber) && ModuleNumber1.Equals(ModuleNumber) && RequestDate1.Equals("0") && !hTableClosed.ContainsKey(i))
                                     {
+                                        hTableClosed.Add(i, null);
                                         DataRow NewDataRow1 = ObjDataTableForOutPut3.NewRow();
                                         NewDataRow1[0] = CurrentDateTime;
                                         NewDataRow1[1] = CurrentDateTime1;
@@ -254,36 +260,43 @@ namespace LicmanDLL
 
                             string[] StrSplit = TempStrValue.Split(' ');
                             // Going backwards, a short line is the tail of a record, so it is
-                            // joined after the line before it.
-                            if (StrSplit.Length < 9)
+                            // joined after the line before it. A line that cannot be parsed,
+                            // including a join before the first line, is skipped as in the
+                            // forward pass.
+                            try
                             {
-                                numRows--;
-                                TempStrValue = ObjAryListAllValue[numRows].ToString() + " " + TempStrValue;
-                                TempStrValue = RemoveExtraSpace(TempStrValue);
-                                StrSplit = TempStrValue.Split(' ');
+                                if (StrSplit.Length < 9)
+                                {
+                                    numRows--;
+                                    TempStrValue = ObjAryListAllValue[numRows].ToString() + " " + TempStrValue;
+                                    TempStrValue = RemoveExtraSpace(TempStrValue);
+                                    StrSplit = TempStrValue.Split(' ');
+                                }
+                                if (StrSplit[0].Trim().Substring(2, 1) == "/")
+                                {
+                                    CurrentDateTime = StrSplit[0].Trim().Substring(6, 2) + "." + StrSplit[0].Trim().Substring(3, 2) + "." + StrSplit[0].Trim().Substring(0, 2) + " " + StrSplit[1].Trim();
+                                    StrHostname = StrSplit[3].Trim();
+                                    RequestDate = StrSplit[4].Trim();
+                                    StrUserName = StrSplit[5].Trim();
+                                    ProcessNumber = StrSplit[6].Trim();
+                                    ModuleNumber = StrSplit[7].Trim();
+                                    StrNoLic = StrSplit[8].Trim();
+                                    StrUseNoLic = StrSplit[9].Trim();
+                                }
+                                else
+                                {
+                                    CurrentDateTime = StrSplit[0].Trim() + " " + StrSplit[1].Trim();
+                                    StrHostname = StrSplit[2].Trim();
+                                    RequestDate = StrSplit[3].Trim();
+                                    StrUserName = StrSplit[4].Trim();
+                                    ProcessNumber = StrSplit[5].Trim();
+                                    ModuleNumber = StrSplit[6].Trim();
+                                    StrNoLic = StrSplit[7].Trim();
+                                    StrUseNoLic = StrSplit[8].Trim();
+                                }
                             }
-                            if (StrSplit[0].Trim().Substring(2, 1) == "/")
-                            {
-                                CurrentDateTime = StrSplit[0].Trim().Substring(6, 2) + "." + StrSplit[0].Trim().Substring(3, 2) + "." + StrSplit[0].Trim().Substring(0, 2) + " " + StrSplit[1].Trim();
-                                StrHostname = StrSplit[3].Trim();
-                                RequestDate = StrSplit[4].Trim();
-                                StrUserName = StrSplit[5].Trim();
-                                ProcessNumber = StrSplit[6].Trim();
-                                ModuleNumber = StrSplit[7].Trim();
-                                StrNoLic = StrSplit[8].Trim();
-                                StrUseNoLic = StrSplit[9].Trim();
-                            }
-                            else
-                            {
-                                CurrentDateTime = StrSplit[0].Trim() + " " + StrSplit[1].Trim();
-                                StrHostname = StrSplit[2].Trim();
-                                RequestDate = StrSplit[3].Trim();
-                                StrUserName = StrSplit[4].Trim();
-                                ProcessNumber = StrSplit[5].Trim();
-                                ModuleNumber = StrSplit[6].Trim();
-                                StrNoLic = StrSplit[7].Trim();
-                                StrUseNoLic = StrSplit[8].Trim();
-                            }
+                            catch
+                            { continue; }
 
                             // Keeping only the first entry per module makes each module's entry
                             // refer to its newest line. Convert.ToInt32 throws on a count that is
@@ -326,37 +339,42 @@ namespace LicmanDLL
                                 TempStrValue = ObjAryListAllValue[numRows].ToString();
                                 TempStrValue = RemoveExtraSpace(TempStrValue);
                                 string[] StrSplit = TempStrValue.Split(' ');
-                                if (StrSplit.Length < 9)
+                                try
                                 {
-                                    numRows--;
-                                    TempStrValue = ObjAryListAllValue[numRows].ToString() + " " + TempStrValue;
-                                    TempStrValue = RemoveExtraSpace(TempStrValue);
-                                    StrSplit = TempStrValue.Split(' ');
-                                }
+                                    if (StrSplit.Length < 9)
+                                    {
+                                        numRows--;
+                                        TempStrValue = ObjAryListAllValue[numRows].ToString() + " " + TempStrValue;
+                                        TempStrValue = RemoveExtraSpace(TempStrValue);
+                                        StrSplit = TempStrValue.Split(' ');
+                                    }
 
-                                if (StrSplit[0].Trim().Substring(2, 1) == "/")
-                                {
-                                    CurrentDateTime = StrSplit[0].Trim().Substring(6, 2) + "." + StrSplit[0].Trim().Substring(3, 2) + "." + StrSplit[0].Trim().Substring(0, 2) + " " + StrSplit[1].Trim();
-                                    StrHostname = StrSplit[3].Trim();
-                                    RequestDate = StrSplit[4].Trim();
-                                    StrUserName = StrSplit[5].Trim();
-                                    ProcessNumber = StrSplit[6].Trim();
-                                    ModuleNumber = StrSplit[7].Trim();
-                                    StrNoLic = StrSplit[8].Trim();
-                                    StrUseNoLic = StrSplit[9].Trim();
-                                }
-                                else
-                                {
-                                    CurrentDateTime = StrSplit[0].Trim() + " " + StrSplit[1].Trim();
-                                    StrHostname = StrSplit[2].Trim();
-                                    RequestDate = StrSplit[3].Trim();
-                                    StrUserName = StrSplit[4].Trim();
-                                    ProcessNumber = StrSplit[5].Trim();
-                                    ModuleNumber = StrSplit[6].Trim();
-                                    StrNoLic = StrSplit[7].Trim();
+                                    if (StrSplit[0].Trim().Substring(2, 1) == "/")
+                                    {
+                                        CurrentDateTime = StrSplit[0].Trim().Substring(6, 2) + "." + StrSplit[0].Trim().Substring(3, 2) + "." + StrSplit[0].Trim().Substring(0, 2) + " " + StrSplit[1].Trim();
+                                        StrHostname = StrSplit[3].Trim();
+                                        RequestDate = StrSplit[4].Trim();
+                                        StrUserName = StrSplit[5].Trim();
+                                        ProcessNumber = StrSplit[6].Trim();
+                                        ModuleNumber = StrSplit[7].Trim();
+                                        StrNoLic = StrSplit[8].Trim();
+                                        StrUseNoLic = StrSplit[9].Trim();
+                                    }
+                                    else
+                                    {
+                                        CurrentDateTime = StrSplit[0].Trim() + " " + StrSplit[1].Trim();
+                                        StrHostname = StrSplit[2].Trim();
+                                        RequestDate = StrSplit[3].Trim();
+                                        StrUserName = StrSplit[4].Trim();
+                                        ProcessNumber = StrSplit[5].Trim();
+                                        ModuleNumber = StrSplit[6].Trim();
+                                        StrNoLic = StrSplit[7].Trim();
 
-                                    StrUseNoLic = StrSplit[8].Trim();
+                                        StrUseNoLic = StrSplit[8].Trim();
+                                    }
                                 }
+                                catch
+                                { continue; }
 
                                 if (ModuleNumber.Trim().Equals(de.Key.ToString()))
                                 {
@@ -409,43 +427,47 @@ namespace LicmanDLL
                                                 // is prefixed with the line before it. i then points
                                                 // at the start of the joined record, which is the
                                                 // row index stored in hTable.
-                                                if (StrSplit1.Length < 9)
+                                                try
                                                 {
-                                                    i--;
-                                                    FilePath1 = ObjAryListAllValue[i].ToString() + " " + FilePath1;
-                                                    FilePath1 = RemoveExtraSpace(FilePath1);
-                                                    StrSplit1 = FilePath1.Split(' ');
-                                                }
+                                                    if (StrSplit1.Length < 9)
+                                                    {
+                                                        i--;
+                                                        FilePath1 = ObjAryListAllValue[i].ToString() + " " + FilePath1;
+                                                        FilePath1 = RemoveExtraSpace(FilePath1);
+                                                        StrSplit1 = FilePath1.Split(' ');
+                                                    }
 
-                                                if (StrSplit1[0].Trim().Substring(2, 1) == "/")
-                                                {
-                                                    CurrentDateTime1 = StrSplit1[0].Trim().Substring(6, 2) + "." + StrSplit1[0].Trim().Substring(3, 2) + "." + StrSplit1[0].Trim().Substring(0, 2) + " " + StrSplit1[1].Trim();
-                                                    StrHostname1 = StrSplit1[3].Trim();
-                                                    RequestDate1 = StrSplit1[4].Trim();
-                                                    StrUserName1 = StrSplit1[5].Trim();
-                                                    ProcessNumber1 = StrSplit1[6].Trim();
-                                                    ModuleNumber1 = StrSplit1[7].Trim();
-                                                    StrNoLic1 = StrSplit1[8].Trim(); ;
-                                                    StrUseNoLic1 = StrSplit1[9].Trim();
+                                                    if (StrSplit1[0].Trim().Substring(2, 1) == "/")
+                                                    {
+                                                        CurrentDateTime1 = StrSplit1[0].Trim().Substring(6, 2) + "." + StrSplit1[0].Trim().Substring(3, 2) + "." + StrSplit1[0].Trim().Substring(0, 2) + " " + StrSplit1[1].Trim();
+                                                        StrHostname1 = StrSplit1[3].Trim();
+                                                        RequestDate1 = StrSplit1[4].Trim();
+                                                        StrUserName1 = StrSplit1[5].Trim();
+                                                        ProcessNumber1 = StrSplit1[6].Trim();
+                                                        ModuleNumber1 = StrSplit1[7].Trim();
+                                                        StrNoLic1 = StrSplit1[8].Trim(); ;
+                                                        StrUseNoLic1 = StrSplit1[9].Trim();
+                                                    }
+                                                    else
+                                                    {
+                                                        CurrentDateTime1 = StrSplit1[0].Trim() + " " + StrSplit1[1].Trim();
+                                                        StrHostname1 = StrSplit1[2].Trim();
+                                                        RequestDate1 = StrSplit1[3].Trim();
+                                                        StrUserName1 = StrSplit1[4].Trim();
+                                                        ProcessNumber1 = StrSplit1[5].Trim();
+                                                        ModuleNumber1 = StrSplit1[6].Trim();
+                                                        StrNoLic1 = StrSplit1[7].Trim(); ;
+                                                        StrUseNoLic1 = StrSplit1[8].Trim();
+                                                    }
                                                 }
-                                                else
-                                                {
-                                                    CurrentDateTime1 = StrSplit1[0].Trim() + " " + StrSplit1[1].Trim();
-                                                    StrHostname1 = StrSplit1[2].Trim();
-                                                    RequestDate1 = StrSplit1[3].Trim();
-                                                    StrUserName1 = StrSplit1[4].Trim();
-                                                    ProcessNumber1 = StrSplit1[5].Trim();
-                                                    ModuleNumber1 = StrSplit1[6].Trim();
-                                                    StrNoLic1 = StrSplit1[7].Trim(); ;
-                                                    StrUseNoLic1 = StrSplit1[8].Trim();
-                                                }
+                                                catch
+                                                { continue; }
 
-                                                if (StrHostname1.Equals(StrHostname) && StrUserName1.Equals(StrUserName) && ProcessNumber1.Equals(ProcessNumber) && ModuleNumber1.Equals(ModuleNumber) && RequestDate1.Equals("1"))
+                                                // An opening line already claimed by a later close
+                                                // is passed over, so this close claims the nearest
+                                                // unclaimed one.
+                                                if (StrHostname1.Equals(StrHostname) && StrUserName1.Equals(StrUserName) && ProcessNumber1.Equals(ProcessNumber) && ModuleNumber1.Equals(ModuleNumber) && RequestDate1.Equals("1") && !hTable.ContainsKey(i))
                                                 {
-                                                    // Hashtable.Add throws on a key that is already
-                                                    // present. A close whose nearest opening line was
-                                                    // already claimed then ends its search without
-                                                    // looking further back.
                                                     try
                                                     {
                                                         hTable.Add(i, FilePath1);
@@ -462,7 +484,9 @@ namespace LicmanDLL
                     }
                     // Table 4 is the resume point for the next call. LastRowId is the number of
                     // stored non-empty lines, so passing it back as LastrowID starts at the first
-                    // line added since. Changed records whether this call read the complete log.
+                    // line added since, and LastRowString, the last line, passed back with it shows
+                    // whether the log was replaced. Changed records whether this call read the
+                    // complete log.
                     DataRow NewDataRow4 = ObjDataTableForOutPut4.NewRow();
                     NewDataRow4[0] = CompleteLog;
                     NewDataRow4[1] = Convert.ToInt64(ObjAryListAllValue.Count);
@@ -582,8 +606,8 @@ namespace LicmanDLL
                 // If the 16 characters from offset 17 are all blank, that column is empty. The
                 // character at offset 18 is replaced with the word EMPTY so the column still
                 // counts as a word after the spaces are collapsed. Without this, every later field
-                // would shift one index to the left.
-                if (StrData.Substring(17, 16).Trim(' ') == "")
+                // would shift one index to the left. A line shorter than that has no such column.
+                if (StrData.Length >= 33 && StrData.Substring(17, 16).Trim(' ') == "")
                     StrData = StrData.Substring(0, 18) + "EMPTY" + StrData.Substring(19);
 
                 // Characters 1 and 2 are treated as separators like a space.

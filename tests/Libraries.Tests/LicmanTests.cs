@@ -40,7 +40,7 @@ public class LicmanTests
     {
         string file = TempInput.Write("licman.log", AliceOpen, BobOpen, "", AliceClose);
 
-        DataSet ds = new Licman().GetData(file, false, 1, BobOpen);
+        DataSet ds = new Licman().GetData(file, false, 1, AliceOpen);
 
         Assert.Equal(new[] { "bob", "alice" }, Column(ds.Tables[0], "UserName"));
         Assert.Empty(ds.Tables[1].Rows);
@@ -51,6 +51,40 @@ public class LicmanTests
         ds = new Licman().GetData(file, false, 3, AliceClose);
         Assert.Equal(4, ds.Tables.Count);
         Assert.All(ds.Tables.Cast<DataTable>(), t => Assert.Empty(t.Rows));
+    }
+
+    [Fact]
+    public void IncrementalRead_ReadsAReplacedLogFromItsFirstLine()
+    {
+        string file = TempInput.Write("licman.log", AliceOpen, BobOpen);
+        DataRow position = new Licman().GetData(file, true, 0, "").Tables[3].Rows[0];
+        System.IO.File.WriteAllLines(file, new[] { BobOpen, AliceOpen, AliceClose });
+
+        DataSet ds = new Licman().GetData(file, false, (long)position["LastRowId"], (string)position["LastRowString"]);
+
+        Assert.Equal(new[] { "bob", "alice", "alice" }, Column(ds.Tables[0], "UserName"));
+    }
+
+    [Fact]
+    public void CompleteRead_SkipsHeaderAndUnparsableLines()
+    {
+        string file = TempInput.Write("licman.log", "Licman usage log",
+            "-- licence server lmsrv01 restarted at 08:15:00 by admin",
+            BobOpen, "12.05.23 09:00:00 host1 0 alice 1234 MOD_A 10 2");
+
+        DataSet ds = new Licman().GetData(file, true, 0, "");
+
+        Assert.Equal(new[] { "bob" }, Column(ds.Tables[1], "UserName"));
+    }
+
+    [Fact]
+    public void ShortRecordWithTabIsNotJoinedWithTheNext()
+    {
+        string file = TempInput.Write("licman.log", "12.05.23 10:00:00 h\t1 u 7 M 5 1", "12.05.23 10:05:00 h 1 v 8 M 5 2");
+
+        DataTable records = new Licman().GetData(file, false, 0, "").Tables[0];
+
+        Assert.Equal(new[] { "u", "v" }, Column(records, "UserName"));
     }
 
     [Fact]
