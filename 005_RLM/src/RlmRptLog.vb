@@ -31,6 +31,7 @@ Public Class RlmRptLog
             Dim logDateTime As DateTime
             Dim strServer As String = ""
             Dim strYear As String = ""
+            Dim intLastMonth As Integer = 0
             Dim strState As String = ""
             Dim strWhy As String = ""
             Dim strProduct As String = ""
@@ -199,15 +200,17 @@ Public Class RlmRptLog
                     ElseIf strLogLine.IndexOf("START") = 0 Then
                         strSplitRowStart = splitter(strLogLine)
                         strServer = strSplitRowStart(1).ToString
-                        ' strYear is set only here, so REREAD and detail lines take their year
-                        ' from the last START line. Detail dates carry only month and day.
+                        ' strYear is set here, so REREAD and detail lines take their year from
+                        ' the last START line, advanced by YearOf at each year end. Detail dates
+                        ' carry only month and day.
                         fileDateTime = CDate(strSplitRowStart(2).ToString & " " & strSplitRowStart(3).ToString)
                         strYear = fileDateTime.Year.ToString
+                        intLastMonth = fileDateTime.Month
                     ElseIf strLogLine.IndexOf("REREAD") = 0 Then
                         strSplitRowReread = splitter(strLogLine)
-                        ' Field 3, a "/", and the year of the last START, followed by field 4 as
-                        ' the time.
-                        fileDateTime = CDate(strSplitRowReread(3).ToString & "/" & strYear & " " & strSplitRowReread(4).ToString)
+                        ' Field 3, a "/", and the year of the last START (advanced at a year end),
+                        ' followed by field 4 as the time.
+                        fileDateTime = CDate(strSplitRowReread(3).ToString & "/" & YearOf(strSplitRowReread(3).ToString, strYear, intLastMonth) & " " & strSplitRowReread(4).ToString)
                     ElseIf strLogLine.IndexOf("PRODUCT") = 0 Then
                         strSplitRowProduct = splitter(strLogLine)
                         strProductName = strSplitRowProduct(1).ToString
@@ -282,7 +285,7 @@ Public Class RlmRptLog
                                             strLast_Attempt = Nothing
                                             ' Example: year Y, field 16 "MM/DD" and field 17
                                             ' "hh:mm:ss" give "Y-MM-DD hh:mm:ss".
-                                            logDateTime = Convert.ToDateTime(strYear & "-" & strSplitRowDetailed(16).ToString.Replace("/", "-") & " " & strSplitRowDetailed(17).ToString)
+                                            logDateTime = Convert.ToDateTime(YearOf(strSplitRowDetailed(16).ToString, strYear, intLastMonth) & "-" & strSplitRowDetailed(16).ToString.Replace("/", "-") & " " & strSplitRowDetailed(17).ToString)
                                         Case 1
                                             strState = strSplitRowDetailed(0).ToString
                                             strWhy = Nothing
@@ -328,7 +331,7 @@ Public Class RlmRptLog
                                             strOriginal_Product = Nothing
                                             strOriginal_Version = Nothing
                                             strLast_Attempt = Nothing
-                                            logDateTime = Convert.ToDateTime(strYear & "-" & strSplitRowDetailed(11).ToString.Replace("/", "-") & " " & strSplitRowDetailed(12).ToString)
+                                            logDateTime = Convert.ToDateTime(YearOf(strSplitRowDetailed(11).ToString, strYear, intLastMonth) & "-" & strSplitRowDetailed(11).ToString.Replace("/", "-") & " " & strSplitRowDetailed(12).ToString)
                                         Case 1
                                             strState = strSplitRowDetailed(0).ToString
                                             strWhy = strSplitRowDetailed(1).ToString
@@ -374,7 +377,7 @@ Public Class RlmRptLog
                                                 strOriginal_Product = Nothing
                                                 strOriginal_Version = Nothing
                                                 strLast_Attempt = strSplitRowDetailed(8).ToString
-                                                logDateTime = Convert.ToDateTime(strYear & "-" & strSplitRowDetailed(9).ToString.Replace("/", "-") & " " & strSplitRowDetailed(10).ToString)
+                                                logDateTime = Convert.ToDateTime(YearOf(strSplitRowDetailed(9).ToString, strYear, intLastMonth) & "-" & strSplitRowDetailed(9).ToString.Replace("/", "-") & " " & strSplitRowDetailed(10).ToString)
                                         End Select
 
                                         'Fill Denials table
@@ -578,6 +581,17 @@ Public Class RlmRptLog
             If chChar <> """" Then strSplitted += chChar
         Next
         Return strSplitted.Split(ChrW(9))
+    End Function
+    ''' <summary>
+    ''' Returns the year for a "MM/DD" date of a line. The lines are in time order, so a month
+    ''' below the last one seen means a new year has begun since, and strYear is advanced first.
+    ''' Example: after START 12/31/2014, "01/01" gives 2015.
+    ''' </summary>
+    Private Function YearOf(ByVal strMonthDay As String, ByRef strYear As String, ByRef intLastMonth As Integer) As String
+        Dim intMonth As Integer = CInt(strMonthDay.Split("/"c)(0))
+        If intMonth < intLastMonth Then strYear = (CInt(strYear) + 1).ToString
+        intLastMonth = intMonth
+        Return strYear
     End Function
     ''' <summary>
     ''' Doubles single quotes so the value can sit inside a quoted DataTable.Select literal. Nothing

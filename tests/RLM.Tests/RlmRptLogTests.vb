@@ -94,6 +94,23 @@ Public Class RlmRptLogTests
     End Sub
 
     <Fact>
+    Public Sub YearEndWithoutStart_DatesLaterLinesInTheNewYear()
+        Dim file As String = WriteLog(Header, "START srv1 12/31/2015 08:00", Product,
+                                      AliceOut.Replace("04/15 09:00", "12/31 23:00"), "REREAD admin host9 01/01 00:10:00",
+                                      Product.Replace(" 10 ", " 20 "), AliceIn.Replace("04/15 10:00", "01/01 00:30"),
+                                      BobOut.Replace("04/15", "01/02"), CarolDeny.Replace("04/15", "01/03"))
+
+        Dim ds As DataSet = New RLM.RlmRptLog().ReadLog(file, True, 0, "")
+
+        Dim sessions As DataRowCollection = ds.Tables("Detailed").Rows
+        Assert.Equal(#1/1/2016 12:30:00 AM#, sessions(0)("DateAndTimeIn"))
+        Assert.Equal(#1/2/2016 11:00:00 AM#, sessions(1)("DateAndTimeOut"))
+        ' Alice's checkin and Bob's checkout follow the REREAD, so they take its count.
+        Assert.Equal({"10", "20", "20"}, ds.Tables("Log").Rows.Cast(Of DataRow)().Select(Function(r) r("Count")))
+        Assert.Equal(#1/3/2016 10:15:00 AM#, Assert.Single(ds.Tables("Denials").Rows.Cast(Of DataRow)())("DateAndTime"))
+    End Sub
+
+    <Fact>
     Public Sub EmptyFile_GivesTheEmptyLogError()
         Assert.Contains("The 'RLM Report Log' is empty", ErrorText(New RLM.RlmRptLog().ReadLog(WriteLog(), True, 0, "")))
     End Sub
