@@ -221,19 +221,22 @@ Public Class RlmRptLog
                         Soft_Limit = strSplitRowProduct(6).ToString
                         HostId = strSplitRowProduct(7).ToString
                         Contract = strSplitRowProduct(8).ToString
-                        ' Fields 9 to 11 may be absent. Then the read is skipped and the variable
-                        ' keeps the value it had before.
+                        ' Fields 9 to 11 may be absent. Then the variable is set to "" rather
+                        ' than keeping the previous product's value.
                         Try
                             Customer = strSplitRowProduct(9).ToString
                         Catch
+                            Customer = ""
                         End Try
                         Try
                             Issuer = strSplitRowProduct(10).ToString
                         Catch
+                            Issuer = ""
                         End Try
                         Try
                             Line_Item = strSplitRowProduct(11).ToString
                         Catch
+                            Line_Item = ""
                         End Try
                         dataRow = dt_Reservations.NewRow
                         dataRow.Item("Server") = strServer
@@ -260,7 +263,7 @@ Public Class RlmRptLog
                             strSplitRowDetailed = splitter(strLogLine)
                             ' Format 0 and 2 OUT lines carry pool number, usage and original
                             ' product/version. Format 1 lines have fewer fields, and the ones they
-                            ' lack are set to Nothing.
+                            ' lack are set to Nothing, except those a format 1 IN takes from its OUT.
                             Select Case strSplitRowDetailed(0)
                                 Case "OUT"
                                     Select Case intVersionFormat
@@ -333,13 +336,17 @@ Public Class RlmRptLog
                                             strLast_Attempt = Nothing
                                             logDateTime = Convert.ToDateTime(YearOf(strSplitRowDetailed(11).ToString, strYear, intLastMonth) & "-" & strSplitRowDetailed(11).ToString.Replace("/", "-") & " " & strSplitRowDetailed(12).ToString)
                                         Case 1
+                                            ' Format 1 IN lines carry no product, version, user or
+                                            ' host. They are taken from the last OUT with the same
+                                            ' handle, so the check-in pairs with its checkout.
+                                            Dim drOut As System.Data.DataRow = dt_Detailed.Select("State='OUT' AND Handle='" & FilterText(strSplitRowDetailed(3)) & "'", "DateAndTime").LastOrDefault
                                             strState = strSplitRowDetailed(0).ToString
                                             strWhy = strSplitRowDetailed(1).ToString
-                                            strProduct = Nothing
-                                            strVersion = Nothing
+                                            strProduct = If(drOut Is Nothing, Nothing, drOut.Item("Product").ToString)
+                                            strVersion = If(drOut Is Nothing, Nothing, drOut.Item("Version").ToString)
                                             strPoolNr = Nothing
-                                            strUser = Nothing
-                                            strHost = Nothing
+                                            strUser = If(drOut Is Nothing, Nothing, drOut.Item("User").ToString)
+                                            strHost = If(drOut Is Nothing, Nothing, drOut.Item("Host").ToString)
                                             strIsv_Def = Nothing
                                             strCount = strSplitRowDetailed(2).ToString
                                             strCur_Use = Nothing
@@ -354,8 +361,8 @@ Public Class RlmRptLog
                                             logDateTime = Convert.ToDateTime(fileDateTime.Date & " " & strSplitRowDetailed(4).ToString & ":00")
                                     End Select
                                 Case "DENY"
-                                    ' A DENY enters the Denials table only when field 8, kept as
-                                    ' Last_Attempt, is not "0".
+                                    ' A DENY enters the Denials and Detailed tables only when
+                                    ' field 8, kept as Last_Attempt, is not "0".
                                     If strSplitRowDetailed(8).ToString <> "0" Then
                                         Select Case intVersionFormat
                                             Case 0, 1, 2
@@ -389,7 +396,13 @@ Public Class RlmRptLog
                                         dataRow.Item("Count") = strCount
                                         dataRow.Item("DateAndTime") = logDateTime
                                         dt_Denials.Rows.Add(dataRow)
+                                    Else
+                                        Continue Do
                                     End If
+                                Case Else
+                                    ' A line merely prefixed OUT, IN or DENY, such as INUSE, adds
+                                    ' no row.
+                                    Continue Do
                             End Select
                             'Fill Detailed table
                             dataRow = dt_Detailed.NewRow
@@ -506,8 +519,10 @@ Public Class RlmRptLog
                                 If drDetailed.Item("State") = "OUT" Then drDenial.Item("DateAndTimeOut") = drDetailed.Item("DateAndTime")
                                 If drDetailed.Item("State") = "OUT" Then
                                     ' The check-in time is the earliest matching IN at or after
-                                    ' the checkout. With no such IN, DateAndTimeIn stays DBNull.
-                                    rows = dt_Detailed.Select("State='IN' AND Product='" & FilterText(drDenial.Item("Product")) & "' AND Version='" & FilterText(drDenial.Item("Version")) & "' AND User='" & FilterText(drDenial.Item("User")) & "' AND Host='" & FilterText(drDenial.Item("Host")) & "' AND Handle='" & FilterText(drDenial.Item("Handle")) & "' AND DateAndTime>='" & drDetailed.Item("DateAndTime") & "'", "DateAndTime")
+                                    ' the checkout. IN rows carry the checked-out product and
+                                    ' version, not the original ones. With no such IN,
+                                    ' DateAndTimeIn stays DBNull.
+                                    rows = dt_Detailed.Select("State='IN' AND Product='" & FilterText(drDetailed.Item("Product")) & "' AND Version='" & FilterText(drDetailed.Item("Version")) & "' AND User='" & FilterText(drDenial.Item("User")) & "' AND Host='" & FilterText(drDenial.Item("Host")) & "' AND Handle='" & FilterText(drDenial.Item("Handle")) & "' AND DateAndTime>='" & drDetailed.Item("DateAndTime") & "'", "DateAndTime")
                                     If rows.Length > 0 Then drDenial.Item("DateAndTimeIn") = rows(0).Item("DateAndTime")
                                 ElseIf drDetailed.Item("State") = "IN" Then
                                     drDenial.Item("DateAndTimeIn") = drDetailed.Item("DateAndTime")

@@ -94,6 +94,33 @@ Public Class RlmRptLogTests
     End Sub
 
     <Fact>
+    Public Sub DenyWithoutLastAttemptOrInuseLine_AfterAnEvent_AddsNoCopyOfIt()
+        Dim file As String = WriteLog(Header, Start, Product, AliceOut, CarolDeny.Replace(" 1 04/15 10:15", " 0 04/15 09:30"), AliceIn,
+                                      "INUSE prodA 1.0 1 bob host2 isv 1 1 0 42 0 04/15 11:30:00")
+
+        Dim ds As DataSet = New RLM.RlmRptLog().ReadLog(file, True, 0, "")
+
+        Assert.Single(ds.Tables("Detailed").Rows)
+        Assert.Equal({"1", "0"}, ds.Tables("Log").Rows.Cast(Of DataRow)().Select(Function(r) r("Cur_Use")))
+    End Sub
+
+    <Fact>
+    Public Sub CheckinPairsWithItsCheckout_WithAnOriginalProductOrInFormat1()
+        Dim file As String = WriteLog(Header, Start, Product, "OUT prodA 1.0 1 erin host5 isv 1 1 0 43 0 1236 """" ""reqProd"" ""9.0"" 04/15 10:30:00",
+                                      "IN 1 prodA 1.0 erin host5 isv 1 0 0 43 04/15 11:00:00")
+        Dim session As DataRow = Assert.Single(New RLM.RlmRptLog().ReadLog(file, True, 0, "").Tables("Detailed").Rows.Cast(Of DataRow)())
+        Assert.Equal({"reqProd", "9.0"}, session.ItemArray.Skip(1).Take(2))
+        Assert.Equal(#4/15/2015 11:00:00 AM#, session("DateAndTimeIn"))
+
+        ' Format 1 IN lines carry only why, count, handle and time.
+        file = WriteLog(Header.Replace("Format 0", "Format 1"), Start, Product, "OUT prodA 1.0 alice host1 isv 1 41 0 09:00", "IN 1 1 41 10:00")
+        Dim ds As DataSet = New RLM.RlmRptLog().ReadLog(file, True, 0, "")
+        session = Assert.Single(ds.Tables("Detailed").Rows.Cast(Of DataRow)())
+        Assert.Equal(#4/15/2015 10:00:00 AM#, session("DateAndTimeIn"))
+        Assert.Equal({"prodA", "prodA"}, ds.Tables("Log").Rows.Cast(Of DataRow)().Select(Function(r) r("Product")))
+    End Sub
+
+    <Fact>
     Public Sub YearEndWithoutStart_DatesLaterLinesInTheNewYear()
         Dim file As String = WriteLog(Header, "START srv1 12/31/2015 08:00", Product,
                                       AliceOut.Replace("04/15 09:00", "12/31 23:00"), "REREAD admin host9 01/01 00:10:00",
