@@ -80,7 +80,7 @@ namespace GroupAdminWildCard_DLL
                 if (boolDebugLog == true)
                 {
                     // Write message to the log file
-                    if (TEMP == null)
+                    if (string.IsNullOrEmpty(TEMP))
                     {
                         TEMP = Path.GetTempPath();
                     }
@@ -334,6 +334,11 @@ namespace GroupAdminWildCard_DLL
                                 strQuery = "SELECT " + strTableColumn + " AS ItemName FROM tblHostDetails";
                             }
                         }
+                        else
+                        {
+                            // A rule of any other type has no table to match, so it is skipped.
+                            continue;
+                        }
                         DbCommand dbCommandReferTable = dbFlexReportCore.GetSqlStringCommand(strQuery);
                         dbCommandReferTable.CommandTimeout = 0;
                         // The reference table is read again for each rule, even when two rules
@@ -447,15 +452,15 @@ namespace GroupAdminWildCard_DLL
                                                             }
                                                         }
                                                         // The suffix is only tested after the prefix has
-                                                        // matched. The flag is cleared first so that the
-                                                        // result reflects both ends.
+                                                        // matched, on an item long enough for both. The flag
+                                                        // is cleared first so that the result reflects both ends.
                                                         if (IsStarPositioned == true)
                                                         {
                                                             IsStarPositioned = false;
                                                             if (arrayWord[arrayWord.Count - 1].Contains(Convert.ToChar("?")))
                                                             {
                                                                 string strTempWord = string.Empty;
-                                                                if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                                if (strItem.Length >= arrayWord[0].Length + arrayWord[arrayWord.Count - 1].Length)
                                                                 {
                                                                     strTempWord = strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length);
                                                                     IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]);
@@ -463,7 +468,7 @@ namespace GroupAdminWildCard_DLL
                                                             }
                                                             else
                                                             {
-                                                                if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                                if (strItem.Length >= arrayWord[0].Length + arrayWord[arrayWord.Count - 1].Length)
                                                                 {
                                                                     if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
                                                                     {
@@ -501,13 +506,13 @@ namespace GroupAdminWildCard_DLL
                                                     {
                                                         if (arrayWord[1].Contains(Convert.ToChar("?")))
                                                         {
-                                                            IsStarPositioned = ContainStringCheckMethod(strItem, arrayWord[1],0);
+                                                            IsStarPositioned = ContainStringCheckMethod(strItem.Substring(0, Math.Max(0, strItem.Length - arrayWord[arrayWord.Count - 1].Length)), arrayWord[1], 0);
                                                         }
                                                         else
                                                         {
                                                             if (strItem.Length >= arrayWord[1].Length)
                                                             {
-                                                                if (strItem.IndexOf(arrayWord[1], StringComparison.CurrentCultureIgnoreCase) >= 0)
+                                                                if (strItem.IndexOf(arrayWord[1], 0, Math.Max(0, strItem.Length - arrayWord[arrayWord.Count - 1].Length), StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                                 {
                                                                     IsStarPositioned = true;
                                                                 }
@@ -563,13 +568,13 @@ namespace GroupAdminWildCard_DLL
                                                             IsStarPositioned = false;
                                                             if (arrayWord[2].Contains(Convert.ToChar("?")))
                                                             {
-                                                                IsStarPositioned = ContainStringCheckMethod(strItem, arrayWord[2],0);
+                                                                IsStarPositioned = ContainStringCheckMethod(strItem, arrayWord[2], arrayWord[0].Length);
                                                             }
                                                             else
                                                             {
                                                                 if (strItem.Length >= arrayWord[2].Length)
                                                                 {
-                                                                    if (strItem.IndexOf(arrayWord[2], StringComparison.CurrentCultureIgnoreCase) >= 0)
+                                                                    if (strItem.IndexOf(arrayWord[2], arrayWord[0].Length, StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                                     {
                                                                         IsStarPositioned = true;
                                                                     }
@@ -617,7 +622,7 @@ namespace GroupAdminWildCard_DLL
                                                         // Form "X*...*Y": after the prefix matches, the
                                                         // suffix is checked too. Only then does index become
                                                         // 2, the first inner literal. The suffix token is
-                                                        // checked again by the loop as a contains test.
+                                                        // checked again by the loop, after the inner tokens.
                                                         if (IsStarPositioned == true)
                                                         {
                                                             index = -1;
@@ -697,29 +702,39 @@ namespace GroupAdminWildCard_DLL
                                                     }
                                                     if (index >= 0)
                                                     {
-                                                        // Each token is tested for presence anywhere in the
-                                                        // item. Their order and any overlap are not checked.
-                                                        // For example, "*B*A*C*" accepts "ABC".
+                                                        // Each token is searched from where the one before it
+                                                        // ended (after the prefix in "X*...*Y"), so the tokens
+                                                        // keep their order and do not overlap. For example,
+                                                        // "*B*A*C*" accepts "BAC" but not "ABC".
+                                                        int iFrom = index == 2 ? arrayWord[0].Length : 0;
                                                         for (; index < arrayWord.Count; index = index + 2)
                                                         {
-                                                            // A token with '?' sets the flag without breaking
-                                                            // out. The next literal token can then override it,
-                                                            // and the last token checked decides the result.
+                                                            // A token with '?' is tried at each place from iFrom
+                                                            // on; the first place it fits is where it is found.
+                                                            int iFound = -1;
                                                             if (arrayWord[index].Contains(Convert.ToChar("?")))
                                                             {
-                                                                IsStarPositioned = ContainStringCheckMethod(strItem, arrayWord[index], 0);
+                                                                for (int iAt = iFrom; iFound < 0 && iAt + arrayWord[index].Length <= strItem.Length; iAt++)
+                                                                {
+                                                                    if (InternalStringCheckMethod(strItem.Substring(iAt), arrayWord[index]))
+                                                                    {
+                                                                        iFound = iAt;
+                                                                    }
+                                                                }
                                                             }
                                                             else
                                                             {
-                                                                if (strItem.IndexOf(arrayWord[index], StringComparison.CurrentCultureIgnoreCase) >= 0)
-                                                                {
-                                                                    IsStarPositioned = true;
-                                                                }
-                                                                else
-                                                                {
-                                                                    IsStarPositioned = false;
-                                                                    break;
-                                                                }
+                                                                iFound = strItem.IndexOf(arrayWord[index], iFrom, StringComparison.CurrentCultureIgnoreCase);
+                                                            }
+                                                            if (iFound >= 0)
+                                                            {
+                                                                IsStarPositioned = true;
+                                                                iFrom = iFound + arrayWord[index].Length;
+                                                            }
+                                                            else
+                                                            {
+                                                                IsStarPositioned = false;
+                                                                break;
                                                             }
                                                         }
                                                     }
@@ -785,8 +800,8 @@ namespace GroupAdminWildCard_DLL
                                             // For '*'-only patterns, istar == 1 is prefix-only,
                                             // suffix-only or prefix*suffix. For example, "AB*CD"
                                             // needs "AB" at the start and "CD" at the end, so
-                                            // "ABCD" matches. Prefix and suffix may share
-                                            // characters: "ABC" matches "AB*BC".
+                                            // "ABCD" matches. Prefix and suffix may not share
+                                            // characters: "ABC" does not match "AB*BC".
                                             if (istar == 1)
                                             {
                                                 if (arrayWord[0].Equals("*"))
@@ -815,7 +830,7 @@ namespace GroupAdminWildCard_DLL
                                                     {
                                                         if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
                                                         {
-                                                            if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
+                                                            if (strItem.Length >= arrayWord[0].Length + arrayWord[arrayWord.Count - 1].Length)
                                                             {
                                                                 if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
                                                                 {
@@ -840,12 +855,12 @@ namespace GroupAdminWildCard_DLL
                                                 }
                                                 else if (arrayWord[0].Equals("*") && !arrayWord[arrayWord.Count - 1].Equals("*"))
                                                 {
-                                                    // Form "*X*Y": X must appear somewhere and Y must be
-                                                    // the suffix. The length guard keeps the Substring
-                                                    // start at zero or more.
+                                                    // Form "*X*Y": X must appear before the suffix Y. The
+                                                    // length guard keeps the Substring start and the search
+                                                    // length at zero or more.
                                                     if (strItem.Length >= arrayWord[1].Length && strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
                                                     {
-                                                        if (strItem.IndexOf(arrayWord[1], StringComparison.CurrentCultureIgnoreCase) >= 0)
+                                                        if (strItem.IndexOf(arrayWord[1], 0, strItem.Length - arrayWord[arrayWord.Count - 1].Length, StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                         {
                                                             if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
                                                             {
@@ -857,12 +872,12 @@ namespace GroupAdminWildCard_DLL
                                                 else if (!arrayWord[0].Equals("*") && arrayWord[arrayWord.Count - 1].Equals("*"))
                                                 {
                                                     // Form "X*Y*": X is a case-ignoring prefix and Y
-                                                    // only needs to appear somewhere, also ignoring case.
+                                                    // only needs to appear somewhere after it, also ignoring case.
                                                     if (strItem.Length >= arrayWord[0].Length && strItem.Length >= arrayWord[2].Length)
                                                     {
                                                         if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0],StringComparison.CurrentCultureIgnoreCase))
                                                         {
-                                                            if (strItem.IndexOf(arrayWord[2], StringComparison.CurrentCultureIgnoreCase) >= 0)
+                                                            if (strItem.IndexOf(arrayWord[2], arrayWord[0].Length, StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                             {
                                                                 IsStarPositioned = true;
                                                             }
@@ -912,25 +927,25 @@ namespace GroupAdminWildCard_DLL
                                                         }
                                                     }
                                                 }
-                                                // The loop skips tokens longer than the item, so
-                                                // they leave the flag unchanged. When every token is
-                                                // longer than the item, the flag keeps its starting
-                                                // value of false.
+                                                // Each token is searched from where the one before it
+                                                // ended (after the prefix in "X*...*Y"), so the tokens
+                                                // keep their order and do not overlap, and a token
+                                                // longer than the rest of the item is not found.
                                                 if (index >= 0)
                                                 {
+                                                    int iFrom = index == 2 ? arrayWord[0].Length : 0;
                                                     for (; index < arrayWord.Count; index = index + 2)
                                                     {
-                                                        if (strItem.Length >= arrayWord[index].Length)
+                                                        int iFound = strItem.IndexOf(arrayWord[index], iFrom, StringComparison.CurrentCultureIgnoreCase);
+                                                        if (iFound >= 0)
                                                         {
-                                                            if (strItem.IndexOf(arrayWord[index], StringComparison.CurrentCultureIgnoreCase) >= 0)
-                                                            {
-                                                                IsStarPositioned = true;
-                                                            }
-                                                            else
-                                                            {
-                                                                IsStarPositioned = false;
-                                                                break;
-                                                            }
+                                                            IsStarPositioned = true;
+                                                            iFrom = iFound + arrayWord[index].Length;
+                                                        }
+                                                        else
+                                                        {
+                                                            IsStarPositioned = false;
+                                                            break;
                                                         }
                                                     }
                                                 }
@@ -1028,8 +1043,7 @@ namespace GroupAdminWildCard_DLL
                                 }
 
                                 // An empty strCheck means "do not insert": the group id was
-                                // missing or the host name was empty. An ItemType not listed above
-                                // also leaves it empty.
+                                // missing or the host name was empty.
                                 if (strCheck != string.Empty)
                                 {
                                     DbCommand dbCommandCheck = dbFlexReportCore.GetSqlStringCommand(strCheck);
@@ -1128,11 +1142,13 @@ namespace GroupAdminWildCard_DLL
                 if (strWordTemp.Length >= strArrayWord.Length)
                 {
                     // Finds the first non-'?' pattern character and the first place in the item,
-                    // from iPosition on, where that character occurs.
+                    // as many places past iPosition as that character is into the pattern, where it
+                    // occurs; the pattern is then tried from that many places before it.
                     while (iCountWordCount < strArrayWord.Length)
                     {
                         if (!strArrayWord[iCountWordCount].Equals(Convert.ToChar("?")))
                         {
+                            iPositionWordCount = iPosition + iCountWordCount;
                             while (iPositionWordCount < strWordTemp.Length)
                             {
                                 if (strWordTemp[iPositionWordCount].Equals(strArrayWord[iCountWordCount]))
@@ -1146,12 +1162,18 @@ namespace GroupAdminWildCard_DLL
                             {
                                 break;
                             }
+                            iPositionWordCount = iPositionWordCount - iCountWordCount;
                         }
                         if (Isflag == true)
                         {
                             break;
                         }
                         iCountWordCount++;
+                    }
+                    // A pattern of '?' only is tried from iPosition.
+                    if (iCountWordCount == strArrayWord.Length)
+                    {
+                        Isflag = true;
                     }
 
                     if (Isflag == true)
@@ -1197,6 +1219,8 @@ namespace GroupAdminWildCard_DLL
             int iCount = 0;
             if (strWordTemp.Length >= strArrayWord.Length)
             {
+                // A pattern of '?' only fits any text long enough.
+                Isflag = true;
                 for (; iCount < strArrayWord.Length; iCount++)
                 {
                     if (!strArrayWord[iCount].Equals(Convert.ToChar("?")))

@@ -84,27 +84,40 @@ namespace GroupAdministrator.Tests
                 { "S?M*", new[] { "SIM_CAD" } },
                 { "*Q*", new string[0] },
             };
-            foreach (string pattern in expected.Keys)
-                Rule("Feature", pattern, pattern);
-            foreach (string name in new[] { "CAD_PLOT", "CAD_VIEW", "cad_mesh", "SIM_CAD", "MY_CAD_V5", "PRO_CAD_X", "ABC", "XYZ" })
-                standIn.Execute("INSERT INTO tblAppName (AppName) VALUES (@name)", new SqlParameter("@name", name));
-
-            new GroupAdminWildCard().GroupAdminWildcardProcess();
-            new GroupAdminWildCard().GroupAdminWildcardProcess();
-
-            string[] rows = standIn.Table("SELECT AppGroupName, AppName FROM tblAppGroupsJunction");
-            Func<string, string> matched = pattern => string.Join(" ", rows.Where(row => row.StartsWith(pattern + ",")).Select(row => row.Substring(pattern.Length + 1)));
-            List<string> wrong = expected.Where(rule => matched(rule.Key) != string.Join(" ", rule.Value.OrderBy(name => name, StringComparer.Ordinal)))
-                .Select(rule => rule.Key + " matched [" + matched(rule.Key) + "]").ToList();
-            Assert.True(wrong.Count == 0, string.Join("; ", wrong));
+            AssertEachRuleMatches(expected, new[] { "CAD_PLOT", "CAD_VIEW", "cad_mesh", "SIM_CAD", "MY_CAD_V5", "PRO_CAD_X", "ABC", "XYZ" }, 2);
         }
 
         /// <summary>
-        /// User and host rules find their group's id by name; an address rule stores the host's name.
+        /// The text between stars must come in the pattern's order, without overlap and within the name;
+        /// a token with '?' may begin with '?' or hold nothing else.
         /// </summary>
         [Fact]
-        public void UserAndHostRulesNeedTheirGroupAndAnAddress()
+        public void StarredTokensKeepTheirOrderAndPlace()
         {
+            var expected = new Dictionary<string, string[]>
+            {
+                { "*B*A*C*", new[] { "BAXC" } },
+                { "*AB*XYZW*", new string[0] },
+                { "*Q?*C*", new string[0] },
+                { "*B*A?*", new[] { "BAXC" } },
+                { "*?BC*", new[] { "ABBC", "ABC" } },
+                { "*????*", new[] { "ABBC", "ABXYZ", "BAXC" } },
+                { "*B*BC", new[] { "ABBC" } },
+                { "AB*B*", new[] { "ABBC" } },
+                { "*B*B?", new[] { "ABBC" } },
+                { "A?*B*", new[] { "ABBC" } },
+            };
+            AssertEachRuleMatches(expected, new[] { "ABC", "BAXC", "ABBC", "ABXYZ" }, 1);
+        }
+
+        /// <summary>
+        /// A rule of no known item type is skipped, and the rules after it still run. User and host rules
+        /// find their group's id by name; an address rule stores the host's name.
+        /// </summary>
+        [Fact]
+        public void RulesNeedAKnownTypeTheirGroupAndAnAddress()
+        {
+            Rule("Users", "b*", "Known");
             Rule("User", "a*", "Known");
             Rule("User", "b*", "Unknown");
             Rule("HostIPv4", "10.*", "Addressed");
@@ -119,6 +132,27 @@ namespace GroupAdministrator.Tests
 
             Assert.Equal(new[] { "Known,alice" }, standIn.Table("SELECT g.GroupName, j.UserName FROM tblUserNameGroup j JOIN tblGroups g ON g.GroupId = j.GroupId"));
             Assert.Equal(new[] { "Addressed,h1" }, standIn.Table("SELECT g.HostGroupName, j.HostName FROM tblUserNameHostGroup j JOIN tblHostGroups g ON g.HostGroupId = j.HostGroupId"));
+        }
+
+        /// <summary>
+        /// Stores a feature rule per pattern, whose group is named after it, and the feature names, runs
+        /// the job the given number of times and checks the names each group got.
+        /// </summary>
+        private void AssertEachRuleMatches(Dictionary<string, string[]> expected, string[] names, int runs)
+        {
+            foreach (string pattern in expected.Keys)
+                Rule("Feature", pattern, pattern);
+            foreach (string name in names)
+                standIn.Execute("INSERT INTO tblAppName (AppName) VALUES (@name)", new SqlParameter("@name", name));
+
+            for (int run = 0; run < runs; run++)
+                new GroupAdminWildCard().GroupAdminWildcardProcess();
+
+            string[] rows = standIn.Table("SELECT AppGroupName, AppName FROM tblAppGroupsJunction");
+            Func<string, string> matched = pattern => string.Join(" ", rows.Where(row => row.StartsWith(pattern + ",")).Select(row => row.Substring(pattern.Length + 1)));
+            List<string> wrong = expected.Where(rule => matched(rule.Key) != string.Join(" ", rule.Value.OrderBy(name => name, StringComparer.Ordinal)))
+                .Select(rule => rule.Key + " matched [" + matched(rule.Key) + "]").ToList();
+            Assert.True(wrong.Count == 0, string.Join("; ", wrong));
         }
 
         private void Rule(string itemType, string wildcard, string itemGroup)
