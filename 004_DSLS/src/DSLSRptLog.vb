@@ -174,9 +174,11 @@ Public Class DSLSRptLog
                             Or strTimeStamp.IndexOf("granted to client") > 0 _
                             Or strTimeStamp.IndexOf("no more available license") > 0 Then
 
-                            ' Only a timeout sets a reason, so clear it for every matched line.
+                            ' Only a timeout sets a reason, and only a line that passes its
+                            ' checks below sets a state, so clear both for every matched line.
                             sDSLSReason = ""
                             sAction = ""
+                            sDSLSState = ""
 
                             If Not bOnlyDenials Then
                                 ' The timeout text does not contain "detached from client", so at
@@ -290,21 +292,22 @@ Public Class DSLSRptLog
                                         dtDSLSDateAndTime = Convert.ToDateTime(arrResult(0).ToString.Replace("/", "-") & " " & _
                                                                   arrResult(1).ToString.Substring(0, 8) & "." & _
                                                                   arrResult(1).ToString.Substring(9, 3))
-                                    End If
 
-                                    Dim drDeniedUsers As DataRow
-                                    drDeniedUsers = dtDSLSDenials.NewRow
-                                    drDeniedUsers.Item("Product") = sProduct
-                                    drDeniedUsers.Item("User") = sDSLSUser
-                                    drDeniedUsers.Item("Host") = sDSLSHost
-                                    drDeniedUsers.Item("Count") = sDSLSLicenses
-                                    drDeniedUsers.Item("DateAndTime") = dtDSLSDateAndTime
-                                    dtDSLSDenials.Rows.Add(drDeniedUsers)
+                                        Dim drDeniedUsers As DataRow
+                                        drDeniedUsers = dtDSLSDenials.NewRow
+                                        drDeniedUsers.Item("Product") = sProduct
+                                        drDeniedUsers.Item("User") = sDSLSUser
+                                        drDeniedUsers.Item("Host") = sDSLSHost
+                                        drDeniedUsers.Item("Count") = sDSLSLicenses
+                                        drDeniedUsers.Item("DateAndTime") = dtDSLSDateAndTime
+                                        dtDSLSDenials.Rows.Add(drDeniedUsers)
+                                    End If
 
                             End Select
 
                             ' Every matched line goes into the detailed table, whatever its
-                            ' action. The pairing pass below reads only this table.
+                            ' action; one that failed its checks has an empty State, so the
+                            ' pairing pass below, which reads only this table, skips it.
                             Dim drDeatiledRow As DataRow = dtDSLSDetailed.NewRow
 
                             drDeatiledRow.Item("Server") = sDSLSServer
@@ -351,10 +354,10 @@ Public Class DSLSRptLog
                         (drDetailed.Item("State") = "OUT") Then
 
                         ' Find OUT rows for the same product, user and host at or before this row,
-                        ' sorted by time ascending. A quote inside a value or an unparsable date
-                        ' string makes Select throw, and the whole call then returns only the
-                        ' error table.
-                        Dim drFirstOut() As DataRow = dtDSLSDetailed.Select("State='OUT' AND Product='" & drDetailed("Product") & "' AND User='" & drDetailed("User") & "' AND Host='" & drDetailed("Host") & "' AND DateAndTime<='" & drDetailed("DateAndTime") & "'", "DateAndTime")
+                        ' sorted by time ascending. Quotes in the values are doubled, and the time
+                        ' is written as a #date# literal, which Select reads without regard to the
+                        ' culture.
+                        Dim drFirstOut() As DataRow = dtDSLSDetailed.Select("State='OUT' AND Product='" & drDetailed("Product").ToString.Replace("'", "''") & "' AND User='" & drDetailed("User").ToString.Replace("'", "''") & "' AND Host='" & drDetailed("Host").ToString.Replace("'", "''") & "' AND DateAndTime<=#" & CDate(drDetailed("DateAndTime")).ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture) & "#", "DateAndTime")
                         ' An IN row becomes a result row only when it has no earlier OUT, which
                         ' makes it a return without a checkout. Every OUT row becomes a result
                         ' row.
@@ -374,7 +377,7 @@ Public Class DSLSRptLog
                                 ' Pair the OUT with the earliest IN at or after it. Several OUTs
                                 ' before one IN all pair with that same IN. With no later IN,
                                 ' DateAndTimeIn stays empty.
-                                drFirstOut = dtDSLSDetailed.Select("State='IN' AND Product='" & drFENROTOR("Product") & "' AND User='" & drFENROTOR("User") & "' AND Host='" & drFENROTOR("Host") & "' AND DateAndTime>='" & drDetailed("DateAndTime") & "'", "DateAndTime")
+                                drFirstOut = dtDSLSDetailed.Select("State='IN' AND Product='" & drFENROTOR("Product").ToString.Replace("'", "''") & "' AND User='" & drFENROTOR("User").ToString.Replace("'", "''") & "' AND Host='" & drFENROTOR("Host").ToString.Replace("'", "''") & "' AND DateAndTime>=#" & CDate(drDetailed("DateAndTime")).ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture) & "#", "DateAndTime")
                                 If drFirstOut.Length > 0 Then
                                     drFENROTOR.Item("DateAndTimeIn") = drFirstOut(0).Item("DateAndTime")
                                 End If

@@ -72,6 +72,21 @@ Public Class DSLSRptLogTests
     End Sub
 
     <Fact>
+    Public Sub ADenialLineWithoutItsMarkersIsNeitherADenialNorASession()
+        Dim bare As String = "2015/01/19 09:00:00:000 W srvlic01 MD2 no more available license from client kim |PC007|"
+
+        Assert.Equal({"jdoe MD2 PC042 08:00:01.125 09:10:00.000"}, Sessions(Read({OutJdoe, bare, InJdoe}, False)))
+        Assert.Equal({"kim HD2 PC007 09:15:10.500"}, Denials(Read({DenyKim, bare}, True)))
+    End Sub
+
+    <Fact>
+    Public Sub ANameWithAQuoteIsPairedLikeAnyOther()
+        Dim ds As DataSet = Read({"2015/01/19 08:05:12:300 I srvlic01 MD2 license granted to client o'neil |PC017| (APP V5)",
+                                  "2015/01/19 09:40:02:777 I srvlic01 MD2 license detached from client o'neil |PC017| (APP V5)"}, False)
+        Assert.Equal({"o'neil MD2 PC017 08:05:12.300 09:40:02.777"}, Sessions(ds))
+    End Sub
+
+    <Fact>
     Public Sub AnIncrementalReadStartsAfterTheSavedRowOrAsksForARereadWhenItIsGone()
         Dim lines As String() = {OutJdoe, "", Heartbeat, InJdoe, OutAsmith}
         Dim lastRow As Long = 3
