@@ -737,7 +737,8 @@ Public Class DSLSForm
 
     ''' <summary>
     ''' Writes one usage row per feature, with a lingering count, and then the detailed rows in one
-    ''' transaction. Any error outside that transaction is logged and ends the method.
+    ''' transaction. Any error is logged and ends the method; one inside the transaction rolls it
+    ''' back first.
     ''' </summary>
     Private Sub AppendToMDB(ByVal cnn1 As OleDbConnection, ByVal dTimeStamp As Date, ByVal lmstatError() As String, ByVal dtDetailedLogTableAll As DataTable, ByVal dtDetailedLogTableTmp As DataTable, ByVal dtFeatureUsage As DataTable)
         Dim dvFeatureUsage As DataView
@@ -815,9 +816,10 @@ Public Class DSLSForm
                 Next
                 trans.Commit()
             Catch
-                ' A rollback discards every detailed row of this run, and nothing is written to
-                ' the error log for it.
+                ' A rollback discards every detailed row of this run; the error goes on to the
+                ' Catch below, which logs it.
                 trans.Rollback()
+                Throw
             End Try
         Catch ex As Exception
             ErrLog(Now & " Error in DSLS AppendToMDB: " & ex.ToString)
@@ -914,6 +916,7 @@ Public Class DSLSForm
                 trans.Commit()
             Catch
                 trans.Rollback()
+                Throw
             End Try
         Catch ex As Exception
             ErrLog(Now & " Error in DSLS AppendToSQLServer: " & ex.ToString)

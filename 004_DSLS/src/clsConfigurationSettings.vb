@@ -18,7 +18,7 @@ Public Class clsConfigurationSettings
         loadConfigDoc(ConfigDocument)
 
         Dim ConnstringNode As XmlNode = ConfigDocument.SelectSingleNode("configuration/dataConfiguration")
-        If IsDBNull(ConnstringNode) Then
+        If ConnstringNode Is Nothing Then
             Throw New Exception("connectionStrings section not found")
         End If
 

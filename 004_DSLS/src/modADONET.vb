@@ -349,7 +349,7 @@ Module modADONET
             cmd.ExecuteNonQuery()
             cmd.CommandText = "CREATE INDEX PrimaryID ON tblProjects (ProjectID) WITH PRIMARY"
             cmd.ExecuteNonQuery()
-            cmd.CommandText = "CREATE INDEX unique ON tblProjects (Project) WITH UNIQUE"
+            cmd.CommandText = "CREATE INDEX [unique] ON tblProjects (Project) WITH UNIQUE"
             cmd.ExecuteNonQuery()
         Catch ex As System.Exception
         End Try
@@ -533,6 +533,7 @@ Module modADONET
                 ' fills the single ? in the statement.
                 cmd.Parameters.AddWithValue("@LicHandle", sLicHandle)
                 cmd.ExecuteNonQuery()
+                MDB_AddDetailedUserLog = True
             Catch ex As System.Exception
                 ' Inside Catch, Err carries the number of the caught exception. Any other error
                 ' falls through, so the name registration below still runs.
@@ -549,6 +550,7 @@ Module modADONET
                 cmd.CommandText = "INSERT INTO tblUserDetailedLog (ServerName,UserName,UserHost,AppName,DateField,LingerDate,CheckedOutDate,LicHandle,Licenses) Values ('" & sServerName.Replace("'", "''") & "','" & sUserName.Replace("'", "''") & "','" & sUserHost.Replace("'", "''") & "','" & sFeature.Replace("'", "''") & "',#" & Format(dDateDateField, "yyyy-MM-dd HH:mm:ss") & "#,#" & Format(dDateLingerDate, "yyyy-MM-dd HH:mm:ss") & "#,#" & Format(dDateCheckedOutDate, "yyyy-MM-dd HH:mm:ss") & "#,?," & CStr(iMultLic) & ")"
                 cmd.Parameters.AddWithValue("@LicHandle", sLicHandle)
                 cmd.ExecuteNonQuery()
+                MDB_AddDetailedUserLog = True
             Catch ex As System.Exception
                 If Err.Number = -2147467259 Or Err.Number = 5 Then 'Unique index violation error or Rollback because of a DeadLock
                     Return False
@@ -598,14 +600,12 @@ Module modADONET
         Try
             cmd.CommandText = "INSERT INTO tblServerNames (ServerName) Values ('" & sServerName.Replace("'", "''") & "')"
             cmd.ExecuteNonQuery()
-            bNewName = True
         Catch ex As System.Exception
-            bNewName = False 'Unique index violation error
         End Try
         ' The 1970-01-01 value means the call only registers the app and server names. It returns
         ' True without writing a log row.
         If dDateTime = New Date(1970, 1, 1, 0, 0, 0) Then Return True
-        ' The NoLog lookup is skipped when bNewName is True.
+        ' The NoLog lookup is skipped when the app name is new.
         If bNewName = False Then
             Try
                 cmd.CommandText = "SELECT NoLog FROM tblAppName WHERE AppName='" & sAppName.Replace("'", "''") & "'"
@@ -660,28 +660,28 @@ Module modADONET
             oleCmd.Connection = cnn1
             oleCmd.CommandText = "SELECT * FROM tblUserDetailedLogPrev"
             ' A missing column such as LicenseSystem throws while reading, so the function returns
-            ' Nothing. Callers must check for Nothing.
-            Dim reader As OleDbDataReader = oleCmd.ExecuteReader
-            While reader.Read
-                dr = dt.NewRow
-                dr.Item("PortAtServer") = ""
-                dr.Item("Port") = ""
-                dr.Item("Server") = reader("ServerName")
-                dr.Item("Feature") = reader("AppName")
-                dr.Item("SnapShotDate") = reader("DateField")
-                dr.Item("UserName") = reader("UserName")
-                dr.Item("UserHost") = reader("UserHost")
-                dr.Item("Display") = ""
-                dr.Item("CheckedOutDate") = reader("CheckedOutDate")
-                dr.Item("LingerDate") = reader("LingerDate")
-                dr.Item("LicHandle") = reader("LicHandle")
-                dr.Item("LicenseType") = ""
-                dr.Item("Licenses") = reader("Licenses")
-                dr.Item("CheckedOutDateOrg") = reader("CheckedOutDateOrg")
-                dr.Item("LicenseSystem") = reader("LicenseSystem")
-                dt.Rows.Add(dr)
-            End While
-            reader.Close()
+            ' Nothing, with the reader closed. Callers must check for Nothing.
+            Using reader As OleDbDataReader = oleCmd.ExecuteReader
+                While reader.Read
+                    dr = dt.NewRow
+                    dr.Item("PortAtServer") = ""
+                    dr.Item("Port") = ""
+                    dr.Item("Server") = reader("ServerName")
+                    dr.Item("Feature") = reader("AppName")
+                    dr.Item("SnapShotDate") = reader("DateField")
+                    dr.Item("UserName") = reader("UserName")
+                    dr.Item("UserHost") = reader("UserHost")
+                    dr.Item("Display") = ""
+                    dr.Item("CheckedOutDate") = reader("CheckedOutDate")
+                    dr.Item("LingerDate") = reader("LingerDate")
+                    dr.Item("LicHandle") = reader("LicHandle")
+                    dr.Item("LicenseType") = ""
+                    dr.Item("Licenses") = reader("Licenses")
+                    dr.Item("CheckedOutDateOrg") = reader("CheckedOutDateOrg")
+                    dr.Item("LicenseSystem") = reader("LicenseSystem")
+                    dt.Rows.Add(dr)
+                End While
+            End Using
             Return dt
         Catch ex As System.Exception
             Return Nothing
@@ -755,6 +755,7 @@ Module modADONET
                 Catch ex As System.Exception
                 End Try
             Next
+            MDBPutLogTablePrev = True
         Catch ex As System.Exception
         End Try
     End Function
@@ -1063,6 +1064,7 @@ Module modADONET
                     sqlCmd.CommandText = "SET LANGUAGE us_english; INSERT INTO tblUserDetailedLog (ServerName,UserName,UserHost,AppName,DateField,CheckedOutDate,LicHandle,Licenses) Values ('" & sServerName.Replace("'", "''") & "','" & sUserName.Replace("'", "''") & "','" & sUserHost.Replace("'", "''") & "','" & sFeature.Replace("'", "''") & "','" & Format(dDateDateField, "yyyy-MM-dd HH:mm:ss") & "','" & Format(dDateCheckedOutDate, "yyyy-MM-dd HH:mm:ss") & "',@LicHandle," & CStr(iMultLic) & ")"
                     sqlCmd.Parameters.AddWithValue("@LicHandle", sLicHandle)
                     sqlCmd.ExecuteNonQuery()
+                    SQLServer_AddDetailedUserLog = True
                 Catch ex As SqlException
                     ' A duplicate snapshot row (error 2627) is ignored and not written, and the
                     ' name registration below still runs.
@@ -1078,6 +1080,7 @@ Module modADONET
                     sqlCmd.CommandText = "SET LANGUAGE us_english; INSERT INTO tblUserDetailedLog (ServerName,UserName,UserHost,AppName,DateField,LingerDate,CheckedOutDate,LicHandle,Licenses) Values ('" & sServerName.Replace("'", "''") & "','" & sUserName.Replace("'", "''") & "','" & sUserHost.Replace("'", "''") & "','" & sFeature.Replace("'", "''") & "','" & Format(dDateDateField, "yyyy-MM-dd HH:mm:ss") & "','" & Format(dDateLingerDate, "yyyy-MM-dd HH:mm:ss") & "','" & Format(dDateCheckedOutDate, "yyyy-MM-dd HH:mm:ss") & "',@LicHandle," & CStr(iMultLic) & ")"
                     sqlCmd.Parameters.AddWithValue("@LicHandle", sLicHandle)
                     sqlCmd.ExecuteNonQuery()
+                    SQLServer_AddDetailedUserLog = True
                 Catch ex As SqlException
                     If ex.Number = 2627 Then 'Unique index violation error
                     Else
@@ -1174,9 +1177,7 @@ Module modADONET
         Try
             cmd.CommandText = "INSERT INTO tblServerNames (ServerName) Values ('" & sServerName.Replace("'", "''") & "')"
             cmd.ExecuteNonQuery()
-            bNewName = True
         Catch ex As SqlException
-            bNewName = False 'Unique index violation error
             If ex.Number = 2627 Then 'Unique index violation error
             Else
             End If
@@ -1200,6 +1201,8 @@ Module modADONET
         Catch ex As SqlException
             If ex.Number = 2627 Then 'Unique index violation error
             Else
+                ErrLog(Now & " Error in SQLServer_AddToLog: " & ex.ToString)
+                Return False
             End If
         Catch ex As System.Exception
             ' Other non-SQL errors end the application through End.
@@ -1240,27 +1243,27 @@ Module modADONET
             Dim SQLCmd As New SqlClient.SqlCommand
             SQLCmd.Connection = sqlConn
             SQLCmd.CommandText = "SELECT * FROM tblUserDetailedLogPrev"
-            Dim SqlRead As SqlClient.SqlDataReader = SQLCmd.ExecuteReader
-            While SqlRead.Read
-                dr = dt.NewRow
-                dr.Item("PortAtServer") = ""
-                dr.Item("Port") = ""
-                dr.Item("Server") = SqlRead("ServerName")
-                dr.Item("Feature") = SqlRead("AppName")
-                dr.Item("SnapShotDate") = SqlRead("DateField")
-                dr.Item("UserName") = SqlRead("UserName")
-                dr.Item("UserHost") = SqlRead("UserHost")
-                dr.Item("Display") = ""
-                dr.Item("CheckedOutDate") = SqlRead("CheckedOutDate")
-                dr.Item("LingerDate") = SqlRead("LingerDate")
-                dr.Item("LicHandle") = SqlRead("LicHandle")
-                dr.Item("LicenseType") = ""
-                dr.Item("Licenses") = SqlRead("Licenses")
-                dr.Item("CheckedOutDateOrg") = SqlRead("CheckedOutDateOrg")
-                dr.Item("LicenseSystem") = SqlRead("LicenseSystem")
-                dt.Rows.Add(dr)
-            End While
-            SqlRead.Close()
+            Using SqlRead As SqlClient.SqlDataReader = SQLCmd.ExecuteReader
+                While SqlRead.Read
+                    dr = dt.NewRow
+                    dr.Item("PortAtServer") = ""
+                    dr.Item("Port") = ""
+                    dr.Item("Server") = SqlRead("ServerName")
+                    dr.Item("Feature") = SqlRead("AppName")
+                    dr.Item("SnapShotDate") = SqlRead("DateField")
+                    dr.Item("UserName") = SqlRead("UserName")
+                    dr.Item("UserHost") = SqlRead("UserHost")
+                    dr.Item("Display") = ""
+                    dr.Item("CheckedOutDate") = SqlRead("CheckedOutDate")
+                    dr.Item("LingerDate") = SqlRead("LingerDate")
+                    dr.Item("LicHandle") = SqlRead("LicHandle")
+                    dr.Item("LicenseType") = ""
+                    dr.Item("Licenses") = SqlRead("Licenses")
+                    dr.Item("CheckedOutDateOrg") = SqlRead("CheckedOutDateOrg")
+                    dr.Item("LicenseSystem") = SqlRead("LicenseSystem")
+                    dt.Rows.Add(dr)
+                End While
+            End Using
             Return dt
         Catch ex As System.Exception
             Return Nothing
@@ -1400,7 +1403,11 @@ Module modADONET
             ' Commit is only reached when nothing escapes the per-row Try blocks. Row inserts that
             ' fail on their own are already swallowed and do not block it.
             mySQLTrans.Commit()
+            SQLServer_PutLogTablePrev = True
         Catch ex As System.Exception
+            ' A transaction begun above and not yet committed is rolled back, so the connection is
+            ' free for the writes that follow.
+            If mySQLTrans IsNot Nothing AndAlso mySQLTrans.Connection IsNot Nothing Then mySQLTrans.Rollback()
         End Try
     End Function
 

@@ -61,7 +61,7 @@ Module modGlobalVars
         Try
             If bDebugLog = True Then
                 Dim sTempDir As String
-                sTempDir = My.Computer.Registry.GetValue(sRegLoc, "temp", "").ToString
+                sTempDir = CStr(My.Computer.Registry.GetValue(sRegLoc, "temp", ""))
                 ' In VB an empty string equals Nothing, so a blank "temp" value falls back to the
                 ' user temp folder.
                 If sTempDir = Nothing Then
@@ -82,7 +82,7 @@ Module modGlobalVars
         Try
             If bErrorLog = True Then
                 Dim sTempDir As String
-                sTempDir = My.Computer.Registry.GetValue(sRegLoc, "temp", "").ToString
+                sTempDir = CStr(My.Computer.Registry.GetValue(sRegLoc, "temp", ""))
                 If sTempDir = Nothing Then
                     sTempDir = System.IO.Path.GetTempPath
                 Else
