@@ -503,10 +503,12 @@ Module modADONET
     ''' to False. It also returns True on any error, including a DBNull NoLog that cannot convert to
     ''' Boolean.
     ''' </summary>
-    Function MDB_LogFeature(ByVal cnn1 As OleDbConnection, ByVal sAppName As String) As Boolean
+    Function MDB_LogFeature(ByVal cnn1 As OleDbConnection, ByVal sAppName As String, Optional ByVal myTrans As OleDbTransaction = Nothing) As Boolean
         Dim cmd As New OleDbCommand
         Dim bNoLog As Boolean
         cmd.Connection = cnn1
+        ' A connection with a pending transaction runs a command only inside it.
+        cmd.Transaction = myTrans
         Try
             cmd.CommandText = "SELECT NoLog FROM tblAppName WHERE AppName='" & sAppName.Replace("'", "''") & "'"
             bNoLog = cmd.ExecuteScalar
@@ -518,7 +520,7 @@ Module modADONET
     End Function
     Function MDB_AddDetailedUserLog(ByVal cnn1 As OleDbConnection, ByVal myTrans As OleDbTransaction, ByVal sServerName As String, ByVal sFeature As String, ByVal sUserName As String, ByVal sUserHost As String, ByVal dDateDateField As Date, ByVal dDateLingerDate As Date, ByVal dDateCheckedOutDate As Date, ByVal sLicHandle As String, ByVal iMultLic As Integer) As Boolean
         ' Features marked NoLog leave before anything is written, including the name registration.
-        If MDB_LogFeature(cnn1, sFeature) = False Then Exit Function
+        If MDB_LogFeature(cnn1, sFeature, myTrans) = False Then Exit Function
 
         Dim cmd As New OleDbCommand
         cmd.Connection = cnn1
@@ -957,9 +959,11 @@ Module modADONET
         End Try
 
     End Sub
-    Function SQLServer_LogFeature(ByVal sqlConn As SqlClient.SqlConnection, ByVal sAppName As String) As Boolean
+    Function SQLServer_LogFeature(ByVal sqlConn As SqlClient.SqlConnection, ByVal sAppName As String, Optional ByVal sqlTrans As SqlClient.SqlTransaction = Nothing) As Boolean
         Dim cmd As New SqlClient.SqlCommand
         cmd.Connection = sqlConn
+        ' A connection with a pending transaction runs a command only inside it.
+        cmd.Transaction = sqlTrans
         Dim bNoLog As Boolean
         Try
             cmd.CommandText = "SELECT NoLog FROM tblAppName WHERE AppName='" & sAppName.Replace("'", "''") & "'"
@@ -1050,10 +1054,10 @@ Module modADONET
     End Sub
     ''' <summary>
     ''' The caller's sqlCmd supplies the connection and any transaction for every insert. sqlConn is
-    ''' used only for the NoLog lookup, which runs on a separate command.
+    ''' used only for the NoLog lookup, which runs on a separate command in sqlCmd's transaction.
     ''' </summary>
     Function SQLServer_AddDetailedUserLog(ByVal sqlConn As SqlClient.SqlConnection, ByVal sqlCmd As SqlClient.SqlCommand, ByVal sServerName As String, ByVal sFeature As String, ByVal sUserName As String, ByVal sUserHost As String, ByVal dDateDateField As Date, ByVal dDateLingerDate As Date, ByVal dDateCheckedOutDate As Date, ByVal sLicHandle As String, ByVal iMultLic As Integer, ByVal btblUserDetailsEmpty As Boolean, ByVal btblHostDetailsEmpty As Boolean, ByVal btblAppNameEmpty As Boolean, ByVal btblServerNamesEmpty As Boolean) As Boolean
-        If SQLServer_LogFeature(sqlConn, sFeature) = False Then Exit Function
+        If SQLServer_LogFeature(sqlConn, sFeature, sqlCmd.Transaction) = False Then Exit Function
         Dim sName As String
         Try
             If dDateLingerDate = New Date(1970, 1, 1, 0, 0, 0) Then

@@ -174,6 +174,18 @@ Public Class DatabaseJobTests
     End Sub
 
     <Fact>
+    Public Sub ServiceStoresNoSessionOfAnAppMarkedNoLog()
+        Rows("INSERT INTO tblAppName (AppName, NoLog) VALUES ('HD2', 1)")
+        Dim registry As String = fixture.WriteRegistry(GridEntry(LogFolder("a.log", OutJdoe,
+            "2015/01/19 08:30:45:010 I srvlic01 HD2 license granted to client jdoe |PC042| (APP V5)",
+            InJdoe, "2015/01/19 09:20:00:000 I srvlic01 HD2 license detached from client jdoe |PC042| (APP V5)")))
+
+        fixture.RunDsls(registry, "SERVICE")
+
+        Assert.Equal({"MD2"}, Rows("SELECT AppName FROM tblUserDetailedLog"))
+    End Sub
+
+    <Fact>
     Public Sub ServiceDenialsStoresTheDenialsOfEachGridEntryOnce()
         Dim registry As String = fixture.WriteRegistry(GridEntry(LogFolder("a.log", OutJdoe, DenyKim, InJdoe)),
                                                        GridEntry(LogFolder("b.log", DenyLee, OutAsmith)))
