@@ -599,16 +599,20 @@ Module modADONET
         Catch ex As System.Exception
             bNewName = False 'Unique index violation error
         End Try
+        ' The server insert below sets bNewName too, so the app's is kept for the NoLog lookup.
+        Dim bNewAppName As Boolean = bNewName
         Try
             cmd.CommandText = "INSERT INTO tblServerNames (ServerName) Values ('" & sServerName.Replace("'", "''") & "')"
             cmd.ExecuteNonQuery()
+            bNewName = True
         Catch ex As System.Exception
+            bNewName = False 'Unique index violation error
         End Try
         ' The 1970-01-01 value means the call only registers the app and server names. It returns
         ' True without writing a log row.
         If dDateTime = New Date(1970, 1, 1, 0, 0, 0) Then Return True
         ' The NoLog lookup is skipped when the app name is new.
-        If bNewName = False Then
+        If bNewAppName = False Then
             Try
                 cmd.CommandText = "SELECT NoLog FROM tblAppName WHERE AppName='" & sAppName.Replace("'", "''") & "'"
                 bNoLog = cmd.ExecuteScalar
@@ -1178,10 +1182,14 @@ Module modADONET
         Catch ex As System.Exception
             bNewName = False 'Unique index violation error
         End Try
+        ' The server insert below sets bNewName too, so the app's is kept for the NoLog lookup.
+        Dim bNewAppName As Boolean = bNewName
         Try
             cmd.CommandText = "INSERT INTO tblServerNames (ServerName) Values ('" & sServerName.Replace("'", "''") & "')"
             cmd.ExecuteNonQuery()
+            bNewName = True
         Catch ex As SqlException
+            bNewName = False 'Unique index violation error
             If ex.Number = 2627 Then 'Unique index violation error
             Else
             End If
@@ -1189,7 +1197,7 @@ Module modADONET
         End Try
         ' The 1970-01-01 value only registers the names, as in the Access variant.
         If dDateTime = New Date(1970, 1, 1, 0, 0, 0) Then Return True
-        If bNewName = False Then
+        If bNewAppName = False Then
             Try
                 cmd.CommandText = "SELECT NoLog FROM tblAppName WHERE AppName='" & sAppName.Replace("'", "''") & "'"
                 bNoLog = cmd.ExecuteScalar
