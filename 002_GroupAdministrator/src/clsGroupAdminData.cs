@@ -61,6 +61,7 @@ namespace Group_Administrator
         public bool AddUpdateAppName(Database db, DbTransaction transaction, string strAppName, string strAppDesc, int MaxLic, string strAppNameHidden)
         {
             string strQuery = string.Empty;
+            string strQuery1 = string.Empty;
             try
             {
                 DbCommand cmd;
@@ -89,9 +90,10 @@ namespace Group_Administrator
                     }
                     else
                     {
-                        // AppName itself can change here. This does not update
-                        // tblAppGroupsJunction, whose rows still carry the old name.
+                        // AppName itself can change here, so the rows of tblAppGroupsJunction
+                        // that carry the old name are renamed after it.
                         strQuery = "UPDATE  tblAppName SET AppName=@AppName,Description=@Description,MaxLic=@MaxLic WHERE AppName=@AppNameHidden";
+                        strQuery1 = SetLanguageToQuery(db, "UPDATE tblAppGroupsJunction SET AppName=@AppName WHERE AppName=@AppNameHidden");
                     }
                     strQuery = SetLanguageToQuery(db, strQuery);
                     cmd = db.GetSqlStringCommand(strQuery);
@@ -118,6 +120,24 @@ namespace Group_Administrator
                     // The hidden-name parameter is also added for the insert. The insert text does
                     // not use it.
                     db.ExecuteNonQuery(cmd, transaction);
+
+                    // strQuery1 is non-empty only on the rename path, whose memberships follow the
+                    // new name.
+                    if (strQuery1 != string.Empty)
+                    {
+                        cmd = db.GetSqlStringCommand(strQuery1);
+                        prm = cmd.CreateParameter();
+                        prm.DbType = DbType.String;
+                        prm.ParameterName = "@AppName";
+                        prm.Value = strAppName;
+                        cmd.Parameters.Add(prm);
+                        prm = cmd.CreateParameter();
+                        prm.DbType = DbType.String;
+                        prm.ParameterName = "@AppNameHidden";
+                        prm.Value = strAppNameHidden;
+                        cmd.Parameters.Add(prm);
+                        db.ExecuteNonQuery(cmd, transaction);
+                    }
                 }
                 else
                 {
@@ -559,6 +579,7 @@ namespace Group_Administrator
         public bool AddUpdateServerName(Database db, DbTransaction transaction, string strServerName, string strServerDesc, int MaxLic, string strServerNameHidden)
         {
             string strQuery = string.Empty;
+            string strQuery1 = string.Empty;
             try
             {
                 DbCommand cmd;
@@ -585,9 +606,10 @@ namespace Group_Administrator
                     }
                     else
                     {
-                        // The server name may change here. The junction rows keep the name they
-                        // were stored with.
+                        // The server name may change here, so the junction rows stored under the
+                        // old name are renamed after it.
                         strQuery = "UPDATE  tblServerNames SET ServerName=@ServerName,Description=@Description,MaxLic=@MaxLic WHERE ServerName=@ServerNameHidden";
+                        strQuery1 = SetLanguageToQuery(db, "UPDATE tblServerGroupsJunction SET ServerName=@ServerName WHERE ServerName=@ServerNameHidden");
                     }
                     strQuery = SetLanguageToQuery(db, strQuery);
                     cmd = db.GetSqlStringCommand(strQuery);
@@ -612,6 +634,24 @@ namespace Group_Administrator
                     prm.Value = strServerNameHidden;
                     cmd.Parameters.Add(prm);
                     db.ExecuteNonQuery(cmd, transaction);
+
+                    // strQuery1 is non-empty only on the rename path, whose memberships follow the
+                    // new name.
+                    if (strQuery1 != string.Empty)
+                    {
+                        cmd = db.GetSqlStringCommand(strQuery1);
+                        prm = cmd.CreateParameter();
+                        prm.DbType = DbType.String;
+                        prm.ParameterName = "@ServerName";
+                        prm.Value = strServerName;
+                        cmd.Parameters.Add(prm);
+                        prm = cmd.CreateParameter();
+                        prm.DbType = DbType.String;
+                        prm.ParameterName = "@ServerNameHidden";
+                        prm.Value = strServerNameHidden;
+                        cmd.Parameters.Add(prm);
+                        db.ExecuteNonQuery(cmd, transaction);
+                    }
                 }
                 else
                 {
@@ -1038,6 +1078,7 @@ namespace Group_Administrator
         public bool AddUpdateUserName(Database db, DbTransaction transaction, string strUserName, string strUserDescription1, string strUserDescription2, string strUserDescription3, string strUserNameHidden)
         {
             string strQuery = string.Empty;
+            string strQuery1 = string.Empty;
             try
             {
                 DbCommand cmd;
@@ -1064,9 +1105,10 @@ namespace Group_Administrator
                     }
                     else
                     {
-                        // The user name can change here. tblUserNameGroup keeps rows under the old
-                        // name.
+                        // The user name can change here, so the rows of tblUserNameGroup under the
+                        // old name are renamed after it.
                         strQuery = "UPDATE  tblUserDetails SET UserName=@UserName,UserDescription1=@UserDescription1,UserDescription2=@UserDescription2,UserDescription3=@UserDescription3 WHERE UserName=@UserNameHidden";
+                        strQuery1 = SetLanguageToQuery(db, "UPDATE tblUserNameGroup SET UserName=@UserName WHERE UserName=@UserNameHidden");
                     }
                     strQuery = SetLanguageToQuery(db, strQuery);
                     cmd = db.GetSqlStringCommand(strQuery);
@@ -1096,6 +1138,24 @@ namespace Group_Administrator
                     prm.Value = strUserNameHidden;
                     cmd.Parameters.Add(prm);
                     db.ExecuteNonQuery(cmd, transaction);
+
+                    // strQuery1 is non-empty only on the rename path, whose memberships follow the
+                    // new name.
+                    if (strQuery1 != string.Empty)
+                    {
+                        cmd = db.GetSqlStringCommand(strQuery1);
+                        prm = cmd.CreateParameter();
+                        prm.DbType = DbType.String;
+                        prm.ParameterName = "@UserName";
+                        prm.Value = strUserName;
+                        cmd.Parameters.Add(prm);
+                        prm = cmd.CreateParameter();
+                        prm.DbType = DbType.String;
+                        prm.ParameterName = "@UserNameHidden";
+                        prm.Value = strUserNameHidden;
+                        cmd.Parameters.Add(prm);
+                        db.ExecuteNonQuery(cmd, transaction);
+                    }
                 }
                 else
                 {
@@ -2080,21 +2140,20 @@ namespace Group_Administrator
         }
 
         /// <summary>
-        /// This adds or refreshes a user, its group and their membership in one transaction. It
-        /// returns the result of the last step.
+        /// This adds a user, its group and their membership, each where missing, in one
+        /// transaction. It returns the result of the last step.
         /// </summary>
         public bool AddUpdateUserOptionFileData(Database db, DbTransaction transaction, string strUserName, string strUserGroup)
         {
             bool blnResult = false;
             try
             {               
-                // The user name is passed as its own hidden key. An existing user is therefore
-                // updated, with all three descriptions reset to empty, and a new one is inserted.
-                blnResult = AddUpdateUserName(db, transaction, strUserName, string.Empty, string.Empty, string.Empty, strUserName);
-                // The group is upserted the same way, with MaxLic 0 and an empty description.
-                // Renaming a group to its own name also reruns the wildcard update, which changes
-                // nothing.
-                blnResult = AddUpdateUserGroupName(db, transaction, strUserGroup, string.Empty, 0, strUserGroup);
+                // Only a user or group that is not stored yet is inserted, with empty
+                // descriptions and MaxLic 0; one that exists keeps its descriptions and limit.
+                if (!RowExists(db, transaction, "tblUserDetails", "UserName", strUserName))
+                    blnResult = AddUpdateUserName(db, transaction, strUserName, string.Empty, string.Empty, string.Empty, string.Empty);
+                if (!RowExists(db, transaction, "tblGroups", "GroupName", strUserGroup))
+                    blnResult = AddUpdateUserGroupName(db, transaction, strUserGroup, string.Empty, 0, string.Empty);
                 // An empty hidden group means membership is only added, never moved. An existing
                 // membership in another group remains.
                 blnResult = AddUpdateUserNameGroupJunction(db, transaction, strUserName, strUserGroup, string.Empty);
@@ -2108,19 +2167,19 @@ namespace Group_Administrator
         }
 
         /// <summary>
-        /// The host counterpart of AddUpdateUserOptionFileData, built from the same three upserts.
+        /// The host counterpart of AddUpdateUserOptionFileData, built from the same three steps.
         /// </summary>
         public bool AddUpdateHostOptionFileData(Database db, DbTransaction transaction, string strHostName, string strHostGroup)
         {
             bool blnResult = false;
             try
             {
-                // The host is matched on its name with empty old addresses. Rows whose stored
-                // addresses are NULL or empty match and are updated; any other row causes a new
-                // insert with empty descriptions and addresses.
-                blnResult = AddUpdateHostName(db, transaction, strHostName, string.Empty, string.Empty, string.Empty, string.Empty, strHostName, string.Empty, string.Empty);
-                // Host groups are upserted by name with MaxLic 0.
-                blnResult = AddUpdateUserHostGroupName(db, transaction, strHostGroup, string.Empty, 0, strHostGroup);
+                // As for users, only a host or host group that is not stored yet is inserted; one
+                // that exists keeps its descriptions, addresses and limit.
+                if (!RowExists(db, transaction, "tblHostDetails", "HostName", strHostName))
+                    blnResult = AddUpdateHostName(db, transaction, strHostName, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty);
+                if (!RowExists(db, transaction, "tblHostGroups", "HostGroupName", strHostGroup))
+                    blnResult = AddUpdateUserHostGroupName(db, transaction, strHostGroup, string.Empty, 0, string.Empty);
                 // This adds the host to the group only when that pair is not already present.
                 blnResult = AddUpdateUserNameHostGroupJunction(db, transaction, strHostName, strHostGroup, string.Empty);
             }
@@ -2130,6 +2189,21 @@ namespace Group_Administrator
                 throw;
             }
             return blnResult;
+        }
+
+        /// <summary>
+        /// True when the table holds a row whose column equals the value. The table and column are
+        /// the caller's own constants.
+        /// </summary>
+        private bool RowExists(Database db, DbTransaction transaction, string strTable, string strColumn, string strValue)
+        {
+            DbCommand cmd = db.GetSqlStringCommand(SetLanguageToQuery(db, "SELECT Count(" + strColumn + ") FROM " + strTable + " WHERE " + strColumn + "=@Value"));
+            DbParameter prm = cmd.CreateParameter();
+            prm.DbType = DbType.String;
+            prm.ParameterName = "@Value";
+            prm.Value = strValue;
+            cmd.Parameters.Add(prm);
+            return Convert.ToInt32(db.ExecuteScalar(cmd, transaction)) > 0;
         }
 
         public DataSet GetWildcardList(string strItemType)

@@ -359,7 +359,8 @@ namespace Group_Administrator
                                             // A line containing " \" continues onto the following
                                             // lines. Every following line that contains a
                                             // backslash is appended, and the first line without
-                                            // one ends the entry and is appended too. For example,
+                                            // one ends the entry and is appended too, unless the
+                                            // file ends first. For example,
                                             // "USER_GROUP g1 a \" followed by "b c" becomes
                                             // "USER_GROUP g1 a  b c". Backslashes are stripped at
                                             // each step, and quotes are stripped only when lines
@@ -371,23 +372,22 @@ namespace Group_Administrator
                                                 // i is advanced past the joined lines, so the outer
                                                 // loop resumes after the last line of this entry.
                                                 i++;
-                                                while (loStreamReader[i].ToString().Contains("\\"))
+                                                while (i < loStreamReader.Count && loStreamReader[i].ToString().Contains("\\"))
                                                 {
                                                     strnew = strnew + " " + loStreamReader[i].ToString();
                                                     strnew = strnew.Replace("\\", "");
                                                     i++;                                                    
                                                 }
-                                                strnew = strnew + " " + loStreamReader[i].ToString();
+                                                if (i < loStreamReader.Count)
+                                                    strnew = strnew + " " + loStreamReader[i].ToString();
                                                 strnew = strnew.Replace("\"", "");                                               
                                                 strLine = strnew;
                                             }
                                             strLine = strLine.Trim();
-                                            // Splitting on a single space turns runs of spaces
-                                            // into empty tokens. Those tokens are skipped by the
-                                            // Trim() checks below. Token 0 is the keyword, token 1
-                                            // is the group name, and tokens 2 onward are the
-                                            // members.
-                                            strArrCols = strLine.Split(Convert.ToChar(" "));
+                                            // Runs of spaces give no empty tokens. Token 0 is the
+                                            // keyword, token 1 is the group name, and tokens 2
+                                            // onward are the members.
+                                            strArrCols = strLine.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
                                             if (grpPanelAdministrator.Text == "User")
                                             {
                                                 // The title of the first column tells which list is
@@ -488,18 +488,19 @@ namespace Group_Administrator
                                                 string strnew = strLine;
                                                 strnew = strnew.Replace("\\", "");
                                                 i++;
-                                                while (loStreamReader[i].ToString().Contains("\\"))
+                                                while (i < loStreamReader.Count && loStreamReader[i].ToString().Contains("\\"))
                                                 {
                                                     strnew = strnew + " " + loStreamReader[i].ToString();
                                                     strnew = strnew.Replace("\\", "");
                                                     i++;
                                                 }
-                                                strnew = strnew + " " + loStreamReader[i].ToString();
+                                                if (i < loStreamReader.Count)
+                                                    strnew = strnew + " " + loStreamReader[i].ToString();
                                                 strnew = strnew.Replace("\"", "");
                                                 strLine = strnew;
                                             }
                                             strLine = strLine.Trim();
-                                            strArrCols = strLine.Split(Convert.ToChar(" "));
+                                            strArrCols = strLine.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
                                             if (grpPanelAdministrator.Text == "Host")
                                             {
                                                 if (gridGroupAdmin.Columns[0].Title == "Host Group Name")

@@ -35,8 +35,9 @@ namespace Group_Administrator
             // This handler saves the records of the panel that strCurrentItem names. Nothing
             // happens, not even a message, unless grpPanelAdministrator is enabled and
             // gridGroupAdmin is visible. The list-box tabs pass through the same gate, so they
-            // save only while the grid is visible and holds at least one row. Each case catches
-            // its own exceptions. Anything thrown outside those blocks, such as a failure in
+            // save only while the grid is visible and holds at least one row. Each case rolls
+            // back its own transaction on an exception and passes it on. That exception, and
+            // anything thrown outside those blocks, such as a failure in
             // DatabaseFactory.CreateDatabase or in Open, falls through to the catch at the end of
             // this method and is shown in a message box.
             try
@@ -122,8 +123,8 @@ namespace Group_Administrator
                                     var objFeatureAddOrUpdate = objSqlConnection.BeginTransaction();
                                     // An exception from any row, or from Commit, lands in the
                                     // catch below. That catch rolls back every row of this save
-                                    // and does not rethrow, so the outer handler shows no message
-                                    // and the reload and flag reset below still run.
+                                    // and rethrows, so the outer handler shows the message and the
+                                    // reload and flag reset below are skipped.
                                     try
                                     {
                                         // DataRow here is Xceed.Grid.DataRow, through the alias at
@@ -195,6 +196,7 @@ namespace Group_Administrator
                                         // If Rollback itself throws, that exception escapes to the
                                         // outer catch and is shown there.
                                         objFeatureAddOrUpdate.Rollback();
+                                        throw;
                                     }
 
                                     // Reload the feature grid
@@ -206,8 +208,8 @@ namespace Group_Administrator
                                         btnFeature_Click(sender, null);
                                     }
 
-                                    // The flag is cleared after every save of this panel, whether
-                                    // the commit succeeded or was rolled back.
+                                    // The flag is cleared after every committed save of this
+                                    // panel.
                                     bNewRowAddCheck = false;
                                     break;
 
@@ -219,7 +221,7 @@ namespace Group_Administrator
                                     // Setup a database transaction for the InsertFeatureGroup insert block
                                     var objFeatureGroupAddOrUpdate = objSqlConnection.BeginTransaction();
                                     // One failing row rolls back all rows of this save, and the
-                                    // exception is not shown.
+                                    // exception is shown.
                                     try
                                     {
                                         foreach (DataRow dr in gridGroupAdmin.DataRows)
@@ -269,6 +271,7 @@ namespace Group_Administrator
                                     catch
                                     {
                                         objFeatureGroupAddOrUpdate.Rollback();
+                                        throw;
                                     }
 
                                     // Reload the feature group grid
@@ -365,6 +368,7 @@ namespace Group_Administrator
                                     catch
                                     {
                                         objFeatureAndFeatureGroupAddOrUpdate.Rollback();
+                                        throw;
                                     }
 
                                     // Reload the feature and group grid
@@ -447,6 +451,7 @@ namespace Group_Administrator
                                     catch
                                     {
                                         objWildcardFeatureAddOrUpdate.Rollback();
+                                        throw;
                                     }
 
                                     // Reload the wildcard feature grid
@@ -470,7 +475,7 @@ namespace Group_Administrator
                                         // Setup a database transaction
                                         var objFeatureName = objSqlConnection.BeginTransaction();
                                         // One failing pair rolls back every pair of this save, and
-                                        // no message is shown.
+                                        // the exception is shown.
                                         try
                                         {
                                             // A foreach with a string loop variable casts each
@@ -499,11 +504,12 @@ namespace Group_Administrator
                                         catch
                                         {
                                             objFeatureName.Rollback();
+                                            throw;
                                         }
                                     }
 
-                                    // This runs after every save of this tab, whether or not
-                                    // anything was selected or committed, and it is not gated by
+                                    // This runs after every save of this tab that did not fail,
+                                    // whether or not anything was selected, and it is not gated by
                                     // IsGridReloadAllowed.
                                     FeatureAndFeatureGroupList();
 
@@ -571,6 +577,7 @@ namespace Group_Administrator
                                     catch
                                     {
                                         objServerAddOrUpdate.Rollback();
+                                        throw;
                                     }
 
                                     // Reload the server grid
@@ -646,6 +653,7 @@ namespace Group_Administrator
                                     catch
                                     {
                                         objServerGroupAddOrUpdate.Rollback();
+                                        throw;
                                     }
 
                                     // Reload the server group grid
@@ -732,6 +740,7 @@ namespace Group_Administrator
                                     catch
                                     {
                                         objServerAndServerGroupAddOrUpdate.Rollback();
+                                        throw;
                                     }
 
                                     // Reload the server and group grid
@@ -816,6 +825,7 @@ namespace Group_Administrator
                                     catch
                                     {
                                         objWildcardServerAddOrUpdate.Rollback();
+                                        throw;
                                     }
 
                                     // Reload the wildcard server grid
@@ -841,7 +851,7 @@ namespace Group_Administrator
                                     {
                                         // Setup a database transaction
                                         var objServerName = objSqlConnection.BeginTransaction();
-                                        // One failing pair rolls back every pair, and no message
+                                        // One failing pair rolls back every pair, and the exception
                                         // is shown.
                                         try
                                         {
@@ -870,13 +880,14 @@ namespace Group_Administrator
                                         catch
                                         {
                                             objServerName.Rollback();
+                                            throw;
                                         }
 
                                        
                                     }
 
-                                    // This runs after every save of this tab, whatever the
-                                    // selection or outcome, with no IsGridReloadAllowed check.
+                                    // This runs after every save of this tab that did not fail,
+                                    // whatever the selection, with no IsGridReloadAllowed check.
                                     ServerAndServerGroupList();
 
                                     bNewRowAddCheck = false;
@@ -968,6 +979,7 @@ namespace Group_Administrator
                                     catch
                                     {
                                         objUserAddOrUpdate.Rollback();
+                                        throw;
                                     }
 
                                     // Reload the user grid
@@ -1049,6 +1061,7 @@ namespace Group_Administrator
                                     catch
                                     {
                                         objUserGroupAddOrUpdate.Rollback();
+                                        throw;
                                     }
 
                                     // Reload the user group grid
@@ -1137,6 +1150,7 @@ namespace Group_Administrator
                                     catch
                                     {
                                         objUserAndUserGroupAddOrUpdate.Rollback();
+                                        throw;
                                     }
 
                                     // Reload the user and group grid
@@ -1214,6 +1228,7 @@ namespace Group_Administrator
                                     catch
                                     {
                                         objWildcardUserAddOrUpdate.Rollback();
+                                        throw;
                                     }
 
                                     // Reload the wildcard user grid
@@ -1240,7 +1255,7 @@ namespace Group_Administrator
                                     // Setup a database transaction
                                     var objUserOrUserGroupJunction = objSqlConnection.BeginTransaction();
                                     // Any failure in either branch rolls back everything written
-                                    // in this transaction, and no message is shown.
+                                    // in this transaction, and the exception is shown.
                                     try
                                     {
                                         // Ensure the list box controls for the user and userGroup have selected items
@@ -1320,10 +1335,11 @@ namespace Group_Administrator
                                     {
                                      
                                         objUserOrUserGroupJunction.Rollback();
+                                        throw;
                                     }
 
-                                    // This runs after every save of this tab, whether the save was
-                                    // committed, rolled back or empty.
+                                    // This runs after every save of this tab that was committed,
+                                    // even an empty one.
                                     UserListBox();
 
                                     bNewRowAddCheck = false;
@@ -1443,6 +1459,7 @@ namespace Group_Administrator
                                     catch
                                     {
                                         objHostAddOrUpdate.Rollback();
+                                        throw;
                                     }
 
                                     // Reload the host grid
@@ -1515,6 +1532,7 @@ namespace Group_Administrator
                                     catch
                                     {
                                         objHostGroupAddOrUpdate.Rollback();
+                                        throw;
                                     }
 
                                     // Reload the host group grid
@@ -1600,6 +1618,7 @@ namespace Group_Administrator
                                     catch
                                     {
                                         objHostAndHostGroupAddOrUpdate.Rollback();
+                                        throw;
                                     }
 
                                     // Reload the host and group grid
@@ -1698,6 +1717,7 @@ namespace Group_Administrator
                                     catch
                                     {
                                         objWildcardHostAddOrUpdate.Rollback();
+                                        throw;
                                     }
 
                                     // Reload the wildcard host grid
@@ -1722,7 +1742,7 @@ namespace Group_Administrator
                                     // Setup a database transaction
                                     var objHostOrHostGroupJunction = objSqlConnection.BeginTransaction();
                                     // Any failure in either branch rolls back everything in this
-                                    // transaction, and no message is shown.
+                                    // transaction, and the exception is shown.
                                     try
                                     {
                                         // Ensure the list box controls for the host and host group have selected items
@@ -1788,10 +1808,10 @@ namespace Group_Administrator
                                     catch
                                     {
                                         objHostOrHostGroupJunction.Rollback();
+                                        throw;
                                     }
 
-                                    // This runs after every save of this tab, whatever the
-                                    // outcome.
+                                    // This runs after every save of this tab that did not fail.
                                     HostListBox();
 
                                     bNewRowAddCheck = false;
@@ -1820,7 +1840,7 @@ namespace Group_Administrator
             {
                 // This reports any exception not caught by a case's own handler, such as a failure
                 // creating the database object or opening the connection. Failures inside a case's
-                // transaction are rolled back there and never reach this point.
+                // transaction are rolled back there and then shown here.
                 DevComponents.DotNetBar.MessageBoxEx.Show(this, exp.Message, "FENROTOR Group Admin",
                                                           MessageBoxButtons.OK,
                                                           MessageBoxIcon.Information);

@@ -137,9 +137,10 @@ namespace Group_Administrator
                 comboEditor2 = new ComboBoxEditor();
                 templateComboBox2 = new WinComboBox();
 
-                // The server choices come from the assignment list just loaded, so the filtered
-                // view offers only the servers it shows. With no rows the column is locked, since
-                // an empty drop-down would give nothing to pick.
+                // The server choices are every stored server, once each, in both views. With no
+                // servers the column is locked, since an empty drop-down would give nothing to
+                // pick.
+                ds = objclsGroupAdminData.GetServerNameList();
                 if (ds.Tables[0].Rows.Count > 0)
                 {
                     foreach (System.Data.DataRow row in ds.Tables[0].Rows)

@@ -15,7 +15,7 @@ namespace Group_Administrator
                     {
                         if (gridGroupAdmin.CurrentCell.ParentColumn.Title == "Wildcard")
                         {
-                            if (!gridGroupAdmin.CurrentCell.Value.ToString().Contains("*") && !gridGroupAdmin.CurrentCell.Value.ToString().Contains("?"))
+                            if (!Convert.ToString(gridGroupAdmin.CurrentCell.Value).Contains("*") && !Convert.ToString(gridGroupAdmin.CurrentCell.Value).Contains("?"))
                             {
                                 DevComponents.DotNetBar.MessageBoxEx.Show(this, "Please enter valid wildcard value.", "FENROTOR Group Admin", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
                                 dataRowTemplate1.CellValueChanged -= new System.EventHandler(this.dataRowTemplate1_CellValueChanged);

@@ -374,7 +374,8 @@ namespace Group_Administrator
         #region === Check Value Method ===
         /// <summary>
         /// Returns true when any row's cell in strColumnName equals strCheckValue exactly, with
-        /// case counting. It stops at the first match and returns false for an empty collection.
+        /// case counting; a null cell reads as empty. It stops at the first match and returns false
+        /// for an empty collection.
         /// </summary>
         private bool CheckValue(Xceed.Grid.Collections.DataRowList DRCollection, string strColumnName, string strCheckValue)
         {
@@ -382,7 +383,7 @@ namespace Group_Administrator
 
             foreach(Xceed.Grid.DataRow d in DRCollection)
             {
-                if(d.Cells[strColumnName].Value.ToString() == strCheckValue)
+                if(Convert.ToString(d.Cells[strColumnName].Value) == strCheckValue)
                 {
                     bCheck = true;
                     break;
@@ -424,11 +425,11 @@ namespace Group_Administrator
                         // the non-wildcard rules.
                         if (strCurrentItem == "Wildcard Feature")
                         {
-                            // Only the later row's cells are null-checked; a later row with a null
-                            // cell is skipped rather than compared.
-                            if (result2.Cells[1].Value != null)
+                            // Both rows' cells are null-checked; a pair with a null cell is
+                            // skipped rather than compared.
+                            if (result2.Cells[1].Value != null && result1.Cells[1].Value != null)
                                 if (result1.Cells[1].Value.ToString() == result2.Cells[1].Value.ToString())
-                                    if (result2.Cells[3].Value != null)
+                                    if (result2.Cells[3].Value != null && result1.Cells[3].Value != null)
                                         if (result1.Cells[3].Value.ToString() == result2.Cells[3].Value.ToString())
                                         {
                                             result2.Remove();
@@ -438,9 +439,9 @@ namespace Group_Administrator
                         }
                         else if (strCurrentItem == "Wildcard Host")
                         {
-                            if (result2.Cells[1].Value != null)
+                            if (result2.Cells[1].Value != null && result1.Cells[1].Value != null)
                                 if (result1.Cells[1].Value.ToString() == result2.Cells[1].Value.ToString())
-                                    if (result2.Cells[4].Value != null)
+                                    if (result2.Cells[4].Value != null && result1.Cells[4].Value != null)
                                         if (result1.Cells[4].Value.ToString() == result2.Cells[4].Value.ToString())
                                         {
                                             result2.Remove();
@@ -449,9 +450,9 @@ namespace Group_Administrator
                         }
                         else if (strCurrentItem == "Wildcard Server")
                         {
-                            if (result2.Cells[1].Value != null)
+                            if (result2.Cells[1].Value != null && result1.Cells[1].Value != null)
                                 if (result1.Cells[1].Value.ToString() == result2.Cells[1].Value.ToString())
-                                    if (result2.Cells[3].Value != null)
+                                    if (result2.Cells[3].Value != null && result1.Cells[3].Value != null)
                                         if (result1.Cells[3].Value.ToString() == result2.Cells[3].Value.ToString())
                                         {
                                             result2.Remove();
@@ -460,9 +461,9 @@ namespace Group_Administrator
                         }
                         else
                         {
-                            if (result2.Cells[1].Value != null)
+                            if (result2.Cells[1].Value != null && result1.Cells[1].Value != null)
                                 if (result1.Cells[1].Value.ToString() == result2.Cells[1].Value.ToString())
-                                    if (result2.Cells[3].Value != null)
+                                    if (result2.Cells[3].Value != null && result1.Cells[3].Value != null)
                                         if (result1.Cells[3].Value.ToString() == result2.Cells[3].Value.ToString())
                                         {
                                             result2.Remove();

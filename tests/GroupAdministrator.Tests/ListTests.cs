@@ -8,7 +8,7 @@ namespace GroupAdministrator.Tests
     /// <summary>
     /// Features, servers, users and hosts, and their groups: each list shows the stored rows, takes
     /// a new row through the insertion row and a rename through the hidden previous-name column on
-    /// Save, and deletes the selected rows after its prompt.
+    /// Save (memberships follow the new name), and deletes the selected rows after its prompt.
     /// </summary>
     [Collection("Group Administrator database")]
     public class ListTests
@@ -24,24 +24,30 @@ namespace GroupAdministrator.Tests
         public void FeaturesAreAddedRenamedAndDeleted()
         {
             standIn.Execute("INSERT INTO tblAppName (AppName, Description, MaxLic) VALUES ('FT_OLD', 'old', 1), ('FT_GONE', 'gone', 2)");
+            standIn.Execute("INSERT INTO tblAppGroupsJunction (AppName, AppGroupName) VALUES ('FT_OLD', 'ft_group')");
             AddRenameDelete("Feature", "Feature", "Feature Name", "FT_", "Feature Description", "new", "Override Available Licenses", "3");
             Assert.Equal(new[] { "FT_NEW,new,3", "FT_RENAMED,edited,1" }, standIn.Table("SELECT AppName, Description, MaxLic FROM tblAppName WHERE AppName LIKE 'FT%'"));
+            Assert.Equal(new[] { "FT_RENAMED" }, standIn.Table("SELECT AppName FROM tblAppGroupsJunction WHERE AppGroupName = 'ft_group'"));
         }
 
         [Fact]
         public void ServersAreAddedRenamedAndDeleted()
         {
             standIn.Execute("INSERT INTO tblServerNames (ServerName, Description, MaxLic) VALUES ('SV_OLD', 'old', 1), ('SV_GONE', 'gone', 2)");
+            standIn.Execute("INSERT INTO tblServerGroupsJunction (ServerName, ServerGroupName) VALUES ('SV_OLD', 'sv_group')");
             AddRenameDelete("Server", "Server", "Server Name", "SV_", "Server Description", "new", "Override Available Licenses", "3");
             Assert.Equal(new[] { "SV_NEW,new,3", "SV_RENAMED,edited,1" }, standIn.Table("SELECT ServerName, Description, MaxLic FROM tblServerNames WHERE ServerName LIKE 'SV%'"));
+            Assert.Equal(new[] { "SV_RENAMED" }, standIn.Table("SELECT ServerName FROM tblServerGroupsJunction WHERE ServerGroupName = 'sv_group'"));
         }
 
         [Fact]
         public void UsersAreAddedRenamedAndDeleted()
         {
             standIn.Execute("INSERT INTO tblUserDetails (UserName, UserDescription1, UserDescription2, UserDescription3) VALUES ('US_OLD', 'a', 'b', 'c'), ('US_GONE', '', '', '')");
+            standIn.Execute("INSERT INTO tblUserNameGroup (UserName, GroupId) VALUES ('US_OLD', 9001)");
             AddRenameDelete("User", "User", "User Name", "US_", "User Description1", "d1", "User Description3", "d3");
             Assert.Equal(new[] { "US_NEW,d1,,d3", "US_RENAMED,edited,b,c" }, standIn.Table("SELECT UserName, UserDescription1, UserDescription2, UserDescription3 FROM tblUserDetails WHERE UserName LIKE 'US%'"));
+            Assert.Equal(new[] { "US_RENAMED" }, standIn.Table("SELECT UserName FROM tblUserNameGroup WHERE GroupId = 9001"));
         }
 
         [Fact]

@@ -59,6 +59,21 @@ namespace GroupAdministrator.Tests
             Assert.Equal(new[] { "HM_B,HM_G2", "HM_C,HM_G2" }, standIn.Table("SELECT m.HostName, g.HostGroupName FROM tblUserNameHostGroup m JOIN tblHostGroups g ON m.HostGroupId = g.HostGroupId WHERE m.HostName LIKE 'HM%'"));
         }
 
+        [Fact]
+        public void EachServerIsOfferedOnce()
+        {
+            standIn.Execute("INSERT INTO tblServerNames (ServerName) VALUES ('SO_A'), ('SO_B')");
+            standIn.Execute("INSERT INTO tblServerGroups (ServerGroupName) VALUES ('SO_G1'), ('SO_G2')");
+            standIn.Execute("INSERT INTO tblServerGroupsJunction (ServerName, ServerGroupName) VALUES ('SO_A', 'SO_G1'), ('SO_A', 'SO_G2'), ('SO_B', 'SO_G1')");
+            Form form = Open();
+            ClickTab(form, "Server Group", "Server");
+            Click(form, "Server and Group");
+            DataGridView view = Controls(Grid(form)).OfType<DataGridView>().Single();
+            var names = (DataGridViewComboBoxColumn)view.Columns.Cast<DataGridViewColumn>().Single(column => column.HeaderText == "Server Name");
+            Assert.Equal(new[] { "SO_A", "SO_B" }, names.Items.Cast<string>().Where(name => name.StartsWith("SO_")));
+            Close(form);
+        }
+
         /// <summary>
         /// Members A-D, groups G1 and G2, B in G1. On all members: A's row takes member C and group
         /// G2, B's group becomes None. Then on those in no group, B takes G2 and leaves the list.

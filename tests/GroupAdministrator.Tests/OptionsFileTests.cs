@@ -43,9 +43,48 @@ namespace GroupAdministrator.Tests
             File.Delete(file);
         }
 
+        /// <summary>
+        /// Runs of spaces and a last line that ends in a continuation are read; a group or user
+        /// stored already keeps its description and limit.
+        /// </summary>
+        [Fact]
+        public void UserGroupLinesBecomePairsOnTheListsTab()
+        {
+            standIn.Execute("INSERT INTO tblGroups (GroupName, GroupDescription, MaxLic) VALUES ('OL_G1', 'ol kept', 7)");
+            standIn.Execute("INSERT INTO tblUserDetails (UserName, UserDescription1) VALUES ('ol_a', 'ol kept')");
+            string file = Write("USER_GROUP  OL_G1  ol_a", "GROUP OL_G2 ol_b \\");
+            Form form = Open();
+            var shown = ClickTab(form, "User Group", "Lists");
+            shown.AddRange(Click(form, "Read from Options File", file));
+            Assert.Equal(new[] { "ol_a,OL_G1", "ol_b,OL_G2" }, Rows(form).Select(row => row["User Name"] + "," + row["User Group Name"]).OrderBy(row => row));
+            shown.AddRange(Click(form, "Save"));
+            Assert.Equal(new[] { "OL_G1,ol kept,7", "OL_G2,,0" }, standIn.Table("SELECT GroupName, GroupDescription, MaxLic FROM tblGroups WHERE GroupName LIKE 'OL%'"));
+            Assert.Equal(new[] { "ol_a,ol kept", "ol_b," }, standIn.Table("SELECT UserName, UserDescription1 FROM tblUserDetails WHERE UserName LIKE 'ol%'"));
+            Assert.Empty(Messages(shown));
+            Close(form);
+            File.Delete(file);
+        }
+
+        /// <summary>A row the user started without a name does not stop the import.</summary>
+        [Fact]
+        public void UserLinesAreReadBesideARowWithoutAName()
+        {
+            string file = Write("GROUP ON_G on_a");
+            Form form = Open();
+            ClickTab(form, "User Group", "User");
+            Click(form, "User");
+            Add(form, "User Description1", "no name yet");
+            Assert.Equal(new[] { "Do you want to save the changes?" }, Messages(Click(form, "Read from Options File", "No", file)));
+            Assert.NotEqual(-1, IndexOf(form, "User Name", "on_a"));
+            Close(form);
+            File.Delete(file);
+        }
+
         [Fact]
         public void HostGroupLinesBecomePairsOnTheListsTab()
         {
+            standIn.Execute("INSERT INTO tblHostGroups (HostGroupName, HostGroupDescription, MaxLic) VALUES ('OH_G2', 'oh kept', 7)");
+            standIn.Execute("INSERT INTO tblHostDetails (HostName, HostDescription1, HostIPv4) VALUES ('oh_a', 'oh kept', '10.0.0.5')");
             string file = Write("HOST_GROUP OH_G1 oh_a oh_b \\", "oh_c", "GROUP OH_X oh_x", "HOST_GROUP OH_G2 oh_a");
             Form form = Open();
             var shown = ClickTab(form, "Host Group", "Lists");
@@ -54,6 +93,8 @@ namespace GroupAdministrator.Tests
             shown.AddRange(Click(form, "Save"));
             Assert.Equal(new[] { "oh_a,OH_G1", "oh_a,OH_G2", "oh_b,OH_G1", "oh_c,OH_G1" }, standIn.Table("SELECT m.HostName, g.HostGroupName FROM tblUserNameHostGroup m JOIN tblHostGroups g ON m.HostGroupId = g.HostGroupId WHERE m.HostName LIKE 'oh%'"));
             Assert.Contains("oh_c", Items(form, "Host"));
+            Assert.Equal(new[] { "OH_G1,,0", "OH_G2,oh kept,7" }, standIn.Table("SELECT HostGroupName, HostGroupDescription, MaxLic FROM tblHostGroups WHERE HostGroupName LIKE 'OH%'"));
+            Assert.Equal(new[] { "oh_a,oh kept,10.0.0.5" }, standIn.Table("SELECT HostName, HostDescription1, HostIPv4 FROM tblHostDetails WHERE HostName = 'oh_a'"));
             Assert.Empty(Messages(shown));
             Close(form);
             File.Delete(file);

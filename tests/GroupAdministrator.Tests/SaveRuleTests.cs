@@ -48,6 +48,33 @@ namespace GroupAdministrator.Tests
             Close(form);
         }
 
+        /// <summary>A rule row still without a group is skipped by the duplicate check and the save.</summary>
+        [Fact]
+        public void RuleRowsWithoutAGroupAreLeftOut()
+        {
+            standIn.Execute("INSERT INTO tblAppGroups (AppGroupName) VALUES ('DN_G')");
+            Form form = Open();
+            Click(form, "Wildcard Feature");
+            Add(form, "Wildcard", "dn_a*");
+            Add(form, "Wildcard", "dn_a*", "Item Group", "DN_G");
+            Assert.Empty(Messages(Click(form, "Save")));
+            Assert.Equal(new[] { "dn_a*,DN_G" }, standIn.Table("SELECT Wildcard, ItemGroup FROM tblWildcard WHERE Wildcard LIKE 'dn%'"));
+            Close(form);
+        }
+
+        /// <summary>A save the database refuses is reported, and the grid keeps the user's rows.</summary>
+        [Fact]
+        public void ARefusedSaveIsReported()
+        {
+            Form form = Open();
+            Click(form, "Feature");
+            Add(form, "Feature Name", "SF_LOGGED", "Feature Description", "typed");
+            standIn.Execute("INSERT INTO tblAppName (AppName) VALUES ('SF_LOGGED')");
+            Assert.Single(Messages(Click(form, "Save")));
+            Assert.Equal("typed", Row(form, "Feature Name", "SF_LOGGED")["Feature Description"]);
+            Close(form);
+        }
+
         /// <summary>A row pending when the user leaves the list is saved if the user says Yes to the prompt.</summary>
         [Fact]
         public void PendingRowsAreSavedWhenTheUserSaysSoOnLeavingTheList()
