@@ -81,11 +81,11 @@ namespace Group_Administrator
                                     }
                                     catch (Exception ex)
                                     {
-                                        // On any failure the batch is rolled back and the grid
-                                        // rows are kept. No message is shown from here. If
-                                        // Rollback itself throws, the outer catch reports it.
+                                        // On any failure the batch is rolled back, the grid
+                                        // rows are kept, and the outer catch reports the error,
+                                        // or Rollback's own if Rollback itself throws.
                                         tran.Rollback();
-                                        break;
+                                        throw;
                                     }
                                 case "Feature Group":
                                     tran = conn.BeginTransaction();
@@ -102,7 +102,7 @@ namespace Group_Administrator
                                     catch (Exception ex)
                                     {
                                         tran.Rollback();
-                                        break;
+                                        throw;
                                     }
                                 case "Wildcard Feature":
                                     tran = conn.BeginTransaction();
@@ -123,7 +123,7 @@ namespace Group_Administrator
                                     catch (Exception ex)
                                     {
                                         tran.Rollback();
-                                        break;
+                                        throw;
                                     }
                                 case "tabFeatureAndGroup":
                                     tran = conn.BeginTransaction();
@@ -144,7 +144,7 @@ namespace Group_Administrator
                                     catch (Exception ex)
                                     {
                                         tran.Rollback();
-                                        break;
+                                        throw;
                                     }
                                 case "Server":
                                     tran = conn.BeginTransaction();
@@ -161,7 +161,7 @@ namespace Group_Administrator
                                     catch (Exception ex)
                                     {
                                         tran.Rollback();
-                                        break;
+                                        throw;
                                     }
                                 case "Server Group":
                                     tran = conn.BeginTransaction();
@@ -178,7 +178,7 @@ namespace Group_Administrator
                                     catch (Exception ex)
                                     {
                                         tran.Rollback();
-                                        break;
+                                        throw;
                                     }
                                 case "Wildcard Server":
                                     tran = conn.BeginTransaction();
@@ -196,7 +196,7 @@ namespace Group_Administrator
                                     catch (Exception ex)
                                     {
                                         tran.Rollback();
-                                        break;
+                                        throw;
                                     }
                                 case "tabServerAndGroupList":
                                     tran = conn.BeginTransaction();
@@ -216,7 +216,7 @@ namespace Group_Administrator
                                     catch (Exception ex)
                                     {
                                         tran.Rollback();
-                                        break;
+                                        throw;
                                     }
                                 case "User":
                                     tran = conn.BeginTransaction();
@@ -233,7 +233,7 @@ namespace Group_Administrator
                                     catch (Exception ex)
                                     {
                                         tran.Rollback();
-                                        break;
+                                        throw;
                                     }
                                 case "User Group":
                                     tran = conn.BeginTransaction();
@@ -250,7 +250,7 @@ namespace Group_Administrator
                                     catch (Exception ex)
                                     {
                                         tran.Rollback();
-                                        break;
+                                        throw;
                                     }
                                 case "Wildcard User":
                                     tran = conn.BeginTransaction();
@@ -268,7 +268,7 @@ namespace Group_Administrator
                                     catch (Exception ex)
                                     {
                                         tran.Rollback();
-                                        break;
+                                        throw;
                                     }
                                 case "tabUserAndGroupList":
                                     tran = conn.BeginTransaction();
@@ -288,7 +288,7 @@ namespace Group_Administrator
                                     catch (Exception ex)
                                     {
                                         tran.Rollback();
-                                        break;
+                                        throw;
                                     }
                                 case "Host":
                                     tran = conn.BeginTransaction();
@@ -305,7 +305,7 @@ namespace Group_Administrator
                                     catch (Exception ex)
                                     {
                                         tran.Rollback();
-                                        break;
+                                        throw;
                                     }
                                 case "Host Group":
                                     tran = conn.BeginTransaction();
@@ -322,7 +322,7 @@ namespace Group_Administrator
                                     catch (Exception ex)
                                     {
                                         tran.Rollback();
-                                        break;
+                                        throw;
                                     }
                                 case "Wildcard Host":
                                     tran = conn.BeginTransaction();
@@ -340,7 +340,7 @@ namespace Group_Administrator
                                     catch (Exception ex)
                                     {
                                         tran.Rollback();
-                                        break;
+                                        throw;
                                     }
                                 case "tabHostAndGroupList":        
                                     tran = conn.BeginTransaction();
@@ -360,7 +360,7 @@ namespace Group_Administrator
                                     catch (Exception ex)
                                     {
                                         tran.Rollback();
-                                        break;
+                                        throw;
                                     }
                             }
                         }
@@ -370,8 +370,8 @@ namespace Group_Administrator
             }
             catch (Exception ex)
             {
-                // Errors from outside the per-list try blocks end up here. These include creating
-                // the database, opening the connection and beginning the transaction.
+                // Errors from the per-list try blocks, after their rollback, end up here, as do
+                // creating the database, opening the connection and beginning the transaction.
                 DevComponents.DotNetBar.MessageBoxEx.Show(this, ex.Message, "FENROTOR Group Admin", MessageBoxButtons.OK,
                     MessageBoxIcon.Asterisk);
             }

@@ -140,6 +140,8 @@ namespace Group_Administrator
                 //Populate a combo box for allowing selection of the app to associate with a group
                 comboEditor2 = new ComboBoxEditor();
                 templateComboBox2 = new WinComboBox();
+                // Every stored feature is offered, once each, in both views.
+                dsApps = objclsGroupAdminData.GetAppNameList();
                 if (dsApps.Tables[0].Rows.Count > 0)
                 {
                     foreach (DataRow row in dsApps.Tables[0].Rows)

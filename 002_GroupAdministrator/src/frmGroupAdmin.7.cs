@@ -154,11 +154,11 @@ namespace Group_Administrator
                     dataRowTemplate1.CellValueChanged += new EventHandler(this.dataRowTemplate1_CellValueChanged);
                 }
 
-                // User-name choices come from the same user/group result just loaded. A user
-                // listed in several groups appears once per row. With no rows, the column becomes
-                // read-only instead.
+                // User-name choices are every stored user, once each, in both views. With no
+                // users, the column becomes read-only instead.
                 comboEditor2 = new ComboBoxEditor();
                 templateComboBox2 = new WinComboBox();
+                dsObject = objclsGroupAdminData.GetUserList();
 
                 if (dsObject.Tables[0].Rows.Count > 0)
                 {

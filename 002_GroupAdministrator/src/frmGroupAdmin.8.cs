@@ -130,9 +130,10 @@ namespace Group_Administrator
                     dataRowTemplate1.CellValueChanged += dataRowTemplate1_CellValueChanged;
                 }
 
-                // Host name combo box
+                // Host name combo box: every stored host, once each, in both views
                 comboEditor2 = new Xceed.Grid.Editors.ComboBoxEditor();
                 templateComboBox2 = new Xceed.Editors.WinComboBox();
+                PackageDetails = objclsGroupAdminData.GetHostList();
                 if (PackageDetails.Tables[0].Rows.Count > 0)
                 {
                     foreach (System.Data.DataRow Dr in PackageDetails.Tables[0].Rows)
