@@ -40,6 +40,13 @@ namespace Group_Administrator
             // anything thrown outside those blocks, such as a failure in
             // DatabaseFactory.CreateDatabase or in Open, falls through to the catch at the end of
             // this method and is shown in a message box.
+            // Hidden cells hold each row's values as last saved. A case that fails has rolled its
+            // transaction back, so the catch at the end puts back the hidden values it changed.
+            var hiddenValues = new System.Collections.Generic.Dictionary<Xceed.Grid.Cell, object>();
+            foreach (DataRow dr in gridGroupAdmin.DataRows)
+                for (int i = 0; i < dr.Cells.Count; i++)
+                    if (dr.Cells[i].ParentColumn.Title.EndsWith(" Hidden"))
+                        hiddenValues[dr.Cells[i]] = dr.Cells[i].Value;
             try
             {
                 // Check to see if a panel has been activated
@@ -1841,6 +1848,8 @@ namespace Group_Administrator
                 // This reports any exception not caught by a case's own handler, such as a failure
                 // creating the database object or opening the connection. Failures inside a case's
                 // transaction are rolled back there and then shown here.
+                foreach (var hidden in hiddenValues)
+                    hidden.Key.Value = hidden.Value;
                 DevComponents.DotNetBar.MessageBoxEx.Show(this, exp.Message, "FENROTOR Group Admin",
                                                           MessageBoxButtons.OK,
                                                           MessageBoxIcon.Information);

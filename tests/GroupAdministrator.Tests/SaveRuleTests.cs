@@ -62,16 +62,24 @@ namespace GroupAdministrator.Tests
             Close(form);
         }
 
-        /// <summary>A save the database refuses is reported, and the grid keeps the user's rows.</summary>
+        /// <summary>
+        /// A save the database refuses is reported, and the grid keeps the user's rows; a rename
+        /// in it is still a rename when the corrected rows are saved again.
+        /// </summary>
         [Fact]
         public void ARefusedSaveIsReported()
         {
+            standIn.Execute("INSERT INTO tblAppName (AppName) VALUES ('SF_OLD')");
             Form form = Open();
             Click(form, "Feature");
+            Enter(form, IndexOf(form, "Feature Name", "SF_OLD"), "Feature Name", "SF_NEW");
             Add(form, "Feature Name", "SF_LOGGED", "Feature Description", "typed");
             standIn.Execute("INSERT INTO tblAppName (AppName) VALUES ('SF_LOGGED')");
             Assert.Single(Messages(Click(form, "Save")));
             Assert.Equal("typed", Row(form, "Feature Name", "SF_LOGGED")["Feature Description"]);
+            Enter(form, IndexOf(form, "Feature Name", "SF_LOGGED"), "Feature Name", "SF_FIXED");
+            Assert.Empty(Messages(Click(form, "Save")));
+            Assert.Equal(new[] { "SF_FIXED", "SF_LOGGED", "SF_NEW" }, standIn.Table("SELECT AppName FROM tblAppName WHERE AppName LIKE 'SF%' ORDER BY AppName"));
             Close(form);
         }
 
