@@ -1,5 +1,5 @@
 -- The tables that DSLS (004), the Group Administrator (002) and its wildcard library (003) read and write.
--- Columns and keys follow the code that uses them and the Access DDL in 004_DSLS/src/modADONET.vb; the
+-- Columns and keys follow the code that uses them and the Access DDL in DSLS/modADONET.vb; the
 -- keys are the ones the code relies on when it skips duplicates (error 2627).
 
 -- Names seen in the logs, with what the Group Administrator adds to them.
