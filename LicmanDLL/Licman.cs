@@ -29,10 +29,10 @@ namespace LicmanDLL
                 int numRows = 0;
                 bool HasNewRows = true;
                 string CurrentDateTime = string.Empty;
-                string RequestDate = string.Empty;
+                string RequestType = string.Empty;
                 string ProcessNumber = string.Empty;
                 string CurrentDateTime1 = string.Empty;
-                string RequestDate1 = string.Empty;
+                string RequestType1 = string.Empty;
                 string ProcessNumber1 = string.Empty;
                 string FilePath1 = string.Empty;
                 string ModuleNumber = string.Empty;
@@ -89,7 +89,7 @@ namespace LicmanDLL
                     for (; numRows < ObjAryListAllValue.Count; numRows++)
                     {
                         CurrentDateTime = string.Empty;
-                        RequestDate = string.Empty;
+                        RequestType = string.Empty;
                         StrHostname = string.Empty;
                         StrUserName = string.Empty;
                         ProcessNumber = string.Empty;
@@ -128,7 +128,7 @@ namespace LicmanDLL
                                 // becomes "23.05.12 10:15:00".
                                 CurrentDateTime = StrSplit[0].Trim().Substring(6, 2) + "." + StrSplit[0].Trim().Substring(3, 2) + "." + StrSplit[0].Trim().Substring(0, 2) + " " + StrSplit[1].Trim();
                                 StrHostname = StrSplit[3].Trim();
-                                RequestDate = StrSplit[4].Trim();
+                                RequestType = StrSplit[4].Trim();
                                 StrUserName = StrSplit[5].Trim();
                                 ProcessNumber = StrSplit[6].Trim();
                                 ModuleNumber = StrSplit[7].Trim();
@@ -139,7 +139,7 @@ namespace LicmanDLL
                             {
                                 CurrentDateTime = StrSplit[0].Trim() + " " + StrSplit[1].Trim();
                                 StrHostname = StrSplit[2].Trim();
-                                RequestDate = StrSplit[3].Trim();
+                                RequestType = StrSplit[3].Trim();
                                 StrUserName = StrSplit[4].Trim();
                                 ProcessNumber = StrSplit[5].Trim();
                                 ModuleNumber = StrSplit[6].Trim();
@@ -150,7 +150,7 @@ namespace LicmanDLL
                             DataRow NewDataRow = ObjDataTableForOutPut1.NewRow();
                             NewDataRow[0] = CurrentDateTime;
                             NewDataRow[1] = StrHostname;
-                            NewDataRow[2] = RequestDate;
+                            NewDataRow[2] = RequestType;
                             NewDataRow[3] = StrUserName;
                             NewDataRow[4] = ProcessNumber;
                             NewDataRow[5] = ModuleNumber;
@@ -162,11 +162,11 @@ namespace LicmanDLL
                             // same host, user, process and module and a "0" closes it. That pair
                             // becomes one row of table 3, with the start time and end time. A
                             // request that never closes produces no row in table 3.
-                            if (RequestDate.Trim().Equals("1"))
+                            if (RequestType.Trim().Equals("1"))
                                 for (int i = numRows + 1; i < ObjAryListAllValue.Count; i++)
                                 {
                                     CurrentDateTime1 = string.Empty;
-                                    RequestDate1 = string.Empty;
+                                    RequestType1 = string.Empty;
                                     StrHostname1 = string.Empty;
                                     StrUserName1 = string.Empty;
                                     ProcessNumber1 = string.Empty;
@@ -192,7 +192,7 @@ namespace LicmanDLL
                                     {
                                         CurrentDateTime1 = StrSplit1[0].Trim().Substring(6, 2) + "." + StrSplit1[0].Trim().Substring(3, 2) + "." + StrSplit1[0].Trim().Substring(0, 2) + " " + StrSplit1[1].Trim();
                                         StrHostname1 = StrSplit1[3].Trim();
-                                        RequestDate1 = StrSplit1[4].Trim();
+                                        RequestType1 = StrSplit1[4].Trim();
                                         StrUserName1 = StrSplit1[5].Trim();
                                         ProcessNumber1 = StrSplit1[6].Trim();
                                         ModuleNumber1 = StrSplit1[7].Trim();
@@ -203,7 +203,7 @@ namespace LicmanDLL
                                     {
                                         CurrentDateTime1 = StrSplit1[0].Trim() + " " + StrSplit1[1].Trim();
                                         StrHostname1 = StrSplit1[2].Trim();
-                                        RequestDate1 = StrSplit1[3].Trim();
+                                        RequestType1 = StrSplit1[3].Trim();
                                         StrUserName1 = StrSplit1[4].Trim();
                                         ProcessNumber1 = StrSplit1[5].Trim();
                                         ModuleNumber1 = StrSplit1[6].Trim();
@@ -215,7 +215,7 @@ namespace LicmanDLL
                                     // because of the break. Its row index goes into hTableClosed,
                                     // so a later close for the same key is left for a later
                                     // opening line to claim.
-                                    if (StrHostname1.Equals(StrHostname) && StrUserName1.Equals(StrUserName) && ProcessNumber1.Equals(ProcessNumber) && ModuleNumber1.Equals(ModuleNumber) && RequestDate1.Equals("0") && !hTableClosed.ContainsKey(i))
+                                    if (StrHostname1.Equals(StrHostname) && StrUserName1.Equals(StrUserName) && ProcessNumber1.Equals(ProcessNumber) && ModuleNumber1.Equals(ModuleNumber) && RequestType1.Equals("0") && !hTableClosed.ContainsKey(i))
                                     {
                                         hTableClosed.Add(i, null);
                                         DataRow NewDataRow1 = ObjDataTableForOutPut3.NewRow();
@@ -245,7 +245,7 @@ namespace LicmanDLL
                         for (numRows = ObjAryListAllValue.Count - 1; numRows >= 0; numRows --)
                         {
                             CurrentDateTime = string.Empty;
-                            RequestDate = string.Empty;
+                            RequestType = string.Empty;
                             StrHostname = string.Empty;
                             StrUserName = string.Empty;
                             ProcessNumber = string.Empty;
@@ -276,7 +276,7 @@ namespace LicmanDLL
                                 {
                                     CurrentDateTime = StrSplit[0].Trim().Substring(6, 2) + "." + StrSplit[0].Trim().Substring(3, 2) + "." + StrSplit[0].Trim().Substring(0, 2) + " " + StrSplit[1].Trim();
                                     StrHostname = StrSplit[3].Trim();
-                                    RequestDate = StrSplit[4].Trim();
+                                    RequestType = StrSplit[4].Trim();
                                     StrUserName = StrSplit[5].Trim();
                                     ProcessNumber = StrSplit[6].Trim();
                                     ModuleNumber = StrSplit[7].Trim();
@@ -287,7 +287,7 @@ namespace LicmanDLL
                                 {
                                     CurrentDateTime = StrSplit[0].Trim() + " " + StrSplit[1].Trim();
                                     StrHostname = StrSplit[2].Trim();
-                                    RequestDate = StrSplit[3].Trim();
+                                    RequestType = StrSplit[3].Trim();
                                     StrUserName = StrSplit[4].Trim();
                                     ProcessNumber = StrSplit[5].Trim();
                                     ModuleNumber = StrSplit[6].Trim();
@@ -326,7 +326,7 @@ namespace LicmanDLL
                             for (; numRows >= 0; numRows--)
                             {
                                 CurrentDateTime = string.Empty;
-                                RequestDate = string.Empty;
+                                RequestType = string.Empty;
                                 StrHostname = string.Empty;
                                 StrUserName = string.Empty;
                                 ProcessNumber = string.Empty;
@@ -353,7 +353,7 @@ namespace LicmanDLL
                                     {
                                         CurrentDateTime = StrSplit[0].Trim().Substring(6, 2) + "." + StrSplit[0].Trim().Substring(3, 2) + "." + StrSplit[0].Trim().Substring(0, 2) + " " + StrSplit[1].Trim();
                                         StrHostname = StrSplit[3].Trim();
-                                        RequestDate = StrSplit[4].Trim();
+                                        RequestType = StrSplit[4].Trim();
                                         StrUserName = StrSplit[5].Trim();
                                         ProcessNumber = StrSplit[6].Trim();
                                         ModuleNumber = StrSplit[7].Trim();
@@ -364,7 +364,7 @@ namespace LicmanDLL
                                     {
                                         CurrentDateTime = StrSplit[0].Trim() + " " + StrSplit[1].Trim();
                                         StrHostname = StrSplit[2].Trim();
-                                        RequestDate = StrSplit[3].Trim();
+                                        RequestType = StrSplit[3].Trim();
                                         StrUserName = StrSplit[4].Trim();
                                         ProcessNumber = StrSplit[5].Trim();
                                         ModuleNumber = StrSplit[6].Trim();
@@ -381,7 +381,7 @@ namespace LicmanDLL
                                     // hTable is keyed by row index, shared across all modules. An
                                     // opening line found closed while walking one module is still
                                     // excluded if it is met again.
-                                    if (RequestDate.Trim().Equals("1") && !hTable.ContainsKey(numRows))
+                                    if (RequestType.Trim().Equals("1") && !hTable.ContainsKey(numRows))
                                     {
                                         // This check comes before the add, so a count of 0 adds no
                                         // row for the module.
@@ -391,7 +391,7 @@ namespace LicmanDLL
                                         DataRow NewDataRow = ObjDataTableForOutPut2.NewRow();
                                         NewDataRow[0] = CurrentDateTime;
                                         NewDataRow[1] = StrHostname;
-                                        NewDataRow[2] = RequestDate;
+                                        NewDataRow[2] = RequestType;
                                         NewDataRow[3] = StrUserName;
                                         NewDataRow[4] = ProcessNumber;
                                         NewDataRow[5] = ModuleNumber;
@@ -407,11 +407,11 @@ namespace LicmanDLL
                                             break;
                                     }
                                     else
-                                        if (RequestDate.Trim().Equals("0"))
+                                        if (RequestType.Trim().Equals("0"))
                                             for (int i = numRows - 1; i >= 0; i--)
                                             {
                                                 CurrentDateTime1 = string.Empty;
-                                                RequestDate1 = string.Empty;
+                                                RequestType1 = string.Empty;
                                                 StrHostname1 = string.Empty;
                                                 StrUserName1 = string.Empty;
                                                 ProcessNumber1 = string.Empty;
@@ -441,7 +441,7 @@ namespace LicmanDLL
                                                     {
                                                         CurrentDateTime1 = StrSplit1[0].Trim().Substring(6, 2) + "." + StrSplit1[0].Trim().Substring(3, 2) + "." + StrSplit1[0].Trim().Substring(0, 2) + " " + StrSplit1[1].Trim();
                                                         StrHostname1 = StrSplit1[3].Trim();
-                                                        RequestDate1 = StrSplit1[4].Trim();
+                                                        RequestType1 = StrSplit1[4].Trim();
                                                         StrUserName1 = StrSplit1[5].Trim();
                                                         ProcessNumber1 = StrSplit1[6].Trim();
                                                         ModuleNumber1 = StrSplit1[7].Trim();
@@ -452,7 +452,7 @@ namespace LicmanDLL
                                                     {
                                                         CurrentDateTime1 = StrSplit1[0].Trim() + " " + StrSplit1[1].Trim();
                                                         StrHostname1 = StrSplit1[2].Trim();
-                                                        RequestDate1 = StrSplit1[3].Trim();
+                                                        RequestType1 = StrSplit1[3].Trim();
                                                         StrUserName1 = StrSplit1[4].Trim();
                                                         ProcessNumber1 = StrSplit1[5].Trim();
                                                         ModuleNumber1 = StrSplit1[6].Trim();
@@ -466,7 +466,7 @@ namespace LicmanDLL
                                                 // An opening line already claimed by a later close
                                                 // is passed over, so this close claims the nearest
                                                 // unclaimed one.
-                                                if (StrHostname1.Equals(StrHostname) && StrUserName1.Equals(StrUserName) && ProcessNumber1.Equals(ProcessNumber) && ModuleNumber1.Equals(ModuleNumber) && RequestDate1.Equals("1") && !hTable.ContainsKey(i))
+                                                if (StrHostname1.Equals(StrHostname) && StrUserName1.Equals(StrUserName) && ProcessNumber1.Equals(ProcessNumber) && ModuleNumber1.Equals(ModuleNumber) && RequestType1.Equals("1") && !hTable.ContainsKey(i))
                                                 {
                                                     try
                                                     {
