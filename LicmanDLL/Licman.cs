@@ -34,7 +34,7 @@ namespace LicmanDLL
                 string CurrentDateTime1 = string.Empty;
                 string RequestType1 = string.Empty;
                 string ProcessNumber1 = string.Empty;
-                string FilePath1 = string.Empty;
+                string TempStrValue1 = string.Empty;
                 string ModuleNumber = string.Empty;
                 string ModuleNumber1 = string.Empty;
                 string TempStrValue = string.Empty;
@@ -171,22 +171,22 @@ namespace LicmanDLL
                                     StrUserName1 = string.Empty;
                                     ProcessNumber1 = string.Empty;
                                     ModuleNumber1 = string.Empty;
-                                    FilePath1 = string.Empty;
+                                    TempStrValue1 = string.Empty;
                                     StrNoLic1 = string.Empty;
                                     StrUseNoLic1 = string.Empty;
 
-                                    FilePath1 = ObjAryListAllValue[i].ToString();
-                                    FilePath1 = RemoveExtraSpace(FilePath1);
-                                    string[] StrSplit1 = FilePath1.Split(' ');
+                                    TempStrValue1 = ObjAryListAllValue[i].ToString();
+                                    TempStrValue1 = RemoveExtraSpace(TempStrValue1);
+                                    string[] StrSplit1 = TempStrValue1.Split(' ');
                                     // This join works like the one in the outer loop. The line it
                                     // consumes is skipped by advancing i, so it is not tested as a
                                     // closing line.
                                     if (StrSplit1.Length < 9)
                                     {
                                         i++;
-                                        FilePath1 = FilePath1 + " " + ObjAryListAllValue[i].ToString();
-                                        FilePath1 = RemoveExtraSpace(FilePath1);
-                                        StrSplit1 = FilePath1.Split(' ');
+                                        TempStrValue1 = TempStrValue1 + " " + ObjAryListAllValue[i].ToString();
+                                        TempStrValue1 = RemoveExtraSpace(TempStrValue1);
+                                        StrSplit1 = TempStrValue1.Split(' ');
                                     }
                                     if (StrSplit1[0].Trim().Substring(2, 1) == "/")
                                     {
@@ -416,13 +416,13 @@ namespace LicmanDLL
                                                 StrUserName1 = string.Empty;
                                                 ProcessNumber1 = string.Empty;
                                                 ModuleNumber1 = string.Empty;
-                                                FilePath1 = string.Empty;
+                                                TempStrValue1 = string.Empty;
                                                 StrNoLic1 = string.Empty; ;
                                                 StrUseNoLic1 = string.Empty; ;
 
-                                                FilePath1 = ObjAryListAllValue[i].ToString();
-                                                FilePath1 = RemoveExtraSpace(FilePath1);
-                                                string[] StrSplit1 = FilePath1.Split(' ');
+                                                TempStrValue1 = ObjAryListAllValue[i].ToString();
+                                                TempStrValue1 = RemoveExtraSpace(TempStrValue1);
+                                                string[] StrSplit1 = TempStrValue1.Split(' ');
                                                 // Backwards, a short line is a continuation, so it
                                                 // is prefixed with the line before it. i then points
                                                 // at the start of the joined record, which is the
@@ -432,9 +432,9 @@ namespace LicmanDLL
                                                     if (StrSplit1.Length < 9)
                                                     {
                                                         i--;
-                                                        FilePath1 = ObjAryListAllValue[i].ToString() + " " + FilePath1;
-                                                        FilePath1 = RemoveExtraSpace(FilePath1);
-                                                        StrSplit1 = FilePath1.Split(' ');
+                                                        TempStrValue1 = ObjAryListAllValue[i].ToString() + " " + TempStrValue1;
+                                                        TempStrValue1 = RemoveExtraSpace(TempStrValue1);
+                                                        StrSplit1 = TempStrValue1.Split(' ');
                                                     }
 
                                                     if (StrSplit1[0].Trim().Substring(2, 1) == "/")
@@ -470,7 +470,7 @@ namespace LicmanDLL
                                                 {
                                                     try
                                                     {
-                                                        hTable.Add(i, FilePath1);
+                                                        hTable.Add(i, TempStrValue1);
                                                         break;
                                                     }
                                                     catch
