@@ -417,8 +417,8 @@ namespace LicmanDLL
                                                 ProcessNumber1 = string.Empty;
                                                 ModuleNumber1 = string.Empty;
                                                 TempStrValue1 = string.Empty;
-                                                StrNoLic1 = string.Empty; ;
-                                                StrUseNoLic1 = string.Empty; ;
+                                                StrNoLic1 = string.Empty;
+                                                StrUseNoLic1 = string.Empty;
 
                                                 TempStrValue1 = ObjAryListAllValue[i].ToString();
                                                 TempStrValue1 = RemoveExtraSpace(TempStrValue1);
@@ -445,7 +445,7 @@ namespace LicmanDLL
                                                         StrUserName1 = StrSplit1[5].Trim();
                                                         ProcessNumber1 = StrSplit1[6].Trim();
                                                         ModuleNumber1 = StrSplit1[7].Trim();
-                                                        StrNoLic1 = StrSplit1[8].Trim(); ;
+                                                        StrNoLic1 = StrSplit1[8].Trim();
                                                         StrUseNoLic1 = StrSplit1[9].Trim();
                                                     }
                                                     else
@@ -456,7 +456,7 @@ namespace LicmanDLL
                                                         StrUserName1 = StrSplit1[4].Trim();
                                                         ProcessNumber1 = StrSplit1[5].Trim();
                                                         ModuleNumber1 = StrSplit1[6].Trim();
-                                                        StrNoLic1 = StrSplit1[7].Trim(); ;
+                                                        StrNoLic1 = StrSplit1[7].Trim();
                                                         StrUseNoLic1 = StrSplit1[8].Trim();
                                                     }
                                                 }
