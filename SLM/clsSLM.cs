@@ -128,7 +128,7 @@ namespace SLM
                                     else
                                         oArr = sBuffer.Split(' ');
 
-                                    string strDayOfWeek = "";
+                                    string strEventCode = "";
                                     string strIN = "";
                                     // A line with fewer fields than a record (8 Sentinel, 16 plain)
                                     // gives no row.
@@ -138,9 +138,9 @@ namespace SLM
                                         // The event code is field 1 of a comma-split Sentinel
                                         // line, or field 11 of a space-split plain line.
                                         if (blnSNP == true)
-                                            strDayOfWeek = oArr[1].Trim();
+                                            strEventCode = oArr[1].Trim();
                                         else
-                                            strDayOfWeek = oArr[11];
+                                            strEventCode = oArr[11];
 
                                         if (blnSNP == true)
                                         {
@@ -151,7 +151,7 @@ namespace SLM
                                             // code 2 closes one. Any other code leaves strIN
                                             // empty, so host, feature and user stay blank and the
                                             // line produces no row.
-                                            if (strDayOfWeek == "1")
+                                            if (strEventCode == "1")
                                             {
                                                 // The date is rebuilt as year-month-day time from
                                                 // the space-split fourth field. For example, "Mon
@@ -161,7 +161,7 @@ namespace SLM
                                                 sInDate = strDate[4] + "-" + strDate[1] + "-" + strDate[2] + " " + strDate[3];
                                                 strIN = "in";
                                             }
-                                            else if (strDayOfWeek == "2")
+                                            else if (strEventCode == "2")
                                             {
                                                 sOutDate = strDate[4] + "-" + strDate[1] + "-" + strDate[2] + " " + strDate[3];
                                                 strIN = "out";
@@ -171,7 +171,7 @@ namespace SLM
                                         {
                                             // In the plain format codes 0 and 8 are checkouts, and
                                             // every other code is treated as a return.
-                                            if (strDayOfWeek == "0" || strDayOfWeek == "8")
+                                            if (strEventCode == "0" || strEventCode == "8")
                                             {
                                                 // Fields 4 to 7 are month, day, time and year. They
                                                 // are reordered to year-month-day time, in the same
@@ -250,19 +250,19 @@ namespace SLM
 
                                                     if (oNextArr.Length > (blnSNP ? 7 : 15))
                                                     {
-                                                        string strNextDayOfWeek = "";
+                                                        string strNextEventCode = "";
                                                         if (blnSNP == true)
-                                                            strNextDayOfWeek = oNextArr[1].Trim();
+                                                            strNextEventCode = oNextArr[1].Trim();
                                                         else
-                                                            strNextDayOfWeek = oNextArr[11];
+                                                            strNextEventCode = oNextArr[11];
 
                                                         // Pairing rule: in the plain format a code 0
                                                         // checkout closes on a later code 1 or 2, and a code
                                                         // 8 closes only on a code 9. In the Sentinel format
                                                         // a code 1 closes on a later code 1 or 2.
-                                                        if ((blnSNP == false && strDayOfWeek == "0" && (strNextDayOfWeek == "2" || strNextDayOfWeek == "1")) ||
-                                                            (blnSNP == false && strDayOfWeek == "8" && strNextDayOfWeek == "9") ||
-                                                            (blnSNP == true && strDayOfWeek == "1" && (strNextDayOfWeek == "2" || strNextDayOfWeek == "1")))
+                                                        if ((blnSNP == false && strEventCode == "0" && (strNextEventCode == "2" || strNextEventCode == "1")) ||
+                                                            (blnSNP == false && strEventCode == "8" && strNextEventCode == "9") ||
+                                                            (blnSNP == true && strEventCode == "1" && (strNextEventCode == "2" || strNextEventCode == "1")))
                                                         {
                                                             if (blnSNP == true)
                                                             {
@@ -361,7 +361,7 @@ namespace SLM
                         oRow3[0] = CompleteLog;
                         oRow3[1] = Convert.ToInt64(aLines.Count);
                         // The text of the last line read is kept with the position.
-                        oRow3[2] = aLines[aLines.Count - 1].ToString(); ;
+                        oRow3[2] = aLines[aLines.Count - 1].ToString();
                         dt3.Rows.Add(oRow3);
                     }
                 }
