@@ -15,7 +15,6 @@ namespace LM_X_DLL
 		{
 			try
 			{
-				var StringWriter = new System.Collections.ArrayList();
 				FeatureCollection objFeatureCollection = new FeatureCollection();
 				UserCollection objUserCollection = new UserCollection();
 				List<FeatureCollection> objFeatureCollectionList = new List<FeatureCollection>();
@@ -130,20 +129,20 @@ namespace LM_X_DLL
 						dtOuput1.Rows.Add(dr1);
 						if (item.UserInfo != null)
 						{
-							foreach (UserCollection iobj in item.UserInfo)
+							foreach (UserCollection user in item.UserInfo)
 							{
 								DataRow dr2 = dtOuput2.NewRow();
 								// The column order must match GetDataTableForOutPut2, because
 								// values are set by index.
 								dr2[0] = hostName;
 								dr2[1] = item.FeatureName;
-								dr2[2] = iobj.UserName;
-								dr2[3] = iobj.UserHost;
-								dr2[4] = iobj.UserIP;
-								dr2[5] = iobj.UsedLic;
-								dr2[6] = iobj.LoginTime;
-								dr2[7] = iobj.CheckOutTime;
-								dr2[8] = iobj.BorrowExpireTime;
+								dr2[2] = user.UserName;
+								dr2[3] = user.UserHost;
+								dr2[4] = user.UserIP;
+								dr2[5] = user.UsedLic;
+								dr2[6] = user.LoginTime;
+								dr2[7] = user.CheckOutTime;
+								dr2[8] = user.BorrowExpireTime;
 								dtOuput2.Rows.Add(dr2);
 							}
 
@@ -209,9 +208,7 @@ namespace LM_X_DLL
 		private DataTable GetDataTableForOutPut2()
 		{
 			DataTable dtOutPut2 = new DataTable();
-			// Variables named UsedLic and TotalLic here hold the "User Name" and "User Host"
-			// columns.
-			DataColumn ServerName, FeatureName, UsedLic, TotalLic;
+			DataColumn ServerName, FeatureName, UserName, UserHost;
 			ServerName = new DataColumn("Server");
 			ServerName.DataType = System.Type.GetType("System.String");
 			dtOutPut2.Columns.Add(ServerName);
@@ -220,13 +217,13 @@ namespace LM_X_DLL
 			FeatureName.DataType = System.Type.GetType("System.String");
 			dtOutPut2.Columns.Add(FeatureName);
 
-			UsedLic = new DataColumn("User Name");
-			UsedLic.DataType = System.Type.GetType("System.String");
-			dtOutPut2.Columns.Add(UsedLic);
+			UserName = new DataColumn("User Name");
+			UserName.DataType = System.Type.GetType("System.String");
+			dtOutPut2.Columns.Add(UserName);
 
-			TotalLic = new DataColumn("User Host");
-			TotalLic.DataType = System.Type.GetType("System.String");
-			dtOutPut2.Columns.Add(TotalLic);
+			UserHost = new DataColumn("User Host");
+			UserHost.DataType = System.Type.GetType("System.String");
+			dtOutPut2.Columns.Add(UserHost);
 
 			DataColumn col = new DataColumn("User IP");
 			col.DataType = System.Type.GetType("System.String");
