@@ -19,7 +19,7 @@ namespace VertexDLL
 
         public DataSet GetData(string FilePath)
         {
-            StreamReader ReferencesFile;
+            StreamReader StatusFile;
             ArrayList FileContent = new ArrayList();
             DataTable dt = new DataTable();
             DataSet MainDataSet = new DataSet();
@@ -28,13 +28,13 @@ namespace VertexDLL
             string HostName=string.Empty;
             string IPv4=string.Empty;
             string NumberofAvailableLic=string.Empty;
-            Hashtable htOutputForAvailableLic = new Hashtable(); ;
+            Hashtable htOutputForAvailableLic = new Hashtable();
             string LicHandle=string.Empty;
             string LciRecord = string.Empty;
             int i = 0;
             string[] TempArry;
-            string[] SpaceSeprator;
-            string Seprator = string.Empty;
+            string[] UsageTokens;
+            string HostField = string.Empty;
             string RemoveString = string.Empty;
             try
             {
@@ -42,10 +42,10 @@ namespace VertexDLL
                 {
                     // Encoding.Default is the system ANSI code page, so non-ASCII names in the
                     // report depend on the machine's locale.
-                    ReferencesFile = new StreamReader(FilePath,System.Text.Encoding.Default);
+                    StatusFile = new StreamReader(FilePath,System.Text.Encoding.Default);
                     while (LciRecord != null)
                     {
-                        LciRecord = ReferencesFile.ReadLine();
+                        LciRecord = StatusFile.ReadLine();
                         // Empty lines are skipped here. The parsers below therefore never see a
                         // blank line, even where their loop conditions test for one.
                         if (LciRecord != null && LciRecord != string.Empty)
@@ -53,7 +53,7 @@ namespace VertexDLL
                             FileContent.Add(LciRecord);
                         }
                     }
-                    ReferencesFile.Close();
+                    StatusFile.Close();
                 }
                 // The table is built even when FilePath is blank, so a blank path returns a
                 // DataSet holding one empty table. A null FilePath throws NullReferenceException
@@ -71,7 +71,6 @@ namespace VertexDLL
                             if (RemoveString.Trim().Equals("Total number of available licenses:"))
                             {
                                 i++;
-                                RemoveString = string.Empty;
                                 RemoveString = FileContent[i].ToString().Trim();
                                 // The loop reads feature/count pairs until it meets a blank line
                                 // or the "Current license usage:" header. Blank lines were dropped
@@ -103,7 +102,6 @@ namespace VertexDLL
                                 {
                                     for (; i < FileContent.Count; i++)
                                     {
-                                        RemoveString = string.Empty;
                                         RemoveString = FileContent[i].ToString();
                                         RemoveString = RemoveString.Trim();
                                         // A usage line is a feature header only if its text, with
@@ -134,34 +132,34 @@ namespace VertexDLL
                                                 RemoveString = RemoveString.Replace("\t", " ");
                                                 RemoveString = RemoveString.Replace("  ", " ");
                                             }
-                                            SpaceSeprator = RemoveString.Split(' ');
-                                            if (SpaceSeprator.Length > 0)
+                                            UsageTokens = RemoveString.Split(' ');
+                                            if (UsageTokens.Length > 0)
                                             {
                                                 // Token 2 is the user field and token 3 is
                                                 // "host(ip:handle)". A line with fewer than four
                                                 // tokens throws IndexOutOfRangeException, and that
                                                 // exception ends the whole parse.
-                                                if (SpaceSeprator[2].Trim().Equals("<userUnknown>,"))
+                                                if (UsageTokens[2].Trim().Equals("<userUnknown>,"))
                                                 {
                                                     UserName = "UserUnknown";
                                                 }
-                                                else if (SpaceSeprator[2].Trim().Contains('\\'))
+                                                else if (UsageTokens[2].Trim().Contains('\\'))
                                                 {
                                                     // This keeps the text after the first backslash and
                                                     // drops the last character, which is the trailing
                                                     // comma. For "DOMAIN\jdoe," the result is "jdoe".
-                                                    UserName = SpaceSeprator[2].Substring(SpaceSeprator[2].IndexOf('\\') + 1, SpaceSeprator[2].Length - (SpaceSeprator[2].IndexOf('\\') + 1) - 1);
+                                                    UserName = UsageTokens[2].Substring(UsageTokens[2].IndexOf('\\') + 1, UsageTokens[2].Length - (UsageTokens[2].IndexOf('\\') + 1) - 1);
                                                 }
                                                 else
                                                 {
                                                     // A user with no domain, "jdoe,", is kept without its comma.
-                                                    UserName = SpaceSeprator[2].TrimEnd(',');
+                                                    UserName = UsageTokens[2].TrimEnd(',');
                                                 }
 
-                                                Seprator = SpaceSeprator[3].Trim();
-                                                HostName = Seprator.Split('(')[0].Split('.')[0];
-                                                IPv4 = Seprator.Split('(')[1].Split(':')[0];
-                                                LicHandle = Seprator.Split('(')[1].Split(':')[1].Split(')')[0];
+                                                HostField = UsageTokens[3].Trim();
+                                                HostName = HostField.Split('(')[0].Split('.')[0];
+                                                IPv4 = HostField.Split('(')[1].Split(':')[0];
+                                                LicHandle = HostField.Split('(')[1].Split(':')[1].Split(')')[0];
 
                                             }
                                             DataRow workRow = dt.NewRow();
