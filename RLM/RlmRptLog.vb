@@ -500,36 +500,36 @@ Public Class RlmRptLog
                             ' holding only a check-in time.
                             rows = dt_Detailed.Select("State='OUT' AND Product='" & FilterText(drDetailed.Item("Product")) & "' AND Version='" & FilterText(drDetailed.Item("Version")) & "' AND User='" & FilterText(drDetailed.Item("User")) & "' AND Host='" & FilterText(drDetailed.Item("Host")) & "' AND Handle='" & FilterText(drDetailed.Item("Handle")) & "' AND DateAndTime<='" & drDetailed.Item("DateAndTime") & "'", "DateAndTime")
                             If (drDetailed.Item("State") = "IN" And rows.Length = 0) Or drDetailed.Item("State") = "OUT" Then
-                                Dim drDenial As System.Data.DataRow = dt_Log.NewRow
-                                drDenial.Item("Server") = drDetailed.Item("Server")
+                                Dim drLog As System.Data.DataRow = dt_Log.NewRow
+                                drLog.Item("Server") = drDetailed.Item("Server")
                                 If IsDBNull(drDetailed.Item("Original_Product")) OrElse drDetailed.Item("Original_Product") = "" Then
-                                    drDenial.Item("Product") = drDetailed.Item("Product")
+                                    drLog.Item("Product") = drDetailed.Item("Product")
                                 Else
-                                    drDenial.Item("Product") = drDetailed.Item("Original_Product")
+                                    drLog.Item("Product") = drDetailed.Item("Original_Product")
                                 End If
                                 If IsDBNull(drDetailed.Item("Original_Version")) OrElse drDetailed.Item("Original_Version") = "" Then
-                                    drDenial.Item("Version") = drDetailed.Item("Version")
+                                    drLog.Item("Version") = drDetailed.Item("Version")
                                 Else
-                                    drDenial.Item("Version") = drDetailed.Item("Original_Version")
+                                    drLog.Item("Version") = drDetailed.Item("Original_Version")
                                 End If
-                                drDenial.Item("User") = drDetailed.Item("User")
-                                drDenial.Item("Host") = drDetailed.Item("Host")
-                                drDenial.Item("Handle") = drDetailed.Item("Handle")
-                                drDenial.Item("Project") = drDetailed.Item("Project")
-                                If drDetailed.Item("State") = "OUT" Then drDenial.Item("DateAndTimeOut") = drDetailed.Item("DateAndTime")
+                                drLog.Item("User") = drDetailed.Item("User")
+                                drLog.Item("Host") = drDetailed.Item("Host")
+                                drLog.Item("Handle") = drDetailed.Item("Handle")
+                                drLog.Item("Project") = drDetailed.Item("Project")
+                                If drDetailed.Item("State") = "OUT" Then drLog.Item("DateAndTimeOut") = drDetailed.Item("DateAndTime")
                                 If drDetailed.Item("State") = "OUT" Then
                                     ' The check-in time is the earliest matching IN at or after
                                     ' the checkout. IN rows carry the checked-out product and
                                     ' version, not the original ones. With no such IN,
                                     ' DateAndTimeIn stays DBNull.
-                                    rows = dt_Detailed.Select("State='IN' AND Product='" & FilterText(drDetailed.Item("Product")) & "' AND Version='" & FilterText(drDetailed.Item("Version")) & "' AND User='" & FilterText(drDenial.Item("User")) & "' AND Host='" & FilterText(drDenial.Item("Host")) & "' AND Handle='" & FilterText(drDenial.Item("Handle")) & "' AND DateAndTime>='" & drDetailed.Item("DateAndTime") & "'", "DateAndTime")
-                                    If rows.Length > 0 Then drDenial.Item("DateAndTimeIn") = rows(0).Item("DateAndTime")
+                                    rows = dt_Detailed.Select("State='IN' AND Product='" & FilterText(drDetailed.Item("Product")) & "' AND Version='" & FilterText(drDetailed.Item("Version")) & "' AND User='" & FilterText(drLog.Item("User")) & "' AND Host='" & FilterText(drLog.Item("Host")) & "' AND Handle='" & FilterText(drLog.Item("Handle")) & "' AND DateAndTime>='" & drDetailed.Item("DateAndTime") & "'", "DateAndTime")
+                                    If rows.Length > 0 Then drLog.Item("DateAndTimeIn") = rows(0).Item("DateAndTime")
                                 ElseIf drDetailed.Item("State") = "IN" Then
-                                    drDenial.Item("DateAndTimeIn") = drDetailed.Item("DateAndTime")
+                                    drLog.Item("DateAndTimeIn") = drDetailed.Item("DateAndTime")
                                 End If
                                 ' Licenses takes the Count field of the detail row.
-                                drDenial.Item("Licenses") = drDetailed.Item("Count")
-                                dt_Log.Rows.Add(drDenial)
+                                drLog.Item("Licenses") = drDetailed.Item("Count")
+                                dt_Log.Rows.Add(drLog)
                             End If
 
                         End If
@@ -553,10 +553,10 @@ Public Class RlmRptLog
                 Dim dtError As System.Data.DataTable
                 dtError = ds_Logs.Tables.Add("Error")
                 dtError.Columns.Add("ErrorText")
-                Dim drNewDetailedRow As System.Data.DataRow
-                drNewDetailedRow = dtError.NewRow()
-                drNewDetailedRow("ErrorText") = "File is not in correct Format or Version," & ControlChars.Cr & ControlChars.Lf & "Details are here : " & ControlChars.Cr & ControlChars.Lf & "Format : " & intVersionFormat.ToString & ", " & ControlChars.Cr & ControlChars.Lf & "Version : " & dblVersion.ToString & " ."
-                dtError.Rows.Add(drNewDetailedRow)
+                Dim drError As System.Data.DataRow
+                drError = dtError.NewRow()
+                drError("ErrorText") = "File is not in correct Format or Version," & ControlChars.Cr & ControlChars.Lf & "Details are here : " & ControlChars.Cr & ControlChars.Lf & "Format : " & intVersionFormat.ToString & ", " & ControlChars.Cr & ControlChars.Lf & "Version : " & dblVersion.ToString & " ."
+                dtError.Rows.Add(drError)
             End If
 
             ReadLog = ds_Logs
