@@ -142,7 +142,7 @@ Public Class RlmRptLog
             ' on the next call.
             Do While sr.Peek() > -1
                 rowCounter = rowCounter + 1
-                strRow = New String(sr.ReadLine.ToCharArray)
+                strRow = sr.ReadLine
                 LogCharCount = strRow.Length
                 strLogLine = strRow
                 ' Resuming needs both the row number and the exact text of the last line read to
@@ -585,7 +585,7 @@ Public Class RlmRptLog
         Dim strSplitted As String = ""
 
         For i As Integer = 0 To StringToSplit.Length - 1
-            chChar = CChar(StringToSplit.Chars(i))
+            chChar = StringToSplit.Chars(i)
             If chChar = """" And bQuotes = False Then
                 bQuotes = True
             ElseIf chChar = """" And bQuotes = True Then
