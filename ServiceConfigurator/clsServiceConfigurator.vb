@@ -17,7 +17,7 @@ Public Class clsServiceConfigurator
     Public strSqlWindowDatabse As String = String.Empty
     Public strWindowsIntSecurity As String = String.Empty
 
-    Public strThird As String = String.Empty
+    Public strMdbPath As String = String.Empty
 
     Dim xmlDoc As XmlDocument
     Dim node As XmlNode
@@ -39,7 +39,7 @@ Public Class clsServiceConfigurator
 
         strFirst = String.Empty
         strSecond = String.Empty
-        strThird = String.Empty
+        strMdbPath = String.Empty
 
         If (nodes Is Nothing) Then
             Throw New System.Exception("ConnectionStrings section not found")
@@ -55,9 +55,9 @@ Public Class clsServiceConfigurator
                     stringOne = n.Attributes("connectionString").Value
                     Dim arrStringOne As Array = stringOne.Split(";")
                     Dim strCombined As String = arrStringOne(0).ToString()
-                    Dim StrSecond1 As String = arrStringOne(1).ToString()
-                    Dim strthird5 As Array = StrSecond1.Split("=")
-                    strThird = strthird5(1).ToString()
+                    Dim strDataSourcePart As String = arrStringOne(1).ToString()
+                    Dim arrDataSource As Array = strDataSourcePart.Split("=")
+                    strMdbPath = arrDataSource(1).ToString()
                 ElseIf (n.Attributes("name").Value = "ConnectionStringServer") Then
                     ' The expected order is server, catalog, user, password, integrated security,
                     ' the same order UpdateInstance writes. A value that contains ';' shifts every
@@ -65,24 +65,24 @@ Public Class clsServiceConfigurator
                     strFirst = n.Attributes("connectionString").Value
                     Dim arrFirst As Array = strFirst.Split(";")
                     Dim strServerPart As String = arrFirst(0).ToString()
-                    Dim Sql1Sequence As Array = strServerPart.Split("=")
-                    Me.strSqlServerName = Sql1Sequence(1).ToString
+                    Dim arrServer As Array = strServerPart.Split("=")
+                    Me.strSqlServerName = arrServer(1).ToString
 
-                    Dim strsqldata As String = arrFirst(1).ToString()
-                    Dim Sql2Sequence As Array = strsqldata.Split("=")
-                    Me.strSqlDatabase = Sql2Sequence(1).ToString
+                    Dim strDatabasePart As String = arrFirst(1).ToString()
+                    Dim arrDatabase As Array = strDatabasePart.Split("=")
+                    Me.strSqlDatabase = arrDatabase(1).ToString
                     Dim strUserIdPart As String = arrFirst(2).ToString()
-                    Dim sql3Sequence As Array = strUserIdPart.Split("=")
-                    Me.strSqlUserId = sql3Sequence(1).ToString
-                    Dim strSqlPassword As String = arrFirst(3).ToString()
-                    Dim sql4Sequence As Array = strSqlPassword.Split("=")
-                    Me.strSqlPassword = sql4Sequence(1).ToString
-                    Dim strIntSecurity As String = arrFirst(4).ToString()
-                    Dim sql5Sequence As Array = strIntSecurity.Split("=")
+                    Dim arrUserId As Array = strUserIdPart.Split("=")
+                    Me.strSqlUserId = arrUserId(1).ToString
+                    Dim strPasswordPart As String = arrFirst(3).ToString()
+                    Dim arrPassword As Array = strPasswordPart.Split("=")
+                    Me.strSqlPassword = arrPassword(1).ToString
+                    Dim strIntSecurityPart As String = arrFirst(4).ToString()
+                    Dim arrIntSecurity As Array = strIntSecurityPart.Split("=")
                     ' Without an '=', the fifth part is ignored and strIntSecurity keeps its
                     ' previous value.
-                    If System.Convert.ToBoolean(strIntSecurity.Contains("=")) Then
-                        Me.strIntSecurity = sql5Sequence(1).ToString
+                    If strIntSecurityPart.Contains("=") Then
+                        Me.strIntSecurity = arrIntSecurity(1).ToString
                     End If
 
                 ElseIf (n.Attributes("name").Value = "Connectionstring") Then
@@ -91,15 +91,15 @@ Public Class clsServiceConfigurator
                     strSecond = n.Attributes("connectionString").Value
                     Dim arrFirstSecond As Array = strSecond.Split(";")
                     Dim strServerWindows As String = arrFirstSecond(0).ToString()
-                    Dim sharpServerwindows As Array = strServerWindows.Split("=")
-                    Me.strSqlWindowServerName = sharpServerwindows(1).ToString
+                    Dim arrServerWindows As Array = strServerWindows.Split("=")
+                    Me.strSqlWindowServerName = arrServerWindows(1).ToString
 
                     Dim strWindowsDatabse As String = arrFirstSecond(1).ToString()
-                    Dim sharpWindowsDatabase As Array = strWindowsDatabse.Split("=")
-                    Me.strSqlWindowDatabse = sharpWindowsDatabase(1).ToString
-                    Dim strPassword As String = arrFirstSecond(2).ToString()
-                    Dim sharpPassword As Array = strPassword.Split("=")
-                    Me.strWindowsIntSecurity = sharpPassword(1).ToString
+                    Dim arrWindowsDatabase As Array = strWindowsDatabse.Split("=")
+                    Me.strSqlWindowDatabse = arrWindowsDatabase(1).ToString
+                    Dim strIntSecurityWindows As String = arrFirstSecond(2).ToString()
+                    Dim arrIntSecurityWindows As Array = strIntSecurityWindows.Split("=")
+                    Me.strWindowsIntSecurity = arrIntSecurityWindows(1).ToString
                 End If
             Next n
         Catch ex As Exception

@@ -13,7 +13,7 @@ Public Class frmServiceConfigurator
         Try
             lblDefault.Text = configurator.ReadDefaultConnectionString()
             configurator.ReadConfigValue(Application.StartupPath)
-            txtMdbPath.Text = configurator.strThird
+            txtMdbPath.Text = configurator.strMdbPath
             txtSqlServer.Text = configurator.strSqlServerName
             txtSqlDatabase.Text = configurator.strSqlDatabase
             txtSqlUser.Text = configurator.strSqlUserId
