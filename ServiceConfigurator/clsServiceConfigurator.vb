@@ -1,4 +1,3 @@
-Imports System.Security
 Imports System.Xml
 
 ''' <summary>
@@ -21,7 +20,6 @@ Public Class clsServiceConfigurator
 
     Dim xmlDoc As XmlDocument
     Dim node As XmlNode
-    Dim nodeservice As XmlNode
     Public docName As String = String.Empty
 
     ''' <summary>
@@ -37,8 +35,6 @@ Public Class clsServiceConfigurator
         Dim strFirst As String = String.Empty
         Dim strSecond As String = String.Empty
 
-        strFirst = String.Empty
-        strSecond = String.Empty
         strMdbPath = String.Empty
 
         If (nodes Is Nothing) Then
@@ -54,7 +50,6 @@ Public Class clsServiceConfigurator
                 If (n.Attributes("name").Value = "FENROTOR_FlexReport_Config.My.MySettings.FENROTORFlexReport_NET_ConnectionString") Then
                     stringOne = n.Attributes("connectionString").Value
                     Dim arrStringOne As Array = stringOne.Split(";")
-                    Dim strCombined As String = arrStringOne(0).ToString()
                     Dim strDataSourcePart As String = arrStringOne(1).ToString()
                     Dim arrDataSource As Array = strDataSourcePart.Split("=")
                     strMdbPath = arrDataSource(1).ToString()
@@ -132,8 +127,6 @@ Public Class clsServiceConfigurator
     Public Function loadFromConfig(ByVal foldername As String) As XmlDocument
         xmlDoc = New XmlDocument()
         xmlDoc.Load(AppDomain.CurrentDomain.BaseDirectory() & "//FENROTOR FlexReport Config.exe.config")
-        Dim nodes As XmlNode = xmlDoc.SelectSingleNode("configuration/connectionStrings")
-
         Return xmlDoc
     End Function
 
@@ -204,20 +197,13 @@ Public Class clsServiceConfigurator
         End Try
     End Sub
     Public Sub SetServicePath(ByVal FolderName As String)
-        xmlDoc = New XmlDocument()
-        Dim foldername1 As String = String.Empty
-
-        Dim cfgDoc = New XmlDocument
         loadFromConfig(FolderName)
-
-
     End Sub
     ''' <summary>
     ''' authmode is compared case-sensitively. Only "SQL" selects SQL login, and any other value
     ''' writes the Windows-login entry. Whichever entry is written becomes the default.
     ''' </summary>
     Public Sub UpdateInstance(ByVal username As String, ByVal pwd As String, ByVal servername As String, ByVal DBName As String, ByVal foldername As String, ByVal authmode As String)
-        xmlDoc = New XmlDocument()
         Dim connectionstring As String = String.Empty
         loadFromConfig(foldername)
 
@@ -246,7 +232,6 @@ Public Class clsServiceConfigurator
             Rootuser.Attributes("defaultDatabase").Value = "ConnectionStringServer"
         Else
             connectionstring = "server=" & servername & ";Initial Catalog=" & DBName & ";Integrated Security=true;"
-            Dim nodecount As Integer = root.ChildNodes.Count
             Dim node1 As XmlNode
             For Each node1 In root
                 If (node1.Attributes("name").Value = "Connectionstring") Then
@@ -265,7 +250,6 @@ Public Class clsServiceConfigurator
     ''' split differently when ReadConfigValue reads it back.
     ''' </summary>
     Public Sub UpdateInstancemdb(ByVal mdbPath As String, ByVal folderName As String)
-        xmlDoc = New XmlDocument()
         Dim root As XmlNode
         Dim connstringmdb As String = String.Empty
         loadFromConfig(folderName)
