@@ -298,11 +298,11 @@ Public Class clsServiceConfigurator
             ''sometimes the name of the default connection string is changed by the client machine
             ''this handled the reading of that changed names
             If (nodes.Attributes("defaultDatabase").Value = "FENROTOR_FlexReport_Config.My.MySettings.FENROTORFlexReport_NET_ConnectionString") Then
-                strDefaultConnectionString = nodes.Attributes("defaultDatabase").Value.ToString
+                strDefaultConnectionString = nodes.Attributes("defaultDatabase").Value
             ElseIf (nodes.Attributes("defaultDatabase").Value = "ConnectionStringServer") Then
-                strDefaultConnectionString = nodes.Attributes("defaultDatabase").Value.ToString
+                strDefaultConnectionString = nodes.Attributes("defaultDatabase").Value
             ElseIf (nodes.Attributes("defaultDatabase").Value = "Connectionstring") Then
-                strDefaultConnectionString = nodes.Attributes("defaultDatabase").Value.ToString
+                strDefaultConnectionString = nodes.Attributes("defaultDatabase").Value
             End If
         Catch ex As Exception
 
