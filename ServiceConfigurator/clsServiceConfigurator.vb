@@ -1,4 +1,3 @@
-Imports System.Security
 Imports System.Xml
 
 ''' <summary>
@@ -17,11 +16,10 @@ Public Class clsServiceConfigurator
     Public strSqlWindowDatabse As String = String.Empty
     Public strWindowsIntSecurity As String = String.Empty
 
-    Public strThird As String = String.Empty
+    Public strMdbPath As String = String.Empty
 
     Dim xmlDoc As XmlDocument
     Dim node As XmlNode
-    Dim nodeservice As XmlNode
     Public docName As String = String.Empty
 
     ''' <summary>
@@ -37,9 +35,7 @@ Public Class clsServiceConfigurator
         Dim strFirst As String = String.Empty
         Dim strSecond As String = String.Empty
 
-        strFirst = String.Empty
-        strSecond = String.Empty
-        strThird = String.Empty
+        strMdbPath = String.Empty
 
         If (nodes Is Nothing) Then
             Throw New System.Exception("ConnectionStrings section not found")
@@ -54,10 +50,9 @@ Public Class clsServiceConfigurator
                 If (n.Attributes("name").Value = "FENROTOR_FlexReport_Config.My.MySettings.FENROTORFlexReport_NET_ConnectionString") Then
                     stringOne = n.Attributes("connectionString").Value
                     Dim arrStringOne As Array = stringOne.Split(";")
-                    Dim strCombined As String = arrStringOne(0).ToString()
-                    Dim StrSecond1 As String = arrStringOne(1).ToString()
-                    Dim strthird5 As Array = StrSecond1.Split("=")
-                    strThird = strthird5(1).ToString()
+                    Dim strDataSourcePart As String = arrStringOne(1).ToString()
+                    Dim arrDataSource As Array = strDataSourcePart.Split("=")
+                    strMdbPath = arrDataSource(1).ToString()
                 ElseIf (n.Attributes("name").Value = "ConnectionStringServer") Then
                     ' The expected order is server, catalog, user, password, integrated security,
                     ' the same order UpdateInstance writes. A value that contains ';' shifts every
@@ -65,24 +60,24 @@ Public Class clsServiceConfigurator
                     strFirst = n.Attributes("connectionString").Value
                     Dim arrFirst As Array = strFirst.Split(";")
                     Dim strServerPart As String = arrFirst(0).ToString()
-                    Dim Sql1Sequence As Array = strServerPart.Split("=")
-                    Me.strSqlServerName = Sql1Sequence(1).ToString
+                    Dim arrServer As Array = strServerPart.Split("=")
+                    Me.strSqlServerName = arrServer(1).ToString
 
-                    Dim strsqldata As String = arrFirst(1).ToString()
-                    Dim Sql2Sequence As Array = strsqldata.Split("=")
-                    Me.strSqlDatabase = Sql2Sequence(1).ToString
+                    Dim strDatabasePart As String = arrFirst(1).ToString()
+                    Dim arrDatabase As Array = strDatabasePart.Split("=")
+                    Me.strSqlDatabase = arrDatabase(1).ToString
                     Dim strUserIdPart As String = arrFirst(2).ToString()
-                    Dim sql3Sequence As Array = strUserIdPart.Split("=")
-                    Me.strSqlUserId = sql3Sequence(1).ToString
-                    Dim strSqlPassword As String = arrFirst(3).ToString()
-                    Dim sql4Sequence As Array = strSqlPassword.Split("=")
-                    Me.strSqlPassword = sql4Sequence(1).ToString
-                    Dim strIntSecurity As String = arrFirst(4).ToString()
-                    Dim sql5Sequence As Array = strIntSecurity.Split("=")
+                    Dim arrUserId As Array = strUserIdPart.Split("=")
+                    Me.strSqlUserId = arrUserId(1).ToString
+                    Dim strPasswordPart As String = arrFirst(3).ToString()
+                    Dim arrPassword As Array = strPasswordPart.Split("=")
+                    Me.strSqlPassword = arrPassword(1).ToString
+                    Dim strIntSecurityPart As String = arrFirst(4).ToString()
+                    Dim arrIntSecurity As Array = strIntSecurityPart.Split("=")
                     ' Without an '=', the fifth part is ignored and strIntSecurity keeps its
                     ' previous value.
-                    If System.Convert.ToBoolean(strIntSecurity.Contains("=")) Then
-                        Me.strIntSecurity = sql5Sequence(1).ToString
+                    If strIntSecurityPart.Contains("=") Then
+                        Me.strIntSecurity = arrIntSecurity(1).ToString
                     End If
 
                 ElseIf (n.Attributes("name").Value = "Connectionstring") Then
@@ -91,15 +86,15 @@ Public Class clsServiceConfigurator
                     strSecond = n.Attributes("connectionString").Value
                     Dim arrFirstSecond As Array = strSecond.Split(";")
                     Dim strServerWindows As String = arrFirstSecond(0).ToString()
-                    Dim sharpServerwindows As Array = strServerWindows.Split("=")
-                    Me.strSqlWindowServerName = sharpServerwindows(1).ToString
+                    Dim arrServerWindows As Array = strServerWindows.Split("=")
+                    Me.strSqlWindowServerName = arrServerWindows(1).ToString
 
                     Dim strWindowsDatabse As String = arrFirstSecond(1).ToString()
-                    Dim sharpWindowsDatabase As Array = strWindowsDatabse.Split("=")
-                    Me.strSqlWindowDatabse = sharpWindowsDatabase(1).ToString
-                    Dim strPassword As String = arrFirstSecond(2).ToString()
-                    Dim sharpPassword As Array = strPassword.Split("=")
-                    Me.strWindowsIntSecurity = sharpPassword(1).ToString
+                    Dim arrWindowsDatabase As Array = strWindowsDatabse.Split("=")
+                    Me.strSqlWindowDatabse = arrWindowsDatabase(1).ToString
+                    Dim strIntSecurityWindows As String = arrFirstSecond(2).ToString()
+                    Dim arrIntSecurityWindows As Array = strIntSecurityWindows.Split("=")
+                    Me.strWindowsIntSecurity = arrIntSecurityWindows(1).ToString
                 End If
             Next n
         Catch ex As Exception
@@ -132,8 +127,6 @@ Public Class clsServiceConfigurator
     Public Function loadFromConfig(ByVal foldername As String) As XmlDocument
         xmlDoc = New XmlDocument()
         xmlDoc.Load(AppDomain.CurrentDomain.BaseDirectory() & "//FENROTOR FlexReport Config.exe.config")
-        Dim nodes As XmlNode = xmlDoc.SelectSingleNode("configuration/connectionStrings")
-
         Return xmlDoc
     End Function
 
@@ -204,20 +197,13 @@ Public Class clsServiceConfigurator
         End Try
     End Sub
     Public Sub SetServicePath(ByVal FolderName As String)
-        xmlDoc = New XmlDocument()
-        Dim foldername1 As String = String.Empty
-
-        Dim cfgDoc = New XmlDocument
         loadFromConfig(FolderName)
-
-
     End Sub
     ''' <summary>
     ''' authmode is compared case-sensitively. Only "SQL" selects SQL login, and any other value
     ''' writes the Windows-login entry. Whichever entry is written becomes the default.
     ''' </summary>
     Public Sub UpdateInstance(ByVal username As String, ByVal pwd As String, ByVal servername As String, ByVal DBName As String, ByVal foldername As String, ByVal authmode As String)
-        xmlDoc = New XmlDocument()
         Dim connectionstring As String = String.Empty
         loadFromConfig(foldername)
 
@@ -246,7 +232,6 @@ Public Class clsServiceConfigurator
             Rootuser.Attributes("defaultDatabase").Value = "ConnectionStringServer"
         Else
             connectionstring = "server=" & servername & ";Initial Catalog=" & DBName & ";Integrated Security=true;"
-            Dim nodecount As Integer = root.ChildNodes.Count
             Dim node1 As XmlNode
             For Each node1 In root
                 If (node1.Attributes("name").Value = "Connectionstring") Then
@@ -265,7 +250,6 @@ Public Class clsServiceConfigurator
     ''' split differently when ReadConfigValue reads it back.
     ''' </summary>
     Public Sub UpdateInstancemdb(ByVal mdbPath As String, ByVal folderName As String)
-        xmlDoc = New XmlDocument()
         Dim root As XmlNode
         Dim connstringmdb As String = String.Empty
         loadFromConfig(folderName)
@@ -314,11 +298,11 @@ Public Class clsServiceConfigurator
             ''sometimes the name of the default connection string is changed by the client machine
             ''this handled the reading of that changed names
             If (nodes.Attributes("defaultDatabase").Value = "FENROTOR_FlexReport_Config.My.MySettings.FENROTORFlexReport_NET_ConnectionString") Then
-                strDefaultConnectionString = nodes.Attributes("defaultDatabase").Value.ToString
+                strDefaultConnectionString = nodes.Attributes("defaultDatabase").Value
             ElseIf (nodes.Attributes("defaultDatabase").Value = "ConnectionStringServer") Then
-                strDefaultConnectionString = nodes.Attributes("defaultDatabase").Value.ToString
+                strDefaultConnectionString = nodes.Attributes("defaultDatabase").Value
             ElseIf (nodes.Attributes("defaultDatabase").Value = "Connectionstring") Then
-                strDefaultConnectionString = nodes.Attributes("defaultDatabase").Value.ToString
+                strDefaultConnectionString = nodes.Attributes("defaultDatabase").Value
             End If
         Catch ex As Exception
 
