@@ -56,18 +56,18 @@ namespace GroupAdminWildCard_DLL
                 boolDebugLog = false;
                 // When the key is absent, Close on the null reference throws into the outer catch,
                 // so nothing is written.
-                RegistryKey regKeyHMPQReading = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\FENROTOR World\FENROTOR FlexReport Core");
+                RegistryKey regKeyFlexReportCore = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\FENROTOR World\FENROTOR FlexReport Core");
 
-                if (regKeyHMPQReading != null)
+                if (regKeyFlexReportCore != null)
                 {
                     try
                     {
                         // The value must be an integer text such as "0" or "1". Other text throws
                         // inside the inner catch, and logging stays off.
-                        string strDebugLog = regKeyHMPQReading.GetValue("DebugLog", "0").ToString();
+                        string strDebugLog = regKeyFlexReportCore.GetValue("DebugLog", "0").ToString();
                         boolDebugLog = Convert.ToBoolean(Convert.ToInt32(strDebugLog));
 
-                        TEMP = regKeyHMPQReading.GetValue("temp", "").ToString();
+                        TEMP = regKeyFlexReportCore.GetValue("temp", "").ToString();
                     }
                     catch
                     {
@@ -75,7 +75,7 @@ namespace GroupAdminWildCard_DLL
                     }
                 }
 
-                regKeyHMPQReading.Close();
+                regKeyFlexReportCore.Close();
 
                 if (boolDebugLog == true)
                 {
@@ -137,7 +137,7 @@ namespace GroupAdminWildCard_DLL
                     {
                         List<string> arrayWord = new List<string>();
                         string Wildcharacter = string.Empty;
-                        string DupWildcharacter = string.Empty;
+                        string LastCharacter = string.Empty;
 
                         strWildcard = string.Empty;
                         bool IsStarPositioned = false;
@@ -207,7 +207,7 @@ namespace GroupAdminWildCard_DLL
                                 }
                                 // Holds the last character seen. After the loop it tells whether
                                 // the pattern ended in a star or in text.
-                                DupWildcharacter = Convert.ToString(strWildcard[i]);
+                                LastCharacter = Convert.ToString(strWildcard[i]);
                             }
                             // Any trailing literal text after the last star becomes the final
                             // token. A pattern ending in '*' leaves the buffer empty, so its last
@@ -222,11 +222,11 @@ namespace GroupAdminWildCard_DLL
                                 // can only come from trailing spaces inside the text, which Trim
                                 // on the column value has already removed. arrayWord is not empty
                                 // here because the pattern holds a '*'.
-                                if (!DupWildcharacter.Trim().Equals(string.Empty))
+                                if (!LastCharacter.Trim().Equals(string.Empty))
                                 {
                                     if (!arrayWord[arrayWord.Count - 1].Equals("*"))
                                     {
-                                        arrayWord.Add(DupWildcharacter);
+                                        arrayWord.Add(LastCharacter);
                                     }
                                 }
                             }
@@ -279,7 +279,7 @@ namespace GroupAdminWildCard_DLL
                                 {
                                     Wildcharacter = Wildcharacter + strWildcard[i];
                                 }
-                                DupWildcharacter = Convert.ToString(strWildcard[i]);
+                                LastCharacter = Convert.ToString(strWildcard[i]);
                             }
                             if (!Wildcharacter.Trim().Equals(string.Empty))
                             {
@@ -287,11 +287,11 @@ namespace GroupAdminWildCard_DLL
                             }
                             else
                             {
-                                if (!DupWildcharacter.Trim().Equals(string.Empty))
+                                if (!LastCharacter.Trim().Equals(string.Empty))
                                 {
                                     if (!arrayWord[arrayWord.Count - 1].Equals("*"))
                                     {
-                                        arrayWord.Add(DupWildcharacter);
+                                        arrayWord.Add(LastCharacter);
                                     }
                                 }
                             }
@@ -985,10 +985,10 @@ namespace GroupAdminWildCard_DLL
                                     // name, and a missing, NULL or zero id skips the insert for
                                     // this item.
                                     strCheck = "SELECT GroupId FROM tblGroups WHERE GroupName=@ItemGroup";
-                                    DbCommand dbCommandPubGrpDiff = dbFlexReportCore.GetSqlStringCommand(strCheck);
-                                    dbCommandPubGrpDiff.CommandTimeout = 0;
-                                    dbFlexReportCore.AddInParameter(dbCommandPubGrpDiff, "@ItemGroup", DbType.String, drWildcard["ItemGroup"].ToString());
-                                    object objGroupId = dbFlexReportCore.ExecuteScalar(dbCommandPubGrpDiff);
+                                    DbCommand dbCommandGroupId = dbFlexReportCore.GetSqlStringCommand(strCheck);
+                                    dbCommandGroupId.CommandTimeout = 0;
+                                    dbFlexReportCore.AddInParameter(dbCommandGroupId, "@ItemGroup", DbType.String, drWildcard["ItemGroup"].ToString());
+                                    object objGroupId = dbFlexReportCore.ExecuteScalar(dbCommandGroupId);
                                     if (objGroupId != null && !objGroupId.Equals(DBNull.Value) && !objGroupId.Equals(0))
                                     {
                                         // The id is cast to int and written into the SQL text, so
@@ -1008,10 +1008,10 @@ namespace GroupAdminWildCard_DLL
                                     // Host groups follow the same id lookup as users, using
                                     // tblHostGroups and HostGroupId.
                                     strCheck = "SELECT HostGroupId FROM tblHostGroups WHERE HostGroupName=@ItemGroup";
-                                    DbCommand dbCommandPubGrpDiff = dbFlexReportCore.GetSqlStringCommand(strCheck);
-                                    dbCommandPubGrpDiff.CommandTimeout = 0;
-                                    dbFlexReportCore.AddInParameter(dbCommandPubGrpDiff, "@ItemGroup", DbType.String, drWildcard["ItemGroup"].ToString());
-                                    object objGroupId = dbFlexReportCore.ExecuteScalar(dbCommandPubGrpDiff);
+                                    DbCommand dbCommandGroupId = dbFlexReportCore.GetSqlStringCommand(strCheck);
+                                    dbCommandGroupId.CommandTimeout = 0;
+                                    dbFlexReportCore.AddInParameter(dbCommandGroupId, "@ItemGroup", DbType.String, drWildcard["ItemGroup"].ToString());
+                                    object objGroupId = dbFlexReportCore.ExecuteScalar(dbCommandGroupId);
 
                                     // For address rules the match was made on the address, but the
                                     // junction stores the host name, so strItem is swapped here.
@@ -1056,11 +1056,11 @@ namespace GroupAdminWildCard_DLL
                                     // and nothing is inserted.
                                     if (objExists.Equals(DBNull.Value) || objExists.Equals(0))
                                     {
-                                        DbCommand dbCommandDtadminCommand = dbFlexReportCore.GetSqlStringCommand(strQuery);
-                                        dbCommandDtadminCommand.CommandTimeout = 0;
-                                        dbFlexReportCore.AddInParameter(dbCommandDtadminCommand, "@ItemName", DbType.String, strItem);
-                                        dbFlexReportCore.AddInParameter(dbCommandDtadminCommand, "@ItemGroup", DbType.String, drWildcard["ItemGroup"].ToString());
-                                        dbFlexReportCore.ExecuteNonQuery(dbCommandDtadminCommand);
+                                        DbCommand dbCommandInsert = dbFlexReportCore.GetSqlStringCommand(strQuery);
+                                        dbCommandInsert.CommandTimeout = 0;
+                                        dbFlexReportCore.AddInParameter(dbCommandInsert, "@ItemName", DbType.String, strItem);
+                                        dbFlexReportCore.AddInParameter(dbCommandInsert, "@ItemGroup", DbType.String, drWildcard["ItemGroup"].ToString());
+                                        dbFlexReportCore.ExecuteNonQuery(dbCommandInsert);
                                     }
                                     else
                                     {
