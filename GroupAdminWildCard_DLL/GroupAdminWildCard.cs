@@ -53,7 +53,6 @@ namespace GroupAdminWildCard_DLL
                 bool boolDebugLog = false;
                 string TEMP = null;
 
-                boolDebugLog = false;
                 // When the key is absent, Close on the null reference throws into the outer catch,
                 // so nothing is written.
                 RegistryKey regKeyFlexReportCore = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\FENROTOR World\FENROTOR FlexReport Core");
@@ -107,7 +106,7 @@ namespace GroupAdminWildCard_DLL
         #endregion
 
         /// <summary>
-        /// Proceesing the cWildCard
+        /// Processes the wildcard rules
         /// </summary>
         public void GroupAdminWildcardProcess()
         {
@@ -139,7 +138,6 @@ namespace GroupAdminWildCard_DLL
                         string Wildcharacter = string.Empty;
                         string LastCharacter = string.Empty;
 
-                        strWildcard = string.Empty;
                         bool IsStarPositioned = false;
                         strWildcardName = string.Empty;
 
@@ -347,7 +345,6 @@ namespace GroupAdminWildCard_DLL
 
                         foreach (DataRow drReferDB in dsReferDB.Tables[0].Rows)
                         {
-                            strItem = string.Empty;
                             // Reset for every item, so a match on one item never carries over to
                             // the next.
                             IsStarPositioned = false;
@@ -1208,7 +1205,7 @@ namespace GroupAdminWildCard_DLL
         }
 
         /// <summary>
-        /// Prefixe String extracted from full string
+        /// Prefix check of the pattern against the start of the string
         /// </summary>
         /// <param name="strWordTemp"></param>
         /// <param name="strArrayWord"></param>
