@@ -138,7 +138,7 @@ namespace GroupAdminWildCard_DLL
                         string Wildcharacter = string.Empty;
                         string LastCharacter = string.Empty;
 
-                        bool IsStarPositioned = false;
+                        bool IsMatched = false;
                         strWildcardName = string.Empty;
 
                         int istar = 0;
@@ -347,7 +347,7 @@ namespace GroupAdminWildCard_DLL
                         {
                             // Reset for every item, so a match on one item never carries over to
                             // the next.
-                            IsStarPositioned = false;
+                            IsMatched = false;
                             // Items are trimmed before matching. An empty item is never matched in
                             // any case.
                             strItem = drReferDB["ItemName"].ToString().Trim();
@@ -388,7 +388,7 @@ namespace GroupAdminWildCard_DLL
                                                                 // at zero or more. An item shorter than the suffix
                                                                 // stays unmatched.
                                                                 strTempWord = strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length);
-                                                                IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]);
+                                                                IsMatched = StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]);
                                                             }
                                                         }
                                                         else
@@ -400,7 +400,7 @@ namespace GroupAdminWildCard_DLL
                                                                 // compares characters exactly and is case-sensitive.
                                                                 if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
                                                                 {
-                                                                    IsStarPositioned = true;
+                                                                    IsMatched = true;
                                                                 }
                                                             }
                                                         }
@@ -413,7 +413,7 @@ namespace GroupAdminWildCard_DLL
                                                             if (strItem.Length >= arrayWord[0].Length)
                                                             {
                                                                 strTempWord = strItem.Substring(0, arrayWord[0].Length);
-                                                                IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[0]);
+                                                                IsMatched = StringCheckMethod(strTempWord, arrayWord[0]);
                                                             }
                                                         }
                                                         else
@@ -422,7 +422,7 @@ namespace GroupAdminWildCard_DLL
                                                             {
                                                                 if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
                                                                 {
-                                                                    IsStarPositioned = true;
+                                                                    IsMatched = true;
                                                                 }
                                                             }
                                                         }
@@ -435,7 +435,7 @@ namespace GroupAdminWildCard_DLL
                                                             if (strItem.Length >= arrayWord[0].Length)
                                                             {
                                                                 strTempWord = strItem.Substring(0, arrayWord[0].Length);
-                                                                IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[0]);
+                                                                IsMatched = StringCheckMethod(strTempWord, arrayWord[0]);
                                                             }
                                                         }
                                                         else
@@ -444,23 +444,23 @@ namespace GroupAdminWildCard_DLL
                                                             {
                                                                 if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
                                                                 {
-                                                                    IsStarPositioned = true;
+                                                                    IsMatched = true;
                                                                 }
                                                             }
                                                         }
                                                         // The suffix is only tested after the prefix has
                                                         // matched, on an item long enough for both. The flag
                                                         // is cleared first so that the result reflects both ends.
-                                                        if (IsStarPositioned == true)
+                                                        if (IsMatched == true)
                                                         {
-                                                            IsStarPositioned = false;
+                                                            IsMatched = false;
                                                             if (arrayWord[arrayWord.Count - 1].Contains(Convert.ToChar("?")))
                                                             {
                                                                 string strTempWord = string.Empty;
                                                                 if (strItem.Length >= arrayWord[0].Length + arrayWord[arrayWord.Count - 1].Length)
                                                                 {
                                                                     strTempWord = strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length);
-                                                                    IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]);
+                                                                    IsMatched = StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]);
                                                                 }
                                                             }
                                                             else
@@ -469,7 +469,7 @@ namespace GroupAdminWildCard_DLL
                                                                 {
                                                                     if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
                                                                     {
-                                                                        IsStarPositioned = true;
+                                                                        IsMatched = true;
                                                                     }
                                                                 }
                                                             }
@@ -486,7 +486,7 @@ namespace GroupAdminWildCard_DLL
                                                     {
                                                         if (arrayWord[1].Contains(Convert.ToChar("?")))
                                                         {
-                                                            IsStarPositioned = ContainStringCheckMethod(strItem, arrayWord[1],0);
+                                                            IsMatched = ContainStringCheckMethod(strItem, arrayWord[1],0);
                                                         }
                                                         else
                                                         {
@@ -494,7 +494,7 @@ namespace GroupAdminWildCard_DLL
                                                             {
                                                                 if (strItem.IndexOf(arrayWord[1], StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                                 {
-                                                                    IsStarPositioned = true;
+                                                                    IsMatched = true;
                                                                 }
                                                             }
                                                         }
@@ -503,7 +503,7 @@ namespace GroupAdminWildCard_DLL
                                                     {
                                                         if (arrayWord[1].Contains(Convert.ToChar("?")))
                                                         {
-                                                            IsStarPositioned = ContainStringCheckMethod(strItem.Substring(0, Math.Max(0, strItem.Length - arrayWord[arrayWord.Count - 1].Length)), arrayWord[1], 0);
+                                                            IsMatched = ContainStringCheckMethod(strItem.Substring(0, Math.Max(0, strItem.Length - arrayWord[arrayWord.Count - 1].Length)), arrayWord[1], 0);
                                                         }
                                                         else
                                                         {
@@ -511,20 +511,20 @@ namespace GroupAdminWildCard_DLL
                                                             {
                                                                 if (strItem.IndexOf(arrayWord[1], 0, Math.Max(0, strItem.Length - arrayWord[arrayWord.Count - 1].Length), StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                                 {
-                                                                    IsStarPositioned = true;
+                                                                    IsMatched = true;
                                                                 }
                                                             }
                                                         }
-                                                        if (IsStarPositioned == true)
+                                                        if (IsMatched == true)
                                                         {
-                                                            IsStarPositioned = false;
+                                                            IsMatched = false;
                                                             if (arrayWord[arrayWord.Count - 1].Contains(Convert.ToChar("?")))
                                                             {
                                                                 string strTempWord = string.Empty;
                                                                 if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
                                                                 {
                                                                     strTempWord = strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length);
-                                                                    IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]);
+                                                                    IsMatched = StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]);
                                                                 }
                                                             }
                                                             else
@@ -533,7 +533,7 @@ namespace GroupAdminWildCard_DLL
                                                                 {
                                                                     if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
                                                                     {
-                                                                        IsStarPositioned = true;
+                                                                        IsMatched = true;
                                                                     }
                                                                 }
                                                             }
@@ -547,7 +547,7 @@ namespace GroupAdminWildCard_DLL
                                                             if (strItem.Length >= arrayWord[0].Length)
                                                             {
                                                                 strTempWord = strItem.Substring(0, arrayWord[0].Length);
-                                                                IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[0]);
+                                                                IsMatched = StringCheckMethod(strTempWord, arrayWord[0]);
                                                             }
                                                         }
                                                         else
@@ -556,16 +556,16 @@ namespace GroupAdminWildCard_DLL
                                                             {
                                                                 if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
                                                                 {
-                                                                    IsStarPositioned = true;
+                                                                    IsMatched = true;
                                                                 }
                                                             }
                                                         }
-                                                        if (IsStarPositioned == true)
+                                                        if (IsMatched == true)
                                                         {
-                                                            IsStarPositioned = false;
+                                                            IsMatched = false;
                                                             if (arrayWord[2].Contains(Convert.ToChar("?")))
                                                             {
-                                                                IsStarPositioned = ContainStringCheckMethod(strItem, arrayWord[2], arrayWord[0].Length);
+                                                                IsMatched = ContainStringCheckMethod(strItem, arrayWord[2], arrayWord[0].Length);
                                                             }
                                                             else
                                                             {
@@ -573,7 +573,7 @@ namespace GroupAdminWildCard_DLL
                                                                 {
                                                                     if (strItem.IndexOf(arrayWord[2], arrayWord[0].Length, StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                                     {
-                                                                        IsStarPositioned = true;
+                                                                        IsMatched = true;
                                                                     }
                                                                 }
                                                             }
@@ -603,7 +603,7 @@ namespace GroupAdminWildCard_DLL
                                                             if (strItem.Length >= arrayWord[0].Length)
                                                             {
                                                                 strTempWord = strItem.Substring(0, arrayWord[0].Length);
-                                                                IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[0]);
+                                                                IsMatched = StringCheckMethod(strTempWord, arrayWord[0]);
                                                             }
                                                         }
                                                         else
@@ -612,7 +612,7 @@ namespace GroupAdminWildCard_DLL
                                                             {
                                                                 if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
                                                                 {
-                                                                    IsStarPositioned = true;
+                                                                    IsMatched = true;
                                                                 }
                                                             }
                                                         }
@@ -620,7 +620,7 @@ namespace GroupAdminWildCard_DLL
                                                         // suffix is checked too. Only then does index become
                                                         // 2, the first inner literal. The suffix token is
                                                         // checked again by the loop, after the inner tokens.
-                                                        if (IsStarPositioned == true)
+                                                        if (IsMatched == true)
                                                         {
                                                             index = -1;
                                                             if (arrayWord[arrayWord.Count - 1].Contains(Convert.ToChar("?")))
@@ -725,19 +725,19 @@ namespace GroupAdminWildCard_DLL
                                                             }
                                                             if (iFound >= 0)
                                                             {
-                                                                IsStarPositioned = true;
+                                                                IsMatched = true;
                                                                 iFrom = iFound + arrayWord[index].Length;
                                                             }
                                                             else
                                                             {
-                                                                IsStarPositioned = false;
+                                                                IsMatched = false;
                                                                 break;
                                                             }
                                                         }
                                                     }
                                                     else
                                                     {
-                                                        IsStarPositioned = false;
+                                                        IsMatched = false;
                                                     }
                                                 }
                                             }
@@ -766,18 +766,18 @@ namespace GroupAdminWildCard_DLL
                                                 {
                                                     if (strItem[ic].Equals(strWildcard[ic]))
                                                     {
-                                                        IsStarPositioned = true;
+                                                        IsMatched = true;
                                                         continue;
                                                     }
                                                 }
 
                                                 if (strWildcard[ic].Equals(Convert.ToChar("?")))
                                                 {
-                                                    IsStarPositioned = true;
+                                                    IsMatched = true;
                                                 }
                                                 else if (!strWildcard[ic].Equals(Convert.ToChar("?")))
                                                 {
-                                                    IsStarPositioned = false;
+                                                    IsMatched = false;
                                                     break;
                                                 }
                                             }
@@ -807,7 +807,7 @@ namespace GroupAdminWildCard_DLL
                                                     {
                                                         if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
                                                         {
-                                                            IsStarPositioned = true;
+                                                            IsMatched = true;
                                                         }
                                                     }
                                                 }
@@ -817,7 +817,7 @@ namespace GroupAdminWildCard_DLL
                                                     {
                                                         if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
                                                         {
-                                                            IsStarPositioned = true;
+                                                            IsMatched = true;
                                                         }
                                                     }
                                                 }
@@ -831,7 +831,7 @@ namespace GroupAdminWildCard_DLL
                                                             {
                                                                 if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
                                                                 {
-                                                                    IsStarPositioned = true;
+                                                                    IsMatched = true;
                                                                 }
                                                             }
                                                         }
@@ -846,7 +846,7 @@ namespace GroupAdminWildCard_DLL
                                                     {
                                                         if (strItem.IndexOf(arrayWord[1], StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                         {
-                                                            IsStarPositioned = true;
+                                                            IsMatched = true;
                                                         }
                                                     }
                                                 }
@@ -861,7 +861,7 @@ namespace GroupAdminWildCard_DLL
                                                         {
                                                             if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
                                                             {
-                                                                IsStarPositioned = true;
+                                                                IsMatched = true;
                                                             }
                                                         }
                                                     }
@@ -876,7 +876,7 @@ namespace GroupAdminWildCard_DLL
                                                         {
                                                             if (strItem.IndexOf(arrayWord[2], arrayWord[0].Length, StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                             {
-                                                                IsStarPositioned = true;
+                                                                IsMatched = true;
                                                             }
                                                         }
                                                     }
@@ -936,19 +936,19 @@ namespace GroupAdminWildCard_DLL
                                                         int iFound = strItem.IndexOf(arrayWord[index], iFrom, StringComparison.CurrentCultureIgnoreCase);
                                                         if (iFound >= 0)
                                                         {
-                                                            IsStarPositioned = true;
+                                                            IsMatched = true;
                                                             iFrom = iFound + arrayWord[index].Length;
                                                         }
                                                         else
                                                         {
-                                                            IsStarPositioned = false;
+                                                            IsMatched = false;
                                                             break;
                                                         }
                                                     }
                                                 }
                                                 else
                                                 {
-                                                    IsStarPositioned = false;
+                                                    IsMatched = false;
                                                 }
                                             }
                                         }
@@ -959,7 +959,7 @@ namespace GroupAdminWildCard_DLL
                             // Matched items are added to the rule's group only when the junction
                             // row is not already there. Re-running the job does not create
                             // duplicates for pairs that already exist.
-                            if (IsStarPositioned == true)
+                            if (IsMatched == true)
                             {
                                 // To check whether reference table value is already present in junction table
                                 string strCheck = string.Empty;
