@@ -758,7 +758,7 @@ namespace GroupAdminWildCard_DLL
                                     {
                                         // Items of a different length are never matched, so "?"
                                         // alone only matches one-character items.
-                                        if ((strItem.Length).Equals(strWildcard.Length))
+                                        if (strItem.Length.Equals(strWildcard.Length))
                                         {
                                             for (int ic = 0; ic < strItem.Length; ic++)
                                             {
@@ -1176,15 +1176,15 @@ namespace GroupAdminWildCard_DLL
                     if (Isflag == true)
                     {
                         // Only a tail at least as long as the pattern is tried.
-                        if (strWordTemp.Substring((iPositionWordCount), (strWordTemp.Length) - (iPositionWordCount)).Length >= strArrayWord.Length)
+                        if (strWordTemp.Substring(iPositionWordCount, strWordTemp.Length - iPositionWordCount).Length >= strArrayWord.Length)
                         {
-                            Isflag = InternalStringCheckMethod(strWordTemp.Substring((iPositionWordCount), (strWordTemp.Length) - (iPositionWordCount)), strArrayWord);
+                            Isflag = InternalStringCheckMethod(strWordTemp.Substring(iPositionWordCount, strWordTemp.Length - iPositionWordCount), strArrayWord);
                             if (!Isflag)
                             {
                                 // On a failed compare, the search is repeated from the next
                                 // character. Each call moves one position right, so the recursion
                                 // depth can grow with the item's length.
-                                if (iPositionWordCount < strWordTemp.Length && (strWordTemp.Length - (iPositionWordCount)) >= strArrayWord.Length)
+                                if (iPositionWordCount < strWordTemp.Length && (strWordTemp.Length - iPositionWordCount) >= strArrayWord.Length)
                                 {
                                     Isflag = ContainStringCheckMethod(strWordTemp, strArrayWord, ++iPositionWordCount);
                                 }
