@@ -53,21 +53,20 @@ namespace GroupAdminWildCard_DLL
                 bool boolDebugLog = false;
                 string TEMP = null;
 
-                boolDebugLog = false;
                 // When the key is absent, Close on the null reference throws into the outer catch,
                 // so nothing is written.
-                RegistryKey regKeyHMPQReading = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\FENROTOR World\FENROTOR FlexReport Core");
+                RegistryKey regKeyFlexReportCore = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\FENROTOR World\FENROTOR FlexReport Core");
 
-                if (regKeyHMPQReading != null)
+                if (regKeyFlexReportCore != null)
                 {
                     try
                     {
                         // The value must be an integer text such as "0" or "1". Other text throws
                         // inside the inner catch, and logging stays off.
-                        string strDebugLog = regKeyHMPQReading.GetValue("DebugLog", "0").ToString();
+                        string strDebugLog = regKeyFlexReportCore.GetValue("DebugLog", "0").ToString();
                         boolDebugLog = Convert.ToBoolean(Convert.ToInt32(strDebugLog));
 
-                        TEMP = regKeyHMPQReading.GetValue("temp", "").ToString();
+                        TEMP = regKeyFlexReportCore.GetValue("temp", "").ToString();
                     }
                     catch
                     {
@@ -75,7 +74,7 @@ namespace GroupAdminWildCard_DLL
                     }
                 }
 
-                regKeyHMPQReading.Close();
+                regKeyFlexReportCore.Close();
 
                 if (boolDebugLog == true)
                 {
@@ -107,7 +106,7 @@ namespace GroupAdminWildCard_DLL
         #endregion
 
         /// <summary>
-        /// Proceesing the cWildCard
+        /// Processes the wildcard rules
         /// </summary>
         public void GroupAdminWildcardProcess()
         {
@@ -137,10 +136,9 @@ namespace GroupAdminWildCard_DLL
                     {
                         List<string> arrayWord = new List<string>();
                         string Wildcharacter = string.Empty;
-                        string DupWildcharacter = string.Empty;
+                        string LastCharacter = string.Empty;
 
-                        strWildcard = string.Empty;
-                        bool IsStarPositioned = false;
+                        bool IsMatched = false;
                         strWildcardName = string.Empty;
 
                         int istar = 0;
@@ -207,7 +205,7 @@ namespace GroupAdminWildCard_DLL
                                 }
                                 // Holds the last character seen. After the loop it tells whether
                                 // the pattern ended in a star or in text.
-                                DupWildcharacter = Convert.ToString(strWildcard[i]);
+                                LastCharacter = Convert.ToString(strWildcard[i]);
                             }
                             // Any trailing literal text after the last star becomes the final
                             // token. A pattern ending in '*' leaves the buffer empty, so its last
@@ -222,11 +220,11 @@ namespace GroupAdminWildCard_DLL
                                 // can only come from trailing spaces inside the text, which Trim
                                 // on the column value has already removed. arrayWord is not empty
                                 // here because the pattern holds a '*'.
-                                if (!DupWildcharacter.Trim().Equals(string.Empty))
+                                if (!LastCharacter.Trim().Equals(string.Empty))
                                 {
                                     if (!arrayWord[arrayWord.Count - 1].Equals("*"))
                                     {
-                                        arrayWord.Add(DupWildcharacter);
+                                        arrayWord.Add(LastCharacter);
                                     }
                                 }
                             }
@@ -279,7 +277,7 @@ namespace GroupAdminWildCard_DLL
                                 {
                                     Wildcharacter = Wildcharacter + strWildcard[i];
                                 }
-                                DupWildcharacter = Convert.ToString(strWildcard[i]);
+                                LastCharacter = Convert.ToString(strWildcard[i]);
                             }
                             if (!Wildcharacter.Trim().Equals(string.Empty))
                             {
@@ -287,11 +285,11 @@ namespace GroupAdminWildCard_DLL
                             }
                             else
                             {
-                                if (!DupWildcharacter.Trim().Equals(string.Empty))
+                                if (!LastCharacter.Trim().Equals(string.Empty))
                                 {
                                     if (!arrayWord[arrayWord.Count - 1].Equals("*"))
                                     {
-                                        arrayWord.Add(DupWildcharacter);
+                                        arrayWord.Add(LastCharacter);
                                     }
                                 }
                             }
@@ -347,10 +345,9 @@ namespace GroupAdminWildCard_DLL
 
                         foreach (DataRow drReferDB in dsReferDB.Tables[0].Rows)
                         {
-                            strItem = string.Empty;
                             // Reset for every item, so a match on one item never carries over to
                             // the next.
-                            IsStarPositioned = false;
+                            IsMatched = false;
                             // Items are trimmed before matching. An empty item is never matched in
                             // any case.
                             strItem = drReferDB["ItemName"].ToString().Trim();
@@ -391,7 +388,7 @@ namespace GroupAdminWildCard_DLL
                                                                 // at zero or more. An item shorter than the suffix
                                                                 // stays unmatched.
                                                                 strTempWord = strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length);
-                                                                IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]);
+                                                                IsMatched = StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]);
                                                             }
                                                         }
                                                         else
@@ -403,7 +400,7 @@ namespace GroupAdminWildCard_DLL
                                                                 // compares characters exactly and is case-sensitive.
                                                                 if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
                                                                 {
-                                                                    IsStarPositioned = true;
+                                                                    IsMatched = true;
                                                                 }
                                                             }
                                                         }
@@ -416,7 +413,7 @@ namespace GroupAdminWildCard_DLL
                                                             if (strItem.Length >= arrayWord[0].Length)
                                                             {
                                                                 strTempWord = strItem.Substring(0, arrayWord[0].Length);
-                                                                IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[0]);
+                                                                IsMatched = StringCheckMethod(strTempWord, arrayWord[0]);
                                                             }
                                                         }
                                                         else
@@ -425,7 +422,7 @@ namespace GroupAdminWildCard_DLL
                                                             {
                                                                 if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
                                                                 {
-                                                                    IsStarPositioned = true;
+                                                                    IsMatched = true;
                                                                 }
                                                             }
                                                         }
@@ -438,7 +435,7 @@ namespace GroupAdminWildCard_DLL
                                                             if (strItem.Length >= arrayWord[0].Length)
                                                             {
                                                                 strTempWord = strItem.Substring(0, arrayWord[0].Length);
-                                                                IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[0]);
+                                                                IsMatched = StringCheckMethod(strTempWord, arrayWord[0]);
                                                             }
                                                         }
                                                         else
@@ -447,23 +444,23 @@ namespace GroupAdminWildCard_DLL
                                                             {
                                                                 if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
                                                                 {
-                                                                    IsStarPositioned = true;
+                                                                    IsMatched = true;
                                                                 }
                                                             }
                                                         }
                                                         // The suffix is only tested after the prefix has
                                                         // matched, on an item long enough for both. The flag
                                                         // is cleared first so that the result reflects both ends.
-                                                        if (IsStarPositioned == true)
+                                                        if (IsMatched == true)
                                                         {
-                                                            IsStarPositioned = false;
+                                                            IsMatched = false;
                                                             if (arrayWord[arrayWord.Count - 1].Contains(Convert.ToChar("?")))
                                                             {
                                                                 string strTempWord = string.Empty;
                                                                 if (strItem.Length >= arrayWord[0].Length + arrayWord[arrayWord.Count - 1].Length)
                                                                 {
                                                                     strTempWord = strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length);
-                                                                    IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]);
+                                                                    IsMatched = StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]);
                                                                 }
                                                             }
                                                             else
@@ -472,7 +469,7 @@ namespace GroupAdminWildCard_DLL
                                                                 {
                                                                     if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
                                                                     {
-                                                                        IsStarPositioned = true;
+                                                                        IsMatched = true;
                                                                     }
                                                                 }
                                                             }
@@ -489,7 +486,7 @@ namespace GroupAdminWildCard_DLL
                                                     {
                                                         if (arrayWord[1].Contains(Convert.ToChar("?")))
                                                         {
-                                                            IsStarPositioned = ContainStringCheckMethod(strItem, arrayWord[1],0);
+                                                            IsMatched = ContainStringCheckMethod(strItem, arrayWord[1],0);
                                                         }
                                                         else
                                                         {
@@ -497,7 +494,7 @@ namespace GroupAdminWildCard_DLL
                                                             {
                                                                 if (strItem.IndexOf(arrayWord[1], StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                                 {
-                                                                    IsStarPositioned = true;
+                                                                    IsMatched = true;
                                                                 }
                                                             }
                                                         }
@@ -506,7 +503,7 @@ namespace GroupAdminWildCard_DLL
                                                     {
                                                         if (arrayWord[1].Contains(Convert.ToChar("?")))
                                                         {
-                                                            IsStarPositioned = ContainStringCheckMethod(strItem.Substring(0, Math.Max(0, strItem.Length - arrayWord[arrayWord.Count - 1].Length)), arrayWord[1], 0);
+                                                            IsMatched = ContainStringCheckMethod(strItem.Substring(0, Math.Max(0, strItem.Length - arrayWord[arrayWord.Count - 1].Length)), arrayWord[1], 0);
                                                         }
                                                         else
                                                         {
@@ -514,20 +511,20 @@ namespace GroupAdminWildCard_DLL
                                                             {
                                                                 if (strItem.IndexOf(arrayWord[1], 0, Math.Max(0, strItem.Length - arrayWord[arrayWord.Count - 1].Length), StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                                 {
-                                                                    IsStarPositioned = true;
+                                                                    IsMatched = true;
                                                                 }
                                                             }
                                                         }
-                                                        if (IsStarPositioned == true)
+                                                        if (IsMatched == true)
                                                         {
-                                                            IsStarPositioned = false;
+                                                            IsMatched = false;
                                                             if (arrayWord[arrayWord.Count - 1].Contains(Convert.ToChar("?")))
                                                             {
                                                                 string strTempWord = string.Empty;
                                                                 if (strItem.Length >= arrayWord[arrayWord.Count - 1].Length)
                                                                 {
                                                                     strTempWord = strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length);
-                                                                    IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]);
+                                                                    IsMatched = StringCheckMethod(strTempWord, arrayWord[arrayWord.Count - 1]);
                                                                 }
                                                             }
                                                             else
@@ -536,7 +533,7 @@ namespace GroupAdminWildCard_DLL
                                                                 {
                                                                     if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
                                                                     {
-                                                                        IsStarPositioned = true;
+                                                                        IsMatched = true;
                                                                     }
                                                                 }
                                                             }
@@ -550,7 +547,7 @@ namespace GroupAdminWildCard_DLL
                                                             if (strItem.Length >= arrayWord[0].Length)
                                                             {
                                                                 strTempWord = strItem.Substring(0, arrayWord[0].Length);
-                                                                IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[0]);
+                                                                IsMatched = StringCheckMethod(strTempWord, arrayWord[0]);
                                                             }
                                                         }
                                                         else
@@ -559,16 +556,16 @@ namespace GroupAdminWildCard_DLL
                                                             {
                                                                 if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
                                                                 {
-                                                                    IsStarPositioned = true;
+                                                                    IsMatched = true;
                                                                 }
                                                             }
                                                         }
-                                                        if (IsStarPositioned == true)
+                                                        if (IsMatched == true)
                                                         {
-                                                            IsStarPositioned = false;
+                                                            IsMatched = false;
                                                             if (arrayWord[2].Contains(Convert.ToChar("?")))
                                                             {
-                                                                IsStarPositioned = ContainStringCheckMethod(strItem, arrayWord[2], arrayWord[0].Length);
+                                                                IsMatched = ContainStringCheckMethod(strItem, arrayWord[2], arrayWord[0].Length);
                                                             }
                                                             else
                                                             {
@@ -576,7 +573,7 @@ namespace GroupAdminWildCard_DLL
                                                                 {
                                                                     if (strItem.IndexOf(arrayWord[2], arrayWord[0].Length, StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                                     {
-                                                                        IsStarPositioned = true;
+                                                                        IsMatched = true;
                                                                     }
                                                                 }
                                                             }
@@ -606,7 +603,7 @@ namespace GroupAdminWildCard_DLL
                                                             if (strItem.Length >= arrayWord[0].Length)
                                                             {
                                                                 strTempWord = strItem.Substring(0, arrayWord[0].Length);
-                                                                IsStarPositioned = StringCheckMethod(strTempWord, arrayWord[0]);
+                                                                IsMatched = StringCheckMethod(strTempWord, arrayWord[0]);
                                                             }
                                                         }
                                                         else
@@ -615,7 +612,7 @@ namespace GroupAdminWildCard_DLL
                                                             {
                                                                 if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
                                                                 {
-                                                                    IsStarPositioned = true;
+                                                                    IsMatched = true;
                                                                 }
                                                             }
                                                         }
@@ -623,7 +620,7 @@ namespace GroupAdminWildCard_DLL
                                                         // suffix is checked too. Only then does index become
                                                         // 2, the first inner literal. The suffix token is
                                                         // checked again by the loop, after the inner tokens.
-                                                        if (IsStarPositioned == true)
+                                                        if (IsMatched == true)
                                                         {
                                                             index = -1;
                                                             if (arrayWord[arrayWord.Count - 1].Contains(Convert.ToChar("?")))
@@ -728,19 +725,19 @@ namespace GroupAdminWildCard_DLL
                                                             }
                                                             if (iFound >= 0)
                                                             {
-                                                                IsStarPositioned = true;
+                                                                IsMatched = true;
                                                                 iFrom = iFound + arrayWord[index].Length;
                                                             }
                                                             else
                                                             {
-                                                                IsStarPositioned = false;
+                                                                IsMatched = false;
                                                                 break;
                                                             }
                                                         }
                                                     }
                                                     else
                                                     {
-                                                        IsStarPositioned = false;
+                                                        IsMatched = false;
                                                     }
                                                 }
                                             }
@@ -761,7 +758,7 @@ namespace GroupAdminWildCard_DLL
                                     {
                                         // Items of a different length are never matched, so "?"
                                         // alone only matches one-character items.
-                                        if ((strItem.Length).Equals(strWildcard.Length))
+                                        if (strItem.Length.Equals(strWildcard.Length))
                                         {
                                             for (int ic = 0; ic < strItem.Length; ic++)
                                             {
@@ -769,18 +766,18 @@ namespace GroupAdminWildCard_DLL
                                                 {
                                                     if (strItem[ic].Equals(strWildcard[ic]))
                                                     {
-                                                        IsStarPositioned = true;
+                                                        IsMatched = true;
                                                         continue;
                                                     }
                                                 }
 
                                                 if (strWildcard[ic].Equals(Convert.ToChar("?")))
                                                 {
-                                                    IsStarPositioned = true;
+                                                    IsMatched = true;
                                                 }
                                                 else if (!strWildcard[ic].Equals(Convert.ToChar("?")))
                                                 {
-                                                    IsStarPositioned = false;
+                                                    IsMatched = false;
                                                     break;
                                                 }
                                             }
@@ -810,7 +807,7 @@ namespace GroupAdminWildCard_DLL
                                                     {
                                                         if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
                                                         {
-                                                            IsStarPositioned = true;
+                                                            IsMatched = true;
                                                         }
                                                     }
                                                 }
@@ -820,7 +817,7 @@ namespace GroupAdminWildCard_DLL
                                                     {
                                                         if (strItem.Substring(0, arrayWord[0].Length).Equals(arrayWord[0], StringComparison.CurrentCultureIgnoreCase))
                                                         {
-                                                            IsStarPositioned = true;
+                                                            IsMatched = true;
                                                         }
                                                     }
                                                 }
@@ -834,7 +831,7 @@ namespace GroupAdminWildCard_DLL
                                                             {
                                                                 if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
                                                                 {
-                                                                    IsStarPositioned = true;
+                                                                    IsMatched = true;
                                                                 }
                                                             }
                                                         }
@@ -849,7 +846,7 @@ namespace GroupAdminWildCard_DLL
                                                     {
                                                         if (strItem.IndexOf(arrayWord[1], StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                         {
-                                                            IsStarPositioned = true;
+                                                            IsMatched = true;
                                                         }
                                                     }
                                                 }
@@ -864,7 +861,7 @@ namespace GroupAdminWildCard_DLL
                                                         {
                                                             if (strItem.Substring(strItem.Length - arrayWord[arrayWord.Count - 1].Length, arrayWord[arrayWord.Count - 1].Length).Equals(arrayWord[arrayWord.Count - 1], StringComparison.CurrentCultureIgnoreCase))
                                                             {
-                                                                IsStarPositioned = true;
+                                                                IsMatched = true;
                                                             }
                                                         }
                                                     }
@@ -879,7 +876,7 @@ namespace GroupAdminWildCard_DLL
                                                         {
                                                             if (strItem.IndexOf(arrayWord[2], arrayWord[0].Length, StringComparison.CurrentCultureIgnoreCase) >= 0)
                                                             {
-                                                                IsStarPositioned = true;
+                                                                IsMatched = true;
                                                             }
                                                         }
                                                     }
@@ -939,19 +936,19 @@ namespace GroupAdminWildCard_DLL
                                                         int iFound = strItem.IndexOf(arrayWord[index], iFrom, StringComparison.CurrentCultureIgnoreCase);
                                                         if (iFound >= 0)
                                                         {
-                                                            IsStarPositioned = true;
+                                                            IsMatched = true;
                                                             iFrom = iFound + arrayWord[index].Length;
                                                         }
                                                         else
                                                         {
-                                                            IsStarPositioned = false;
+                                                            IsMatched = false;
                                                             break;
                                                         }
                                                     }
                                                 }
                                                 else
                                                 {
-                                                    IsStarPositioned = false;
+                                                    IsMatched = false;
                                                 }
                                             }
                                         }
@@ -962,7 +959,7 @@ namespace GroupAdminWildCard_DLL
                             // Matched items are added to the rule's group only when the junction
                             // row is not already there. Re-running the job does not create
                             // duplicates for pairs that already exist.
-                            if (IsStarPositioned == true)
+                            if (IsMatched == true)
                             {
                                 // To check whether reference table value is already present in junction table
                                 string strCheck = string.Empty;
@@ -985,10 +982,10 @@ namespace GroupAdminWildCard_DLL
                                     // name, and a missing, NULL or zero id skips the insert for
                                     // this item.
                                     strCheck = "SELECT GroupId FROM tblGroups WHERE GroupName=@ItemGroup";
-                                    DbCommand dbCommandPubGrpDiff = dbFlexReportCore.GetSqlStringCommand(strCheck);
-                                    dbCommandPubGrpDiff.CommandTimeout = 0;
-                                    dbFlexReportCore.AddInParameter(dbCommandPubGrpDiff, "@ItemGroup", DbType.String, drWildcard["ItemGroup"].ToString());
-                                    object objGroupId = dbFlexReportCore.ExecuteScalar(dbCommandPubGrpDiff);
+                                    DbCommand dbCommandGroupId = dbFlexReportCore.GetSqlStringCommand(strCheck);
+                                    dbCommandGroupId.CommandTimeout = 0;
+                                    dbFlexReportCore.AddInParameter(dbCommandGroupId, "@ItemGroup", DbType.String, drWildcard["ItemGroup"].ToString());
+                                    object objGroupId = dbFlexReportCore.ExecuteScalar(dbCommandGroupId);
                                     if (objGroupId != null && !objGroupId.Equals(DBNull.Value) && !objGroupId.Equals(0))
                                     {
                                         // The id is cast to int and written into the SQL text, so
@@ -1008,10 +1005,10 @@ namespace GroupAdminWildCard_DLL
                                     // Host groups follow the same id lookup as users, using
                                     // tblHostGroups and HostGroupId.
                                     strCheck = "SELECT HostGroupId FROM tblHostGroups WHERE HostGroupName=@ItemGroup";
-                                    DbCommand dbCommandPubGrpDiff = dbFlexReportCore.GetSqlStringCommand(strCheck);
-                                    dbCommandPubGrpDiff.CommandTimeout = 0;
-                                    dbFlexReportCore.AddInParameter(dbCommandPubGrpDiff, "@ItemGroup", DbType.String, drWildcard["ItemGroup"].ToString());
-                                    object objGroupId = dbFlexReportCore.ExecuteScalar(dbCommandPubGrpDiff);
+                                    DbCommand dbCommandGroupId = dbFlexReportCore.GetSqlStringCommand(strCheck);
+                                    dbCommandGroupId.CommandTimeout = 0;
+                                    dbFlexReportCore.AddInParameter(dbCommandGroupId, "@ItemGroup", DbType.String, drWildcard["ItemGroup"].ToString());
+                                    object objGroupId = dbFlexReportCore.ExecuteScalar(dbCommandGroupId);
 
                                     // For address rules the match was made on the address, but the
                                     // junction stores the host name, so strItem is swapped here.
@@ -1056,11 +1053,11 @@ namespace GroupAdminWildCard_DLL
                                     // and nothing is inserted.
                                     if (objExists.Equals(DBNull.Value) || objExists.Equals(0))
                                     {
-                                        DbCommand dbCommandDtadminCommand = dbFlexReportCore.GetSqlStringCommand(strQuery);
-                                        dbCommandDtadminCommand.CommandTimeout = 0;
-                                        dbFlexReportCore.AddInParameter(dbCommandDtadminCommand, "@ItemName", DbType.String, strItem);
-                                        dbFlexReportCore.AddInParameter(dbCommandDtadminCommand, "@ItemGroup", DbType.String, drWildcard["ItemGroup"].ToString());
-                                        dbFlexReportCore.ExecuteNonQuery(dbCommandDtadminCommand);
+                                        DbCommand dbCommandInsert = dbFlexReportCore.GetSqlStringCommand(strQuery);
+                                        dbCommandInsert.CommandTimeout = 0;
+                                        dbFlexReportCore.AddInParameter(dbCommandInsert, "@ItemName", DbType.String, strItem);
+                                        dbFlexReportCore.AddInParameter(dbCommandInsert, "@ItemGroup", DbType.String, drWildcard["ItemGroup"].ToString());
+                                        dbFlexReportCore.ExecuteNonQuery(dbCommandInsert);
                                     }
                                     else
                                     {
@@ -1179,15 +1176,15 @@ namespace GroupAdminWildCard_DLL
                     if (Isflag == true)
                     {
                         // Only a tail at least as long as the pattern is tried.
-                        if (strWordTemp.Substring((iPositionWordCount), (strWordTemp.Length) - (iPositionWordCount)).Length >= strArrayWord.Length)
+                        if (strWordTemp.Substring(iPositionWordCount, strWordTemp.Length - iPositionWordCount).Length >= strArrayWord.Length)
                         {
-                            Isflag = InternalStringCheckMethod(strWordTemp.Substring((iPositionWordCount), (strWordTemp.Length) - (iPositionWordCount)), strArrayWord);
+                            Isflag = InternalStringCheckMethod(strWordTemp.Substring(iPositionWordCount, strWordTemp.Length - iPositionWordCount), strArrayWord);
                             if (!Isflag)
                             {
                                 // On a failed compare, the search is repeated from the next
                                 // character. Each call moves one position right, so the recursion
                                 // depth can grow with the item's length.
-                                if (iPositionWordCount < strWordTemp.Length && (strWordTemp.Length - (iPositionWordCount)) >= strArrayWord.Length)
+                                if (iPositionWordCount < strWordTemp.Length && (strWordTemp.Length - iPositionWordCount) >= strArrayWord.Length)
                                 {
                                     Isflag = ContainStringCheckMethod(strWordTemp, strArrayWord, ++iPositionWordCount);
                                 }
@@ -1208,7 +1205,7 @@ namespace GroupAdminWildCard_DLL
         }
 
         /// <summary>
-        /// Prefixe String extracted from full string
+        /// Prefix check of the pattern against the start of the string
         /// </summary>
         /// <param name="strWordTemp"></param>
         /// <param name="strArrayWord"></param>
