@@ -15,8 +15,7 @@ Public Class DSLSRptLog
         Dim fstream As New FileStream(strFullpath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
         Dim tstream As New StreamReader(fstream)
         Dim sline As String
-        Dim strTimeStamp As String = ""
-        Dim iMax As Integer = 0
+        Dim iLineLength As Integer = 0
         Dim cKat As Char
 
         Dim arrResult As Array
@@ -134,16 +133,14 @@ Public Class DSLSRptLog
                 ' Empty lines are counted too, so the stored row id stays equal to the physical
                 ' line number.
                 iCounter = iCounter + 1
-                sline = New String(tstream.ReadLine.ToCharArray)
-                iMax = sline.Length
-
-                strTimeStamp = sline
+                sline = tstream.ReadLine
+                iLineLength = sline.Length
 
                 If Not bAppend Then
                     If Not bDSLSCompleteLog Then
 
                         If DSLSLastRowID = iCounter Then
-                            If strDSLSLastRowString = strTimeStamp Then
+                            If strDSLSLastRowString = sline Then
                                 bAppend = True
                             End If
                         End If
@@ -152,7 +149,7 @@ Public Class DSLSRptLog
 
                 bSwitch = (bAppend And (bDSLSCompleteLog Or DSLSLastRowID < iCounter))
 
-                If iMax > 0 Then
+                If iLineLength > 0 Then
 
                     ' Determine the data type of the line.
 
@@ -162,17 +159,17 @@ Public Class DSLSRptLog
                     ' Column 0 ist always 5, because DSLS may split a line into 2 lines.
                     ' Therefore no information is to be derived from Column 0.
 
-                    cKat = strTimeStamp.Chars(1)
+                    cKat = sline.Chars(1)
 
                     ' now depending on the Catagory of the Row we will handle it differently
 
                     If bSwitch Then
 
                         ' First - singly.
-                        If strTimeStamp.IndexOf("detached from client") > 0 _
-                            Or strTimeStamp.IndexOf("detached by timeout from client") > 0 _
-                            Or strTimeStamp.IndexOf("granted to client") > 0 _
-                            Or strTimeStamp.IndexOf("no more available license") > 0 Then
+                        If sline.IndexOf("detached from client") > 0 _
+                            Or sline.IndexOf("detached by timeout from client") > 0 _
+                            Or sline.IndexOf("granted to client") > 0 _
+                            Or sline.IndexOf("no more available license") > 0 Then
 
                             ' Only a timeout sets a reason, and only a line that passes its
                             ' checks below sets a state, so clear both for every matched line.
@@ -184,19 +181,19 @@ Public Class DSLSRptLog
                                 ' The timeout text does not contain "detached from client", so at
                                 ' most one of these three matches. IndexOf must be > 0, so text at
                                 ' column 0 is not counted.
-                                If strTimeStamp.IndexOf("detached from client") > 0 Then sAction = "IN"
-                                If strTimeStamp.IndexOf("detached by timeout from client") > 0 Then sAction = "IN" : sDSLSReason = "TIMEOUT"
-                                If strTimeStamp.IndexOf("granted to client") > 0 Then sAction = "OUT"
+                                If sline.IndexOf("detached from client") > 0 Then sAction = "IN"
+                                If sline.IndexOf("detached by timeout from client") > 0 Then sAction = "IN" : sDSLSReason = "TIMEOUT"
+                                If sline.IndexOf("granted to client") > 0 Then sAction = "OUT"
                             End If
 
-                            If strTimeStamp.IndexOf("no more available license") > 0 Then
+                            If sline.IndexOf("no more available license") > 0 Then
                                 sAction = "DENY"
                             End If
 
                             ' Fields are split on spaces outside double quotes. Index 0 is the
                             ' date, 1 the time, 3 the server and 4 the product. Consecutive spaces
                             ' produce empty fields, which shifts these indexes.
-                            arrResult = splitter(strTimeStamp)
+                            arrResult = splitter(sline)
 
 
                             'Version : 9.0
@@ -213,20 +210,20 @@ Public Class DSLSRptLog
                                     ' The host is the text between the first and second '|'.
                                     ' iPosOut is measured from just after the first '|', so it is
                                     ' the host's length. A '|' at column 0 fails the check.
-                                    iPosStart = strTimeStamp.IndexOf("|")
-                                    iPosOut = strTimeStamp.Substring(iPosStart + 1).IndexOf("|")
+                                    iPosStart = sline.IndexOf("|")
+                                    iPosOut = sline.Substring(iPosStart + 1).IndexOf("|")
                                     If iPosStart > 0 And iPosOut > 0 Then
 
-                                        sDSLSHost = strTimeStamp.Substring(iPosStart + 1, iPosOut)
+                                        sDSLSHost = sline.Substring(iPosStart + 1, iPosOut)
 
-                                        iPosIn = strTimeStamp.IndexOf("to client")
+                                        iPosIn = sline.IndexOf("to client")
                                         ' The user is the word after "to client ". Adding 1 to the
                                         ' length skips the space. The user must be followed by
                                         ' another space, otherwise IndexOf returns -1, Substring
                                         ' throws, and the whole call returns the error table.
-                                        iPosOut = strTimeStamp.Substring(iPosIn + 1 + "to client".Length()).IndexOf(" ")
+                                        iPosOut = sline.Substring(iPosIn + 1 + "to client".Length()).IndexOf(" ")
 
-                                        sDSLSUser = strTimeStamp.Substring(iPosIn + 1 + "to client".Length(), iPosOut)
+                                        sDSLSUser = sline.Substring(iPosIn + 1 + "to client".Length(), iPosOut)
                                         sDSLSState = sAction
                                         sProduct = arrResult(4).ToString
                                         sDSLSServer = arrResult(3).ToString
@@ -243,16 +240,16 @@ Public Class DSLSRptLog
 
                                 Case "IN"
 
-                                    iPosStart = strTimeStamp.IndexOf("|")
-                                    iPosOut = strTimeStamp.Substring(iPosStart + 1).IndexOf("|")
+                                    iPosStart = sline.IndexOf("|")
+                                    iPosOut = sline.Substring(iPosStart + 1).IndexOf("|")
                                     If iPosStart > 0 And iPosOut > 0 Then
 
-                                        sDSLSHost = strTimeStamp.Substring(iPosStart + 1, iPosOut)
+                                        sDSLSHost = sline.Substring(iPosStart + 1, iPosOut)
 
-                                        iPosIn = strTimeStamp.IndexOf("from client")
-                                        iPosOut = strTimeStamp.Substring(iPosIn + 1 + "from client".Length()).IndexOf(" ")
+                                        iPosIn = sline.IndexOf("from client")
+                                        iPosOut = sline.Substring(iPosIn + 1 + "from client".Length()).IndexOf(" ")
 
-                                        sDSLSUser = strTimeStamp.Substring(iPosIn + 1 + "from client".Length(), iPosOut)
+                                        sDSLSUser = sline.Substring(iPosIn + 1 + "from client".Length(), iPosOut)
                                         sDSLSState = sAction
                                         sProduct = arrResult(4).ToString
                                         sDSLSServer = arrResult(3).ToString
@@ -264,25 +261,25 @@ Public Class DSLSRptLog
 
                                 Case "DENY"
 
-                                    iPosStart = strTimeStamp.IndexOf("LICENSESERV ")
-                                    iPosOut = strTimeStamp.Substring(iPosStart + 12).IndexOf("not granted")
+                                    iPosStart = sline.IndexOf("LICENSESERV ")
+                                    iPosOut = sline.Substring(iPosStart + 12).IndexOf("not granted")
                                     If iPosStart > 0 And iPosOut > 0 Then
 
                                         ' The product is the text between "LICENSESERV " (12
                                         ' characters) and "not granted", minus the space before
                                         ' "not granted". For example, "LICENSESERV P1 not granted"
                                         ' gives "P1".
-                                        sProduct = strTimeStamp.Substring(iPosStart + 12, iPosOut - 1)
+                                        sProduct = sline.Substring(iPosStart + 12, iPosOut - 1)
 
-                                        iPosStart = strTimeStamp.IndexOf("|")
-                                        iPosOut = strTimeStamp.Substring(iPosStart + 1).IndexOf("|")
-                                        sDSLSHost = strTimeStamp.Substring(iPosStart + 1, iPosOut)
+                                        iPosStart = sline.IndexOf("|")
+                                        iPosOut = sline.Substring(iPosStart + 1).IndexOf("|")
+                                        sDSLSHost = sline.Substring(iPosStart + 1, iPosOut)
 
-                                        iPosIn = strTimeStamp.IndexOf("from client")
-                                        iPosOut = strTimeStamp.Substring(iPosIn + 1 + "from client".Length()).IndexOf(" ")
+                                        iPosIn = sline.IndexOf("from client")
+                                        iPosOut = sline.Substring(iPosIn + 1 + "from client".Length()).IndexOf(" ")
 
 
-                                        sDSLSUser = strTimeStamp.Substring(iPosIn + 1 + "from client".Length(), iPosOut)
+                                        sDSLSUser = sline.Substring(iPosIn + 1 + "from client".Length(), iPosOut)
                                         ' Denial lines carry no server.
                                         sDSLSServer = ""
                                         sDSLSState = sAction
@@ -308,17 +305,17 @@ Public Class DSLSRptLog
                             ' Every matched line goes into the detailed table, whatever its
                             ' action; one that failed its checks has an empty State, so the
                             ' pairing pass below, which reads only this table, skips it.
-                            Dim drDeatiledRow As DataRow = dtDSLSDetailed.NewRow
+                            Dim drDetailedRow As DataRow = dtDSLSDetailed.NewRow
 
-                            drDeatiledRow.Item("Server") = sDSLSServer
-                            drDeatiledRow.Item("State") = sDSLSState
-                            drDeatiledRow.Item("Why") = sDSLSReason
-                            drDeatiledRow.Item("Product") = sProduct
-                            drDeatiledRow.Item("User") = sDSLSUser
-                            drDeatiledRow.Item("Host") = sDSLSHost
-                            drDeatiledRow.Item("Count") = sDSLSLicenses
-                            drDeatiledRow.Item("DateAndTime") = dtDSLSDateAndTime
-                            dtDSLSDetailed.Rows.Add(drDeatiledRow)
+                            drDetailedRow.Item("Server") = sDSLSServer
+                            drDetailedRow.Item("State") = sDSLSState
+                            drDetailedRow.Item("Why") = sDSLSReason
+                            drDetailedRow.Item("Product") = sProduct
+                            drDetailedRow.Item("User") = sDSLSUser
+                            drDetailedRow.Item("Host") = sDSLSHost
+                            drDetailedRow.Item("Count") = sDSLSLicenses
+                            drDetailedRow.Item("DateAndTime") = dtDSLSDateAndTime
+                            dtDSLSDetailed.Rows.Add(drDetailedRow)
 
 
                         End If
@@ -357,11 +354,11 @@ Public Class DSLSRptLog
                         ' sorted by time ascending. Quotes in the values are doubled, and the time
                         ' is written as a #date# literal, which Select reads without regard to the
                         ' culture.
-                        Dim drFirstOut() As DataRow = dtDSLSDetailed.Select("State='OUT' AND Product='" & drDetailed("Product").ToString.Replace("'", "''") & "' AND User='" & drDetailed("User").ToString.Replace("'", "''") & "' AND Host='" & drDetailed("Host").ToString.Replace("'", "''") & "' AND DateAndTime<=#" & CDate(drDetailed("DateAndTime")).ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture) & "#", "DateAndTime")
+                        Dim drMatchingRows() As DataRow = dtDSLSDetailed.Select("State='OUT' AND Product='" & drDetailed("Product").ToString.Replace("'", "''") & "' AND User='" & drDetailed("User").ToString.Replace("'", "''") & "' AND Host='" & drDetailed("Host").ToString.Replace("'", "''") & "' AND DateAndTime<=#" & CDate(drDetailed("DateAndTime")).ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture) & "#", "DateAndTime")
                         ' An IN row becomes a result row only when it has no earlier OUT, which
                         ' makes it a return without a checkout. Every OUT row becomes a result
                         ' row.
-                        If (drDetailed.Item("State") = "IN" And drFirstOut.Length = 0) Or _
+                        If (drDetailed.Item("State") = "IN" And drMatchingRows.Length = 0) Or _
                             (drDetailed.Item("State") = "OUT") Then
 
                             Dim drFENROTOR As DataRow = dtDSLSJTB.NewRow
@@ -377,9 +374,9 @@ Public Class DSLSRptLog
                                 ' Pair the OUT with the earliest IN at or after it. Several OUTs
                                 ' before one IN all pair with that same IN. With no later IN,
                                 ' DateAndTimeIn stays empty.
-                                drFirstOut = dtDSLSDetailed.Select("State='IN' AND Product='" & drFENROTOR("Product").ToString.Replace("'", "''") & "' AND User='" & drFENROTOR("User").ToString.Replace("'", "''") & "' AND Host='" & drFENROTOR("Host").ToString.Replace("'", "''") & "' AND DateAndTime>=#" & CDate(drDetailed("DateAndTime")).ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture) & "#", "DateAndTime")
-                                If drFirstOut.Length > 0 Then
-                                    drFENROTOR.Item("DateAndTimeIn") = drFirstOut(0).Item("DateAndTime")
+                                drMatchingRows = dtDSLSDetailed.Select("State='IN' AND Product='" & drFENROTOR("Product").ToString.Replace("'", "''") & "' AND User='" & drFENROTOR("User").ToString.Replace("'", "''") & "' AND Host='" & drFENROTOR("Host").ToString.Replace("'", "''") & "' AND DateAndTime>=#" & CDate(drDetailed("DateAndTime")).ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture) & "#", "DateAndTime")
+                                If drMatchingRows.Length > 0 Then
+                                    drFENROTOR.Item("DateAndTimeIn") = drMatchingRows(0).Item("DateAndTime")
                                 End If
                             ElseIf drDetailed.Item("State") = "IN" Then
                                 drFENROTOR.Item("DateAndTimeIn") = drDetailed.Item("DateAndTime")
@@ -427,8 +424,8 @@ Public Class DSLSRptLog
             tstream.Close()
             fstream.Close()
 
-            Dim dsAZ As New DataSet
-            Dim dtErrorTable As DataTable = dsAZ.Tables.Add("Error")
+            Dim dsError As New DataSet
+            Dim dtErrorTable As DataTable = dsError.Tables.Add("Error")
 
             dtErrorTable.Columns.Add("ErrorText")
             Dim drErrorRow As DataRow = dtErrorTable.NewRow
@@ -436,7 +433,7 @@ Public Class DSLSRptLog
             drErrorRow.Item("ErrorText") = ex
             dtErrorTable.Rows.Add(drErrorRow)
 
-            Return dsAZ
+            Return dsError
         End Try
 
     End Function
@@ -446,19 +443,19 @@ Public Class DSLSRptLog
     ''' characters are dropped. For example, a "b c" d gives {a, b c, d}.
     ''' </summary>
     Private Function splitter(ByVal StringToSplit As String) As String()
-        Dim bQuute As Boolean = False
+        Dim bQuote As Boolean = False
         Dim cur As Char
         Dim Temp As String
         Temp = ""
         For i = 0 To StringToSplit.Length - 1
             cur = StringToSplit.Chars(i)
-            If cur = """" And Not bQuute Then
+            If cur = """" And Not bQuote Then
                 'Start the quote
-                bQuute = True
-            ElseIf cur = """" And bQuute Then
+                bQuote = True
+            ElseIf cur = """" And bQuote Then
                 'End the quote
-                bQuute = False
-            ElseIf (Not bQuute) And cur = " " Then
+                bQuote = False
+            ElseIf (Not bQuote) And cur = " " Then
                 ' Turn a separating space into a tab so Split can cut on tabs. Tabs already in the
                 ' line also act as separators.
                 cur = Chr(9)
