@@ -13,7 +13,7 @@ Public Class DSLSForm
     ''' <summary>
     ''' Reads the settings, picks the mode from the first command line argument and runs DSLS once.
     ''' </summary>
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub DSLSForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
             ' The registry stores True as -1. A missing value gives 0 (off), and an unreadable one
             ' is ignored, leaving bDebugLog as it was.
@@ -177,9 +177,6 @@ Public Class DSLSForm
         dtFeatureUsage.Columns.Add("UsedLicences", Type.GetType("System.Int32"))
         dtFeatureUsage.Columns.Add("FeatureStatus")
 
-        Dim dtFeatureUsageTmp As New DataTable("FeatureUsage")
-        dtFeatureUsageTmp = dtFeatureUsage.Clone
-
         Dim dtDetailedLogTable As New DataTable("DetailedLogTable")
         dtDetailedLogTable.Columns.Add("PortAtServer")
         dtDetailedLogTable.Columns.Add("Server")
@@ -216,13 +213,11 @@ Public Class DSLSForm
         dtDetailedLogTablePrev.Columns.Add("LicenseSystem")
 
 
-        Dim dtDetailedLogTableTmp As New DataTable("DetailedLogTable")
         ' The clone carries the extra CheckedOutDateOrg column of the Prev layout.
-        dtDetailedLogTableTmp = dtDetailedLogTablePrev.Clone
-        Dim dtDetailedLogTablePrevTmp As New DataTable("DetailedLogTable")
-        dtDetailedLogTablePrevTmp = dtDetailedLogTablePrev.Clone
+        Dim dtDetailedLogTableTmp As DataTable = dtDetailedLogTablePrev.Clone
+        Dim dtDetailedLogTablePrevTmp As DataTable = dtDetailedLogTablePrev.Clone
         Dim lmstatError() As String = Nothing
-        Dim sFeature As String = ""
+        Dim sLastRowString As String = ""
         Dim rptLogAll As New DSLSRptLog
         Dim connectionString, connectionStringServer, connectionStringSQL As String
         Dim sDBName As String
@@ -305,27 +300,27 @@ Public Class DSLSForm
         Dim dTimeStampRead As Date
         DebugLog(Now & " DSLS arg: " & arg)
         Try
-            Dim sl As Integer = 1
+            Dim iGridEntries As Integer = 1
             Dim sGridLicMonComputers As String()
             If arg = "SERVICE" Or arg = "SERVICEDENIALS" Then
                 ' DSLSGrid is a multi-string value. Each entry is tab-separated: port@server,
                 ' server, port, ignore flag, directory and an optional file name.
                 sGridLicMonComputers = My.Computer.Registry.GetValue(sRegLoc, "DSLSGrid", Nothing)
                 If sGridLicMonComputers IsNot Nothing Then
-                    sl = sGridLicMonComputers.Length
-                    DebugLog(Now & " DSLS sl: " & sl.ToString)
+                    iGridEntries = sGridLicMonComputers.Length
+                    DebugLog(Now & " DSLS sl: " & iGridEntries.ToString)
                 End If
             End If
             ' OrElse binds looser than And, so IMPORT always enters, while SERVICE and
-            ' SERVICEDENIALS need a registry grid with at least one entry. In IMPORT mode sl stays
-            ' 1, giving exactly one pass over the file named on the command line.
-            If arg = "IMPORT" OrElse (arg = "SERVICE" Or arg = "SERVICEDENIALS") And sGridLicMonComputers IsNot Nothing And sl > 0 Then
-                For i As Integer = 0 To sl - 1
+            ' SERVICEDENIALS need a registry grid with at least one entry. In IMPORT mode
+            ' iGridEntries stays 1, giving exactly one pass over the file named on the command line.
+            If arg = "IMPORT" OrElse (arg = "SERVICE" Or arg = "SERVICEDENIALS") And sGridLicMonComputers IsNot Nothing And iGridEntries > 0 Then
+                For i As Integer = 0 To iGridEntries - 1
                     Try
                         Dim bDSLSignore As Boolean
                         Dim DSLSserver, DSLSport, sDirectory, sFileNameLogNow As String
                         Dim sDSLSPortServer(), DSLSPortServer, sFullPath As String
-                        Dim iSize As Long
+                        Dim lLastRowID As Long
                         If arg = "SERVICE" Or arg = "SERVICEDENIALS" Then
                             ' An entry with fewer than four fields throws here. The per-entry
                             ' Catch logs it and moves on to the next entry.
@@ -352,31 +347,31 @@ Public Class DSLSForm
                             ' time is later. The newest *.log wins, and ties keep the first file
                             ' found.
                             Dim dtmLogNow As New Date(1000)
-                            Dim buffer As String = String.Empty
+                            Dim sNewestLogName As String = String.Empty
                             For Each oFile In oFiles
                                 If oFile.LastWriteTime > dtmLogNow Then
-                                    buffer = oFile.Name
+                                    sNewestLogName = oFile.Name
                                     dtmLogNow = oFile.LastWriteTime
                                 End If
                             Next
 
-                            ' If the directory has no *.log, buffer is empty and the path ends in
-                            ' "\". File.Exists is then False, and the entry is logged as file not
-                            ' found.
-                            sFullPath = sDirectory.TrimEnd("\"c) & "\" & buffer
+                            ' If the directory has no *.log, sNewestLogName is empty and the path
+                            ' ends in "\". File.Exists is then False, and the entry is logged as file
+                            ' not found.
+                            sFullPath = sDirectory.TrimEnd("\"c) & "\" & sNewestLogName
                             DebugLog(Now & " Debug log (ProcessDSLS) DSLSPortServer=" & DSLSPortServer)
                             DebugLog(Now & " Debug log (ProcessDSLS) DSLSServer=" & DSLSserver)
                             DebugLog(Now & " Debug log (ProcessDSLS) DSLSFullPath=" & sFullPath)
                             DebugLog(Now & " Debug log (ProcessDSLS) bDSLSignore=" & bDSLSignore.ToString)
                         Else
-                            iSize = 0
+                            lLastRowID = 0
                             bDSLSignore = False
                             sFullPath = sLogFileName
                         End If
 
                         Dim bFirstTimeRead As Boolean
-                        ' The read starts from the beginning exactly when iSize is 0.
-                        If iSize = 0 Then
+                        ' The read starts from the beginning exactly when lLastRowID is 0.
+                        If lLastRowID = 0 Then
                             bFirstTimeRead = True
                         Else
                             bFirstTimeRead = False
@@ -411,13 +406,13 @@ Public Class DSLSForm
                                 ' sessions and usage, then in full for rows without DateAndTimeIn.
                                 ' SERVICEDENIALS reads it once with denials enabled.
                                 If arg = "SERVICE" Then
-                                    dsImportSuppLog = rptLogAll.DataSet_Import_SuppLog(tempPath, bFirstTimeRead, iSize, sFeature, False)
+                                    dsImportSuppLog = rptLogAll.DataSet_Import_SuppLog(tempPath, bFirstTimeRead, lLastRowID, sLastRowString, False)
                                     ' 150119
-                                    If sFeature = "FENROTOR World Re-read this log" Then
+                                    If sLastRowString = "FENROTOR World Re-read this log" Then
                                         bFirstTimeRead = True
-                                        iSize = 0
-                                        sFeature = ""
-                                        dsImportSuppLog = rptLogAll.DataSet_Import_SuppLog(tempPath, bFirstTimeRead, iSize, sFeature, False)
+                                        lLastRowID = 0
+                                        sLastRowString = ""
+                                        dsImportSuppLog = rptLogAll.DataSet_Import_SuppLog(tempPath, bFirstTimeRead, lLastRowID, sLastRowString, False)
                                     End If
                                     ' 150119
                                     If Not dsImportSuppLog Is Nothing AndAlso dsImportSuppLog.Tables.Count > 0 Then
@@ -580,8 +575,6 @@ Public Class DSLSForm
         ' over both SQL Server paths, and the same priority is repeated in every later If chain.
         If connectionString <> String.Empty Then '<- USE_MDB
             cnn1 = MDB_OpenDB(connectionString)
-            Dim cmd1 As New OleDbCommand
-            cmd1.Connection = cnn1
         Else
             If connectionStringServer <> String.Empty Then
                 '------------------------
@@ -619,7 +612,6 @@ Public Class DSLSForm
                 ' not compared again in that pass, but later stored rows can match it.
                 For iii As Integer = 0 To dtDetailedLogTablePrevTmp.Rows.Count - 1
                     Dim bfoundPrev As Boolean = False
-                    Dim bfound As Boolean = False
                     For jjj As Integer = 0 To dtDetailedLogTable.Rows.Count - 1
                         If Not IsDBNull(dtDetailedLogTable.Rows(jjj).Item("Server")) Then
                             If dtDetailedLogTablePrevTmp.Rows(iii).Item("Server").ToString = dtDetailedLogTable.Rows(jjj).Item("Server").ToString _
@@ -840,7 +832,7 @@ Public Class DSLSForm
         Dim iAddcount As Integer
         Dim sServer As String
 
-        Dim x1 As Object
+        Dim oFirstRow As Object
         Dim bUserDetails, bAppName, bHostDetails, bServerNames As Boolean
         Try
             dvFeatureUsage = New DataView(dtFeatureUsage)
@@ -880,19 +872,19 @@ Public Class DSLSForm
 
             Try
                 cmd1.CommandText = "SELECT TOP(1) * FROM tblUserDetails"
-                x1 = cmd1.ExecuteScalar()
+                oFirstRow = cmd1.ExecuteScalar()
                 ' ExecuteScalar returns Nothing when the table has no rows. Each flag is True for
                 ' an empty lookup table and is passed on unchanged to every detailed insert.
-                bUserDetails = (x1 Is Nothing)
+                bUserDetails = (oFirstRow Is Nothing)
                 cmd1.CommandText = "SELECT TOP(1) * FROM tblHostDetails"
-                x1 = cmd1.ExecuteScalar()
-                bHostDetails = (x1 Is Nothing)
+                oFirstRow = cmd1.ExecuteScalar()
+                bHostDetails = (oFirstRow Is Nothing)
                 cmd1.CommandText = "SELECT TOP(1) * FROM tblAppName"
-                x1 = cmd1.ExecuteScalar()
-                bAppName = (x1 Is Nothing)
+                oFirstRow = cmd1.ExecuteScalar()
+                bAppName = (oFirstRow Is Nothing)
                 cmd1.CommandText = "SELECT TOP(1) * FROM tblServerNames"
-                x1 = cmd1.ExecuteScalar()
-                bServerNames = (x1 Is Nothing)
+                oFirstRow = cmd1.ExecuteScalar()
+                bServerNames = (oFirstRow Is Nothing)
 
                 For Each dr In dvDetailedLogTableTmp
                     If IsDBNull(dr.Item("Licenses")) Or dr.Item("Licenses").ToString = "" Then
