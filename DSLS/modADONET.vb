@@ -621,10 +621,8 @@ Module modADONET
             End Try
         End If
         Try
-            Dim strSQL As String
             ' DateTime is bracketed because DATETIME is a Jet reserved word.
-            strSQL = "INSERT INTO log (ServerName,[DateTime],AppName,MaxLic,UsedLic,Linger) Values ('" & sServerName.Replace("'", "''") & "',#" & Format(dDateTime, "yyyy-MM-dd HH:mm:ss") & "#,'" & sAppName.Replace("'", "''") & "'," & CStr(iMaxLic) & "," & CStr(iUsedLic) & "," & CStr(iLinger) & ")"
-            cmd.CommandText = strSQL
+            cmd.CommandText = "INSERT INTO log (ServerName,[DateTime],AppName,MaxLic,UsedLic,Linger) Values ('" & sServerName.Replace("'", "''") & "',#" & Format(dDateTime, "yyyy-MM-dd HH:mm:ss") & "#,'" & sAppName.Replace("'", "''") & "'," & CStr(iMaxLic) & "," & CStr(iUsedLic) & "," & CStr(iLinger) & ")"
             cmd.ExecuteNonQuery()
         Catch ex As System.Exception
             ' Any other error ends the whole application through End.
@@ -776,9 +774,6 @@ Module modADONET
     ''' </summary>
     Function SQLServer_OpenDB(ByVal strConnString As String) As SqlClient.SqlConnection
         Try
-            Dim ConnString As String
-            ConnString = "Provider=System.Data.SqlClient;"
-            ConnString = ConnString & strConnString
             'Create a connection object
             SQLServer_OpenDB = New SqlClient.SqlConnection(strConnString)
             'Open the connection
@@ -1206,9 +1201,7 @@ Module modADONET
             End Try
         End If
         Try
-            Dim strSQL As String
-            strSQL = "SET LANGUAGE us_english; INSERT INTO log (ServerName,[DateTime],AppName,MaxLic,UsedLic,Linger) Values ('" & sServerName.Replace("'", "''") & "','" & Format(dDateTime, "yyyy-MM-dd HH:mm:ss") & "','" & sAppName.Replace("'", "''") & "'," & CStr(iMaxLic) & "," & CStr(iUsedLic) & "," & CStr(iLinger) & ")"
-            cmd.CommandText = strSQL
+            cmd.CommandText = "SET LANGUAGE us_english; INSERT INTO log (ServerName,[DateTime],AppName,MaxLic,UsedLic,Linger) Values ('" & sServerName.Replace("'", "''") & "','" & Format(dDateTime, "yyyy-MM-dd HH:mm:ss") & "','" & sAppName.Replace("'", "''") & "'," & CStr(iMaxLic) & "," & CStr(iUsedLic) & "," & CStr(iLinger) & ")"
             cmd.ExecuteNonQuery()
         Catch ex As SqlException
             If ex.Number = 2627 Then 'Unique index violation error
@@ -1440,8 +1433,7 @@ Module modADONET
         Dim cmd As New OleDbCommand
         cmd.Connection = cnn1
         Try
-            Dim strCmd As String = "INSERT INTO tblPingedHosts (ServerName,UserName,UserHost,AppName,CheckedOutDate,LingerDate,LicHandle,PingDate,PingResult) Values ('" & sServerName.Replace("'", "''") & "','" & sUserName.Replace("'", "''") & "','" & sUserHost.Replace("'", "''") & "','" & sFeature.Replace("'", "''") & "',#" & Format(dDateCheckedOutDate, "yyyy-MM-dd HH:mm:ss") & "#,#" & Format(dDateLingerDate, "yyyy-MM-dd HH:mm:ss") & "#," & CStr(iLicHandle) & ",#" & Format(dDatePingDate, "yyyy-MM-dd HH:mm:ss") & "#,'" & sPingResult.Replace("'", "''") & "')"
-            cmd.CommandText = strCmd
+            cmd.CommandText = "INSERT INTO tblPingedHosts (ServerName,UserName,UserHost,AppName,CheckedOutDate,LingerDate,LicHandle,PingDate,PingResult) Values ('" & sServerName.Replace("'", "''") & "','" & sUserName.Replace("'", "''") & "','" & sUserHost.Replace("'", "''") & "','" & sFeature.Replace("'", "''") & "',#" & Format(dDateCheckedOutDate, "yyyy-MM-dd HH:mm:ss") & "#,#" & Format(dDateLingerDate, "yyyy-MM-dd HH:mm:ss") & "#," & CStr(iLicHandle) & ",#" & Format(dDatePingDate, "yyyy-MM-dd HH:mm:ss") & "#,'" & sPingResult.Replace("'", "''") & "')"
             cmd.ExecuteNonQuery()
             Return True
         Catch ex As System.Exception
@@ -1460,8 +1452,7 @@ Module modADONET
         Dim cmd As New SqlClient.SqlCommand
         cmd.Connection = sqlConn
         Try
-            Dim strCmd As String = "SET LANGUAGE us_english; INSERT INTO tblPingedHosts (ServerName,UserName,UserHost,AppName,CheckedOutDate,LingerDate,LicHandle,PingDate,PingResult) Values ('" & sServerName.Replace("'", "''") & "','" & sUserName.Replace("'", "''") & "','" & sUserHost.Replace("'", "''") & "','" & sFeature.Replace("'", "''") & "','" & Format(dDateCheckedOutDate, "yyyy-MM-dd HH:mm:ss") & "','" & Format(dDateLingerDate, "yyyy-MM-dd HH:mm:ss") & "'," & CStr(iLicHandle) & ",'" & Format(dDatePingDate, "yyyy-MM-dd HH:mm:ss") & "','" & sPingResult.Replace("'", "''") & "')"
-            cmd.CommandText = strCmd
+            cmd.CommandText = "SET LANGUAGE us_english; INSERT INTO tblPingedHosts (ServerName,UserName,UserHost,AppName,CheckedOutDate,LingerDate,LicHandle,PingDate,PingResult) Values ('" & sServerName.Replace("'", "''") & "','" & sUserName.Replace("'", "''") & "','" & sUserHost.Replace("'", "''") & "','" & sFeature.Replace("'", "''") & "','" & Format(dDateCheckedOutDate, "yyyy-MM-dd HH:mm:ss") & "','" & Format(dDateLingerDate, "yyyy-MM-dd HH:mm:ss") & "'," & CStr(iLicHandle) & ",'" & Format(dDatePingDate, "yyyy-MM-dd HH:mm:ss") & "','" & sPingResult.Replace("'", "''") & "')"
             cmd.ExecuteNonQuery()
         Catch ex As SqlException
             ' A duplicate (2627) is not logged. Every other SqlException is logged but still
