@@ -25,11 +25,11 @@ Public Class clsConfigurationSettings
         ' A missing defaultDatabase attribute fails here and also yields an empty string.
         Try
             If (ConnstringNode.Attributes("defaultDatabase").Value = "FENROTOR_FlexReport_Config.My.MySettings.FENROTORFlexReport_NET_ConnectionString") Then
-                Connectionname = ConnstringNode.Attributes("defaultDatabase").Value.ToString
+                ConnectionName = ConnstringNode.Attributes("defaultDatabase").Value
             ElseIf (ConnstringNode.Attributes("defaultDatabase").Value = "ConnectionStringServer") Then
-                ConnectionName = ConnstringNode.Attributes("defaultDatabase").Value.ToString
+                ConnectionName = ConnstringNode.Attributes("defaultDatabase").Value
             ElseIf (ConnstringNode.Attributes("defaultDatabase").Value = "Connectionstring") Then
-                ConnectionName = ConnstringNode.Attributes("defaultDatabase").Value.ToString
+                ConnectionName = ConnstringNode.Attributes("defaultDatabase").Value
 
             End If
         Catch ex As Exception
@@ -41,9 +41,7 @@ Public Class clsConfigurationSettings
     End Function
 
     Function loadConfigDoc(ByVal cfgDoc As XmlDocument) As XmlDocument
-        Dim subname As String = String.Empty
-
-        subname = "FENROTORFlexReport.exe.config"
+        Dim subname As String = "FENROTORFlexReport.exe.config"
         ' Path is the program folder, not the working directory.
         Dim fileName As String = System.AppDomain.CurrentDomain.BaseDirectory + subname
 
