@@ -897,8 +897,8 @@ Module modADONET
         ' missing or is not an identity column. Only then is the column rebuilt.
         Try
             cmd.CommandText = "SELECT [name] FROM [sys].[identity_columns] WHERE OBJECT_NAME([object_id]) = 'tblGroups' AND [name]='GroupId'"
-            Dim test As Object = cmd.ExecuteScalar
-            If test = Nothing Then
+            Dim oIdentityColumn As Object = cmd.ExecuteScalar
+            If oIdentityColumn = Nothing Then
                 Try
                     'tblGroups
                     cmd.CommandText = "Alter Table tblGroups Drop CONSTRAINT PK_tblGroups"
@@ -930,8 +930,8 @@ Module modADONET
 
         Try 'tblHostGroups - Drop and add column HostGroupId because the formar column HostGroupId was not set as "Is Identity". Without "Is Identity" the "Add Members Per Drag & Drop" does not work 
             cmd.CommandText = "SELECT [name] FROM [sys].[identity_columns] WHERE OBJECT_NAME([object_id]) = 'tblHostGroups' AND [name]='HostGroupId'"
-            Dim test As Object = cmd.ExecuteScalar
-            If test = Nothing Then
+            Dim oIdentityColumn As Object = cmd.ExecuteScalar
+            If oIdentityColumn = Nothing Then
                 Try
                     'tblHostGroups
                     cmd.CommandText = "Alter Table tblHostGroups Drop CONSTRAINT PK_tblHostGroups"
@@ -1291,22 +1291,22 @@ Module modADONET
             ' written.
             mySQLTrans = sqlConn.BeginTransaction(Data.IsolationLevel.ReadUncommitted)
             cmd.Transaction = mySQLTrans
-            Dim o As Object
+            Dim oFirstRow As Object
             ' These probes return the first column of the first row, or Nothing for an empty
             ' table. They decide whether the first name registered below needs the plain VALUES
             ' insert, because the guarded insert cannot add a row to an empty table.
             cmd.CommandText = "SELECT TOP(1) * FROM tblUserDetails"
-            o = cmd.ExecuteScalar
-            bNewUserName = (o Is Nothing)
+            oFirstRow = cmd.ExecuteScalar
+            bNewUserName = (oFirstRow Is Nothing)
             cmd.CommandText = "SELECT TOP(1) * FROM tblHostDetails"
-            o = cmd.ExecuteScalar
-            bNewHostName = (o Is Nothing)
+            oFirstRow = cmd.ExecuteScalar
+            bNewHostName = (oFirstRow Is Nothing)
             cmd.CommandText = "SELECT TOP(1) * FROM tblAppName"
-            o = cmd.ExecuteScalar
-            bNewAppName = (o Is Nothing)
+            oFirstRow = cmd.ExecuteScalar
+            bNewAppName = (oFirstRow Is Nothing)
             cmd.CommandText = "SELECT TOP(1) * FROM tblServerNames"
-            o = cmd.ExecuteScalar
-            bNewServerName = (o Is Nothing)
+            oFirstRow = cmd.ExecuteScalar
+            bNewServerName = (oFirstRow Is Nothing)
 
             Dim i As Integer
             ' After this delete, the only remaining rows are those with LicenseSystem = 'SPLM'.
