@@ -621,10 +621,8 @@ Module modADONET
             End Try
         End If
         Try
-            Dim strSQL As String
             ' DateTime is bracketed because DATETIME is a Jet reserved word.
-            strSQL = "INSERT INTO log (ServerName,[DateTime],AppName,MaxLic,UsedLic,Linger) Values ('" & sServerName.Replace("'", "''") & "',#" & Format(dDateTime, "yyyy-MM-dd HH:mm:ss") & "#,'" & sAppName.Replace("'", "''") & "'," & CStr(iMaxLic) & "," & CStr(iUsedLic) & "," & CStr(iLinger) & ")"
-            cmd.CommandText = strSQL
+            cmd.CommandText = "INSERT INTO log (ServerName,[DateTime],AppName,MaxLic,UsedLic,Linger) Values ('" & sServerName.Replace("'", "''") & "',#" & Format(dDateTime, "yyyy-MM-dd HH:mm:ss") & "#,'" & sAppName.Replace("'", "''") & "'," & CStr(iMaxLic) & "," & CStr(iUsedLic) & "," & CStr(iLinger) & ")"
             cmd.ExecuteNonQuery()
         Catch ex As System.Exception
             ' Any other error ends the whole application through End.
@@ -776,9 +774,6 @@ Module modADONET
     ''' </summary>
     Function SQLServer_OpenDB(ByVal strConnString As String) As SqlClient.SqlConnection
         Try
-            Dim ConnString As String
-            ConnString = "Provider=System.Data.SqlClient;"
-            ConnString = ConnString & strConnString
             'Create a connection object
             SQLServer_OpenDB = New SqlClient.SqlConnection(strConnString)
             'Open the connection
@@ -902,8 +897,8 @@ Module modADONET
         ' missing or is not an identity column. Only then is the column rebuilt.
         Try
             cmd.CommandText = "SELECT [name] FROM [sys].[identity_columns] WHERE OBJECT_NAME([object_id]) = 'tblGroups' AND [name]='GroupId'"
-            Dim test As Object = cmd.ExecuteScalar
-            If test = Nothing Then
+            Dim oIdentityColumn As Object = cmd.ExecuteScalar
+            If oIdentityColumn = Nothing Then
                 Try
                     'tblGroups
                     cmd.CommandText = "Alter Table tblGroups Drop CONSTRAINT PK_tblGroups"
@@ -935,8 +930,8 @@ Module modADONET
 
         Try 'tblHostGroups - Drop and add column HostGroupId because the formar column HostGroupId was not set as "Is Identity". Without "Is Identity" the "Add Members Per Drag & Drop" does not work 
             cmd.CommandText = "SELECT [name] FROM [sys].[identity_columns] WHERE OBJECT_NAME([object_id]) = 'tblHostGroups' AND [name]='HostGroupId'"
-            Dim test As Object = cmd.ExecuteScalar
-            If test = Nothing Then
+            Dim oIdentityColumn As Object = cmd.ExecuteScalar
+            If oIdentityColumn = Nothing Then
                 Try
                     'tblHostGroups
                     cmd.CommandText = "Alter Table tblHostGroups Drop CONSTRAINT PK_tblHostGroups"
@@ -1206,9 +1201,7 @@ Module modADONET
             End Try
         End If
         Try
-            Dim strSQL As String
-            strSQL = "SET LANGUAGE us_english; INSERT INTO log (ServerName,[DateTime],AppName,MaxLic,UsedLic,Linger) Values ('" & sServerName.Replace("'", "''") & "','" & Format(dDateTime, "yyyy-MM-dd HH:mm:ss") & "','" & sAppName.Replace("'", "''") & "'," & CStr(iMaxLic) & "," & CStr(iUsedLic) & "," & CStr(iLinger) & ")"
-            cmd.CommandText = strSQL
+            cmd.CommandText = "SET LANGUAGE us_english; INSERT INTO log (ServerName,[DateTime],AppName,MaxLic,UsedLic,Linger) Values ('" & sServerName.Replace("'", "''") & "','" & Format(dDateTime, "yyyy-MM-dd HH:mm:ss") & "','" & sAppName.Replace("'", "''") & "'," & CStr(iMaxLic) & "," & CStr(iUsedLic) & "," & CStr(iLinger) & ")"
             cmd.ExecuteNonQuery()
         Catch ex As SqlException
             If ex.Number = 2627 Then 'Unique index violation error
@@ -1298,22 +1291,22 @@ Module modADONET
             ' written.
             mySQLTrans = sqlConn.BeginTransaction(Data.IsolationLevel.ReadUncommitted)
             cmd.Transaction = mySQLTrans
-            Dim o As Object
+            Dim oFirstRow As Object
             ' These probes return the first column of the first row, or Nothing for an empty
             ' table. They decide whether the first name registered below needs the plain VALUES
             ' insert, because the guarded insert cannot add a row to an empty table.
             cmd.CommandText = "SELECT TOP(1) * FROM tblUserDetails"
-            o = cmd.ExecuteScalar
-            bNewUserName = (o Is Nothing)
+            oFirstRow = cmd.ExecuteScalar
+            bNewUserName = (oFirstRow Is Nothing)
             cmd.CommandText = "SELECT TOP(1) * FROM tblHostDetails"
-            o = cmd.ExecuteScalar
-            bNewHostName = (o Is Nothing)
+            oFirstRow = cmd.ExecuteScalar
+            bNewHostName = (oFirstRow Is Nothing)
             cmd.CommandText = "SELECT TOP(1) * FROM tblAppName"
-            o = cmd.ExecuteScalar
-            bNewAppName = (o Is Nothing)
+            oFirstRow = cmd.ExecuteScalar
+            bNewAppName = (oFirstRow Is Nothing)
             cmd.CommandText = "SELECT TOP(1) * FROM tblServerNames"
-            o = cmd.ExecuteScalar
-            bNewServerName = (o Is Nothing)
+            oFirstRow = cmd.ExecuteScalar
+            bNewServerName = (oFirstRow Is Nothing)
 
             Dim i As Integer
             ' After this delete, the only remaining rows are those with LicenseSystem = 'SPLM'.
@@ -1440,8 +1433,7 @@ Module modADONET
         Dim cmd As New OleDbCommand
         cmd.Connection = cnn1
         Try
-            Dim strCmd As String = "INSERT INTO tblPingedHosts (ServerName,UserName,UserHost,AppName,CheckedOutDate,LingerDate,LicHandle,PingDate,PingResult) Values ('" & sServerName.Replace("'", "''") & "','" & sUserName.Replace("'", "''") & "','" & sUserHost.Replace("'", "''") & "','" & sFeature.Replace("'", "''") & "',#" & Format(dDateCheckedOutDate, "yyyy-MM-dd HH:mm:ss") & "#,#" & Format(dDateLingerDate, "yyyy-MM-dd HH:mm:ss") & "#," & CStr(iLicHandle) & ",#" & Format(dDatePingDate, "yyyy-MM-dd HH:mm:ss") & "#,'" & sPingResult.Replace("'", "''") & "')"
-            cmd.CommandText = strCmd
+            cmd.CommandText = "INSERT INTO tblPingedHosts (ServerName,UserName,UserHost,AppName,CheckedOutDate,LingerDate,LicHandle,PingDate,PingResult) Values ('" & sServerName.Replace("'", "''") & "','" & sUserName.Replace("'", "''") & "','" & sUserHost.Replace("'", "''") & "','" & sFeature.Replace("'", "''") & "',#" & Format(dDateCheckedOutDate, "yyyy-MM-dd HH:mm:ss") & "#,#" & Format(dDateLingerDate, "yyyy-MM-dd HH:mm:ss") & "#," & CStr(iLicHandle) & ",#" & Format(dDatePingDate, "yyyy-MM-dd HH:mm:ss") & "#,'" & sPingResult.Replace("'", "''") & "')"
             cmd.ExecuteNonQuery()
             Return True
         Catch ex As System.Exception
@@ -1460,8 +1452,7 @@ Module modADONET
         Dim cmd As New SqlClient.SqlCommand
         cmd.Connection = sqlConn
         Try
-            Dim strCmd As String = "SET LANGUAGE us_english; INSERT INTO tblPingedHosts (ServerName,UserName,UserHost,AppName,CheckedOutDate,LingerDate,LicHandle,PingDate,PingResult) Values ('" & sServerName.Replace("'", "''") & "','" & sUserName.Replace("'", "''") & "','" & sUserHost.Replace("'", "''") & "','" & sFeature.Replace("'", "''") & "','" & Format(dDateCheckedOutDate, "yyyy-MM-dd HH:mm:ss") & "','" & Format(dDateLingerDate, "yyyy-MM-dd HH:mm:ss") & "'," & CStr(iLicHandle) & ",'" & Format(dDatePingDate, "yyyy-MM-dd HH:mm:ss") & "','" & sPingResult.Replace("'", "''") & "')"
-            cmd.CommandText = strCmd
+            cmd.CommandText = "SET LANGUAGE us_english; INSERT INTO tblPingedHosts (ServerName,UserName,UserHost,AppName,CheckedOutDate,LingerDate,LicHandle,PingDate,PingResult) Values ('" & sServerName.Replace("'", "''") & "','" & sUserName.Replace("'", "''") & "','" & sUserHost.Replace("'", "''") & "','" & sFeature.Replace("'", "''") & "','" & Format(dDateCheckedOutDate, "yyyy-MM-dd HH:mm:ss") & "','" & Format(dDateLingerDate, "yyyy-MM-dd HH:mm:ss") & "'," & CStr(iLicHandle) & ",'" & Format(dDatePingDate, "yyyy-MM-dd HH:mm:ss") & "','" & sPingResult.Replace("'", "''") & "')"
             cmd.ExecuteNonQuery()
         Catch ex As SqlException
             ' A duplicate (2627) is not logged. Every other SqlException is logged but still
