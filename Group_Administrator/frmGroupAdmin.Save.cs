@@ -13,13 +13,7 @@ namespace Group_Administrator
 	/// <summary>
 	///     This class is the main form for the application. It implements the user interface.
 	/// </summary>
-	public partial class frmGroupAdmin
-        :
-          #region
-
-        Office2007RibbonForm
-
-        #endregion
+	public partial class frmGroupAdmin : Office2007RibbonForm
     {
         #region Methods
 
@@ -524,7 +518,6 @@ namespace Group_Administrator
                                     break;
                                 #endregion
                                 #region Group Update FlexLM
-                                #region Block 10
 
                                 // Add the Server records to the Sql database
                                 case "Server":
@@ -595,10 +588,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-
-                                    #endregion
-
-                                #region Block 10
 
                                 // Add the Server Group records to the Sql database 
 
@@ -769,10 +758,6 @@ namespace Group_Administrator
                                     bNewRowAddCheck = false;
                                     break;
 
-                                    #endregion
-
-                                #region Block 11
-
                                 // Wildcard Server rows go through AddWildcardFeatureList with the
                                 // type string "Server". The rules match the Wildcard Feature grid:
                                 // Wildcard and Item Group must both be non-blank, and the last
@@ -844,10 +829,6 @@ namespace Group_Administrator
                                     bNewRowAddCheck = false;
                                     break;
 
-                                    #endregion
-
-                                #region Block 12
-
                                 // On tabServerAndGroupList, every selected server is joined to
                                 // every selected group with an empty previous group. If either
                                 // list has no selection, no transaction begins and nothing is
@@ -900,12 +881,9 @@ namespace Group_Administrator
                                     bNewRowAddCheck = false;
                                     break;
 
-                                    #endregion
-
                                 #endregion FlexLM
 
                                 #region Group Update UserHost
-                                #region Block 13
 
                                 // Add the User records to the Sql database
                                 case "User":
@@ -1004,10 +982,6 @@ namespace Group_Administrator
                                     bNewRowAddCheck = false;
                                     break;
 
-                                    #endregion
-
-                                #region Blocl 14
-
                                 // Add the User Group records to the Sql database
                                 case "User Group":
                                     // Setup a database transaction for the InsertUserGroup insert block
@@ -1079,10 +1053,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-
-                                    #endregion
-
-                                #region Block 15
 
                                 // Add the User and User Group records to the Sql database
                                 case "User and Group":
@@ -1175,9 +1145,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-                                    #endregion
-
-                                #region Block 16
 
                                 // Wildcard User rows go through AddWildcardFeatureList with the
                                 // type string "User". Both Wildcard and Item Group must be
@@ -1246,9 +1213,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-                                    #endregion
-
-                                #region Block 17
 
                                 // Unlike the feature and server tabs, this transaction begins
                                 // before the selection test. It is therefore always committed or
@@ -1352,13 +1316,9 @@ namespace Group_Administrator
                                     bNewRowAddCheck = false;
                                     break;
 
-                                    #endregion
-
                                  #endregion UserHost
 
                                 #region Update UserHost
-
-                                #region Block 19
 
                                 // Add the Host records to the Sql database
                                 case "Host":
@@ -1477,9 +1437,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-                                    #endregion
-
-                                #region Block 20
 
                                 // Add the host Group records to the Sql database
 
@@ -1550,9 +1507,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-                                    #endregion
-
-                                #region Block 21
 
                                 // Add the Host and Host Group records to the Sql database
                                 case "Host and Group":
@@ -1643,9 +1597,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-                                    #endregion
-
-                                #region Block 22
 
                                 // Add the wildcard host records to the Sql database
                                 case "Wildcard Host":
@@ -1735,9 +1686,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-                                    #endregion
-
-                                #region Block 23
 
                                 // On tabHostAndGroupList, the transaction begins before the
                                 // selection test, so it is always committed or rolled back. With
@@ -1823,7 +1771,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-                                    #endregion
 
                                 #endregion UpdateUserHost
                             }
