@@ -93,21 +93,19 @@ namespace Group_Administrator
                         Cursor.Current = Cursors.WaitCursor;
 
                         // Create a new database connection and open the database.
-                        Database objSqlString = DatabaseFactory.CreateDatabase();
+                        Database db = DatabaseFactory.CreateDatabase();
 
-                        objSqlString.CreateConnection();
-
-                        // objSqlString is the default database that
+                        // db is the default database that
                         // DatabaseFactory.CreateDatabase() built from the application's data
                         // configuration. The using block disposes this connection only after the
                         // switch ends. Every reload handler and list refresh called from the cases
                         // below therefore runs while this connection is still open.
-                        using (var objSqlConnection = objSqlString.CreateConnection())
+                        using (var objSqlConnection = db.CreateConnection())
                         {
                             // BeginTransaction needs an open connection, and ADO.NET throws
                             // InvalidOperationException on a closed one. Every case begins its
                             // transaction on this connection and passes that same transaction,
-                            // together with objSqlString, to each clsGroupAdminData call it makes.
+                            // together with db, to each clsGroupAdminData call it makes.
                             objSqlConnection.Open();
 
                             // Save the database record entries.
@@ -169,7 +167,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Add the Feature records to the database
-                                                objclsGroupAdminData.AddUpdateAppName(objSqlString,
+                                                objclsGroupAdminData.AddUpdateAppName(db,
                                                                                       objFeatureAddOrUpdate,
                                                                                       dr.Cells["Feature Name"].Value.
                                                                                           ToString().Trim(),
@@ -252,7 +250,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Add the feature group records to the database
-                                                objclsGroupAdminData.AddUpdateAppGroupName(objSqlString,
+                                                objclsGroupAdminData.AddUpdateAppGroupName(db,
                                                                                            objFeatureGroupAddOrUpdate,
                                                                                            dr.Cells["Feature Group Name"]
                                                                                                .Value.ToString().Trim(),
@@ -294,7 +292,7 @@ namespace Group_Administrator
                                     // of a switch share one declaration space. Both branches below
                                     // reassign them for every row, so no value carries over from
                                     // the previous row.
-                                    string strAppNameTemp = string.Empty;
+                                    string strAppGroupNameHiddenTemp = string.Empty;
                                     string strAppGroupNameTemp = string.Empty;
 
                                     // Setup a database transaction for the UpdateAppOrAppGroupJunction update block
@@ -317,28 +315,28 @@ namespace Group_Administrator
                                                         dr.Cells["Feature Group Name"].Value.ToString().Trim();
                                                 }
 
-                                                // strAppNameTemp takes Feature Group Name Hidden,
-                                                // which is the group this row held at the last save,
-                                                // not a feature name. It becomes the third argument
-                                                // of the junction call.
+                                                // strAppGroupNameHiddenTemp takes Feature Group Name
+                                                // Hidden, which is the group this row held at the
+                                                // last save. It becomes the third argument of the
+                                                // junction call.
                                                 if (dr.Cells["Feature Group Name Hidden"].Value == null)
                                                 {
-                                                    strAppNameTemp = string.Empty;
+                                                    strAppGroupNameHiddenTemp = string.Empty;
                                                 }
                                                 else
                                                 {
-                                                    strAppNameTemp =
+                                                    strAppGroupNameHiddenTemp =
                                                         dr.Cells["Feature Group Name Hidden"].Value.ToString().Trim();
                                                 }
 
                                                 // Update the feature and feature group junction
-                                                objclsGroupAdminData.AddUpdateAppGroupsJunction(objSqlString,
+                                                objclsGroupAdminData.AddUpdateAppGroupsJunction(db,
                                                                                                 objFeatureAndFeatureGroupAddOrUpdate,
                                                                                                 dr.Cells["Feature Name"]
                                                                                                     .Value.ToString().Trim
                                                                                                     (),
                                                                                                 strAppGroupNameTemp,
-                                                                                                strAppNameTemp);
+                                                                                                strAppGroupNameHiddenTemp);
 
 
                                                 // A group of "None" is stored in the hidden cell as
@@ -431,7 +429,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Update the wildcard feature list
-                                                objclsGroupAdminData.AddWildcardFeatureList(objSqlString,
+                                                objclsGroupAdminData.AddWildcardFeatureList(db,
                                                                                             objWildcardFeatureAddOrUpdate,
                                                                                             "Feature",
                                                                                             dr.Cells["Wildcard"].Value.
@@ -474,7 +472,7 @@ namespace Group_Administrator
                                     if (lBoxFeatureName.SelectedItems.Count > 0 && lBoxFeatureGroup.SelectedItems.Count > 0)
                                     {
                                         // Setup a database transaction
-                                        var objFeatureName = objSqlConnection.BeginTransaction();
+                                        var objFeatureOrFeatureGroupJunction = objSqlConnection.BeginTransaction();
                                         // One failing pair rolls back every pair of this save, and
                                         // the exception is shown.
                                         try
@@ -490,8 +488,8 @@ namespace Group_Administrator
                                                 foreach (string strFeatureGroupName in lBoxFeatureGroup.SelectedItems)
                                                 {
                                                     // Add or update the junction between the feature and the feature group.
-                                                    objclsGroupAdminData.AddUpdateAppGroupsJunction(objSqlString,
-                                                                                                    objFeatureName,
+                                                    objclsGroupAdminData.AddUpdateAppGroupsJunction(db,
+                                                                                                    objFeatureOrFeatureGroupJunction,
                                                                                                     strFeatureName,
                                                                                                     strFeatureGroupName,
                                                                                                     string.Empty);
@@ -500,11 +498,11 @@ namespace Group_Administrator
                                             }
                                             // The commit is reached only when every pair went
                                             // through.
-                                            objFeatureName.Commit();
+                                            objFeatureOrFeatureGroupJunction.Commit();
                                         }
                                         catch
                                         {
-                                            objFeatureName.Rollback();
+                                            objFeatureOrFeatureGroupJunction.Rollback();
                                             throw;
                                         }
                                     }
@@ -556,7 +554,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Add the Server records to the database
-                                                objclsGroupAdminData.AddUpdateServerName(objSqlString,
+                                                objclsGroupAdminData.AddUpdateServerName(db,
                                                                                          objServerAddOrUpdate,
                                                                                          dr.Cells["Server Name"].Value.
                                                                                              ToString().Trim(),
@@ -627,7 +625,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Add the Server Group records to the database
-                                                objclsGroupAdminData.AddUpdateServerGroupName(objSqlString,
+                                                objclsGroupAdminData.AddUpdateServerGroupName(db,
                                                                                               objServerGroupAddOrUpdate,
                                                                                               dr.Cells[
                                                                                                   "Server Group Name"].
@@ -669,7 +667,7 @@ namespace Group_Administrator
                                     // the switch. Both branches reassign them for every row, so
                                     // nothing carries over between rows.
                                     string strServerGroupNameTemp = string.Empty;
-                                    string strServerNameTemp = string.Empty;
+                                    string strServerGroupNameHiddenTemp = string.Empty;
 
                                     // Setup a database transaction for the server and server group junction update block
                                     var objServerAndServerGroupAddOrUpdate = objSqlConnection.BeginTransaction();
@@ -691,28 +689,28 @@ namespace Group_Administrator
                                                         dr.Cells["Server Group Name"].Value.ToString().Trim();
                                                 }
 
-                                                // strServerNameTemp takes Server Group Name Hidden,
-                                                // the group this row held at the last save, not a
-                                                // server name.
+                                                // strServerGroupNameHiddenTemp takes Server Group
+                                                // Name Hidden, the group this row held at the last
+                                                // save.
                                                 if (dr.Cells["Server Group Name Hidden"].Value == null)
                                                 {
-                                                    strServerNameTemp = string.Empty;
+                                                    strServerGroupNameHiddenTemp = string.Empty;
                                                 }
                                                 else
                                                 {
-                                                    strServerNameTemp =
+                                                    strServerGroupNameHiddenTemp =
                                                         dr.Cells["Server Group Name Hidden"].Value.ToString().Trim();
                                                 }
 
                                                 // Update the Server and Server group junction
                                                 objclsGroupAdminData.AddUpdateServerGroupsJunction(
-                                                                                                   objSqlString,
+                                                                                                   db,
                                                                                                    objServerAndServerGroupAddOrUpdate,
                                                                                                    dr.Cells["Server Name"]
                                                                                                        .Value.ToString().
                                                                                                        Trim(),
                                                                                                    strServerGroupNameTemp,
-                                                                                                   strServerNameTemp);
+                                                                                                   strServerGroupNameHiddenTemp);
 
 
                                                 // As on the feature junction grid, "None" is sent
@@ -796,7 +794,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Update the wildcard server list
-                                                objclsGroupAdminData.AddWildcardFeatureList(objSqlString,
+                                                objclsGroupAdminData.AddWildcardFeatureList(db,
                                                                                             objWildcardServerAddOrUpdate,
                                                                                             "Server",
                                                                                             dr.Cells["Wildcard"].Value.
@@ -838,7 +836,7 @@ namespace Group_Administrator
                                     if (lBoxServerName.SelectedItems.Count > 0 && lBoxServerGroup.SelectedItems.Count > 0)
                                     {
                                         // Setup a database transaction
-                                        var objServerName = objSqlConnection.BeginTransaction();
+                                        var objServerOrServerGroupJunction = objSqlConnection.BeginTransaction();
                                         // One failing pair rolls back every pair, and the exception
                                         // is shown.
                                         try
@@ -852,8 +850,8 @@ namespace Group_Administrator
                                                 foreach (string strServerGroupName in lBoxServerGroup.SelectedItems)
                                                 {
                                                     // Add or update the junction between the server and the server group.
-                                                    objclsGroupAdminData.AddUpdateServerGroupsJunction(objSqlString,
-                                                                                                       objServerName,
+                                                    objclsGroupAdminData.AddUpdateServerGroupsJunction(db,
+                                                                                                       objServerOrServerGroupJunction,
                                                                                                        strServerName,
                                                                                                        strServerGroupName,
                                                                                                        string.Empty);
@@ -862,12 +860,12 @@ namespace Group_Administrator
                                             }
                                             // The commit is reached only when every pair went
                                             // through.
-                                            objServerName.Commit();
+                                            objServerOrServerGroupJunction.Commit();
 
                                         }
                                         catch
                                         {
-                                            objServerName.Rollback();
+                                            objServerOrServerGroupJunction.Rollback();
                                             throw;
                                         }
 
@@ -945,7 +943,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Add the user name records to the database
-                                                objclsGroupAdminData.AddUpdateUserName(objSqlString, objUserAddOrUpdate,
+                                                objclsGroupAdminData.AddUpdateUserName(db, objUserAddOrUpdate,
                                                                                        strUserName,
                                                                                        strUserDesc1,
                                                                                        strUserDesc2,
@@ -1019,7 +1017,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Add the User Group records to the database
-                                                objclsGroupAdminData.AddUpdateUserGroupName(objSqlString,
+                                                objclsGroupAdminData.AddUpdateUserGroupName(db,
                                                                                             objUserGroupAddOrUpdate,
                                                                                             dr.Cells["User Group Name"].
                                                                                                 Value.ToString().Trim(),
@@ -1057,10 +1055,10 @@ namespace Group_Administrator
                                 // Add the User and User Group records to the Sql database
                                 case "User and Group":
                                     
-                                    // strUserNameInTemp will hold the previous group from User
-                                    // Group Name Hidden, not a user name. Both variables are
-                                    // reassigned for every row.
-                                    string strUserNameInTemp = string.Empty;
+                                    // strUserGroupNameHiddenTemp will hold the previous group from
+                                    // User Group Name Hidden. Both variables are reassigned for
+                                    // every row.
+                                    string strUserGroupNameHiddenTemp = string.Empty;
                                     string strUserGroupNameTemp = string.Empty;
 
                                     // Setup a database transaction for the user and user group junction update block
@@ -1088,22 +1086,22 @@ namespace Group_Administrator
                                                 // A null hidden cell sends an empty previous group.
                                                 if (dr.Cells["User Group Name Hidden"].Value == null)
                                                 {
-                                                    strUserNameInTemp = string.Empty;
+                                                    strUserGroupNameHiddenTemp = string.Empty;
                                                 }
                                                 else
                                                 {
-                                                    strUserNameInTemp =
+                                                    strUserGroupNameHiddenTemp =
                                                         dr.Cells["User Group Name Hidden"].Value.ToString().Trim();
                                                 }
 
                                                 // Update the User and User group junction
-                                                objclsGroupAdminData.AddUpdateUserNameGroupJunction(objSqlString,
+                                                objclsGroupAdminData.AddUpdateUserNameGroupJunction(db,
                                                                                                     objUserAndUserGroupAddOrUpdate,
                                                                                                     dr.Cells["User Name"]
                                                                                                         .Value.ToString().
                                                                                                         Trim(),
                                                                                                     strUserGroupNameTemp,
-                                                                                                    strUserNameInTemp);
+                                                                                                    strUserGroupNameHiddenTemp);
 
 
                                                 // "None" is sent unchanged, but the hidden cell is
@@ -1181,7 +1179,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Update the wildcard User list
-                                                objclsGroupAdminData.AddWildcardFeatureList(objSqlString,
+                                                objclsGroupAdminData.AddWildcardFeatureList(db,
                                                                                              objWildcardUserAddOrUpdate,
                                                                                              "User",
                                                                                              dr.Cells["Wildcard"].Value.
@@ -1242,7 +1240,7 @@ namespace Group_Administrator
                                                 foreach (string strUserGroupName in lBoxUserGroup.SelectedItems)
                                                 {
                                                     // Add or update the junction between the user and the user group.
-                                                    objclsGroupAdminData.AddUpdateUserNameGroupJunction(objSqlString,
+                                                    objclsGroupAdminData.AddUpdateUserNameGroupJunction(db,
                                                                                                         objUserOrUserGroupJunction,
                                                                                                         strUserName,
                                                                                                         strUserGroupName,
@@ -1279,7 +1277,7 @@ namespace Group_Administrator
 
 
                                                     // Update or add the User Id to the database
-                                                    objclsGroupAdminData.AddUpdateUserOptionFileData(objSqlString,
+                                                    objclsGroupAdminData.AddUpdateUserOptionFileData(db,
                                                                                                      objUserOrUserGroupJunction,
                                                                                                      dr.Cells["User Name"]
                                                                                                          .Value.ToString().
@@ -1402,7 +1400,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Add the host name records to the database
-                                                objclsGroupAdminData.AddUpdateHostName(objSqlString,
+                                                objclsGroupAdminData.AddUpdateHostName(db,
                                                                                        objHostAddOrUpdate,
                                                                                        strHostName,
                                                                                        strHostDesc1,
@@ -1475,7 +1473,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Add the Host Group records to the database
-                                                objclsGroupAdminData.AddUpdateUserHostGroupName(objSqlString,
+                                                objclsGroupAdminData.AddUpdateUserHostGroupName(db,
                                                                                                 objHostGroupAddOrUpdate,
                                                                                                 dr.Cells["Host Group Name"]
                                                                                                     .Value.ToString().Trim
@@ -1510,11 +1508,11 @@ namespace Group_Administrator
 
                                 // Add the Host and Host Group records to the Sql database
                                 case "Host and Group":
-                                    // strUserNameTemp will hold the previous host group from Host
-                                    // Group Name Hidden, not a user name. Both variables are
-                                    // reassigned for every row.
+                                    // strHostGroupNameHiddenTemp will hold the previous host group
+                                    // from Host Group Name Hidden. Both variables are reassigned
+                                    // for every row.
                                     string strHostGroupNameTemp = string.Empty;
-                                    string strUserNameTemp = string.Empty;
+                                    string strHostGroupNameHiddenTemp = string.Empty;
 
                                     // Setup a database transaction for the host and host group junction update block
                                     var objHostAndHostGroupAddOrUpdate = objSqlConnection.BeginTransaction();
@@ -1541,22 +1539,22 @@ namespace Group_Administrator
                                                 // A null hidden cell sends an empty previous group.
                                                 if (dr.Cells["Host Group Name Hidden"].Value == null)
                                                 {
-                                                    strUserNameTemp = string.Empty;
+                                                    strHostGroupNameHiddenTemp = string.Empty;
                                                 }
                                                 else
                                                 {
-                                                    strUserNameTemp =
+                                                    strHostGroupNameHiddenTemp =
                                                         dr.Cells["Host Group Name Hidden"].Value.ToString().Trim();
                                                 }
 
                                                 // Update the Host and Host group junction
-                                                objclsGroupAdminData.AddUpdateUserNameHostGroupJunction(objSqlString,
+                                                objclsGroupAdminData.AddUpdateUserNameHostGroupJunction(db,
                                                                                                         objHostAndHostGroupAddOrUpdate,
                                                                                                         dr.Cells["Host Name"
                                                                                                             ].Value.ToString
                                                                                                             ().Trim(),
                                                                                                         strHostGroupNameTemp,
-                                                                                                        strUserNameTemp);
+                                                                                                        strHostGroupNameHiddenTemp);
 
 
                                                 // "None" is sent unchanged but stored in the hidden
@@ -1655,7 +1653,7 @@ namespace Group_Administrator
                                                                              strWildcardItemType;
 
                                                 // Update the wildcard host list
-                                                objclsGroupAdminData.AddWildcardFeatureList(objSqlString,
+                                                objclsGroupAdminData.AddWildcardFeatureList(db,
                                                                                             objWildcardHostAddOrUpdate,
                                                                                             strWildcardItemType,
                                                                                             dr.Cells["Wildcard"].Value.
@@ -1714,7 +1712,7 @@ namespace Group_Administrator
                                                 foreach (string strHostGroupName in lBoxHostGroup.SelectedItems)
                                                 {
                                                     // Add or update the junction between the host and the host group.
-                                                    objclsGroupAdminData.AddUpdateUserNameHostGroupJunction(objSqlString,
+                                                    objclsGroupAdminData.AddUpdateUserNameHostGroupJunction(db,
                                                                                                       objHostOrHostGroupJunction,
                                                                                                       strHostName,
                                                                                                       strHostGroupName,
@@ -1747,7 +1745,7 @@ namespace Group_Administrator
                                                     }
 
                                                     // Update or add the Host Name to the database
-                                                    objclsGroupAdminData.AddUpdateHostOptionFileData(objSqlString,
+                                                    objclsGroupAdminData.AddUpdateHostOptionFileData(db,
                                                                                                      objHostOrHostGroupJunction, dr.Cells["Host Name"].Value.ToString().Trim(), strHostGroupTemp);
                                                 }
                                             }
