@@ -80,11 +80,11 @@ namespace Group_Administrator
                     prm.ParameterName = "@AppNameHidden";
                     prm.Value = strAppNameHidden;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // COUNT returns a boxed int. Zero or DBNull means the old name no longer
                     // exists, so the edited values are inserted as a new row instead of updated.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblAppName (AppName,Description,MaxLic) VALUES(@AppName,@Description,@MaxLic)";
                     }
@@ -190,11 +190,11 @@ namespace Group_Administrator
                     prm.ParameterName = "@AppGroupNameHidden";
                     prm.Value = strAppGroupHidden;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // When the old group row is gone, the values are inserted instead. The
                     // wildcard and junction renames are skipped because strQuery1 stays empty.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblAppGroups (AppGroupName,Description,MaxLic) VALUES(@AppGroupName,@Description,@MaxLic)";
                     }
@@ -331,11 +331,11 @@ namespace Group_Administrator
                     prm.ParameterName = "@AppGroupName";
                     prm.Value = strAppGroup;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // A pair that already exists stops the method here, before the update. The row
                     // for the old group name is kept unchanged.
-                    if ((blnExist.Equals(DBNull.Value)) || (!blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (!objCount.Equals(0)))
                     {
                         return true;
                     }
@@ -395,9 +395,9 @@ namespace Group_Administrator
                     prm.ParameterName = "@AppGroupName";
                     prm.Value = strAppGroup;
                     cmd.Parameters.Add(prm);
-                    object blnExist2 = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
-                    if ((blnExist2.Equals(DBNull.Value)) || (blnExist2.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblAppGroupsJunction (AppName,AppGroupName) VALUES(@AppName,@AppGroupName)";
                     }
@@ -597,10 +597,10 @@ namespace Group_Administrator
                     prm.ParameterName = "@ServerNameHidden";
                     prm.Value = strServerNameHidden;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // When the old server name is missing, the edit becomes an insert.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblServerNames (ServerName,Description,MaxLic) VALUES(@ServerName,@Description,@MaxLic)";
                     }
@@ -704,11 +704,11 @@ namespace Group_Administrator
                     prm.ParameterName = "@ServerGroupNameHidden";
                     prm.Value = strServerGroupHidden;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // When the old server group is gone, the edit becomes an insert, and no
                     // wildcard or junction renames run.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblServerGroups (ServerGroupName,Description,MaxLic) VALUES(@ServerGroupName,@Description,@MaxLic)";
                     }
@@ -838,11 +838,11 @@ namespace Group_Administrator
                     prm.ParameterName = "@ServerGroupName";
                     prm.Value = strServerGroupName;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // If the server already has the new group, the method returns with the old
                     // membership row left in place.
-                    if ((blnExist.Equals(DBNull.Value)) || (!blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (!objCount.Equals(0)))
                     {
                         return true;
                     }
@@ -899,9 +899,9 @@ namespace Group_Administrator
                     prm.ParameterName = "@ServerGroupName";
                     prm.Value = strServerGroupName;
                     cmd.Parameters.Add(prm);
-                    object blnExist2 = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
-                    if ((blnExist2.Equals(DBNull.Value)) || (blnExist2.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblServerGroupsJunction (ServerName,ServerGroupName) VALUES(@ServerName,@ServerGroupName)";
                     }
@@ -1096,10 +1096,10 @@ namespace Group_Administrator
                     prm.ParameterName = "@UserNameHidden";
                     prm.Value = strUserNameHidden;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // When the old user name is missing, the values are inserted instead.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblUserDetails (UserName,UserDescription1,UserDescription2,UserDescription3) VALUES(@UserName,@UserDescription1,@UserDescription2,@UserDescription3)";
                     }
@@ -1212,11 +1212,11 @@ namespace Group_Administrator
                     prm.ParameterName = "@GroupNameHidden";
                     prm.Value = strUserGroupHidden;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // When the old group is missing, the edit becomes an insert and the wildcard
                     // rename is skipped.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblGroups (GroupName,GroupDescription,MaxLic) VALUES(@GroupName,@GroupDescription,@MaxLic)";
                     }
@@ -1304,7 +1304,7 @@ namespace Group_Administrator
         {
             string strQuery = string.Empty;
             int intGroupId = 0;
-            int intGroupId2 = 0;
+            int intGroupIdHidden = 0;
             DbCommand cmd;
             DbParameter prm;
 
@@ -1318,8 +1318,7 @@ namespace Group_Administrator
                 prm.ParameterName = "@GroupName";
                 prm.Value = strGroupName;
                 cmd.Parameters.Add(prm);
-                object blnGroupId = db.ExecuteScalar(cmd, transaction);
-                intGroupId = System.Convert.ToInt32(blnGroupId);
+                intGroupId = Convert.ToInt32(db.ExecuteScalar(cmd, transaction));
             }
             // An empty hidden name leaves the old group id at 0, which means there was no previous
             // group.
@@ -1332,8 +1331,7 @@ namespace Group_Administrator
                 prm.ParameterName = "@GroupName";
                 prm.Value = strGroupNameHidden;
                 cmd.Parameters.Add(prm);
-                object blnGroupId2 = db.ExecuteScalar(cmd, transaction);
-                intGroupId2 = System.Convert.ToInt32(blnGroupId2);
+                intGroupIdHidden = Convert.ToInt32(db.ExecuteScalar(cmd, transaction));
             }
             try
             {
@@ -1341,7 +1339,7 @@ namespace Group_Administrator
                 // gives id 0 because Convert.ToInt32(null) is 0, so an unknown name or "None"
                 // counts as no group. When both ids are equal and non-zero, no branch below
                 // matches and nothing is written.
-                if (intGroupId != 0 && intGroupId2 != 0 && intGroupId != intGroupId2)
+                if (intGroupId != 0 && intGroupIdHidden != 0 && intGroupId != intGroupIdHidden)
                 {
                     strQuery = "SELECT Count(UserName) FROM tblUserNameGroup WHERE UserName=@UserName AND GroupId=@GroupId";
                     strQuery = SetLanguageToQuery(db, strQuery);
@@ -1356,12 +1354,12 @@ namespace Group_Administrator
                     prm.ParameterName = "@GroupId";
                     prm.Value = intGroupId;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // If the user already belongs to the new group, the method returns before the
                     // update. The old membership under GroupIdHidden is then left untouched, so
                     // the user keeps both rows.
-                    if ((blnExist.Equals(DBNull.Value)) || (!blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (!objCount.Equals(0)))
                     {
                         return true;
                     }
@@ -1381,11 +1379,11 @@ namespace Group_Administrator
                     prm = cmd.CreateParameter();
                     prm.DbType = DbType.String;
                     prm.ParameterName = "@GroupIdHidden";
-                    prm.Value = intGroupId2;
+                    prm.Value = intGroupIdHidden;
                     cmd.Parameters.Add(prm);
                     db.ExecuteNonQuery(cmd, transaction);
                 }
-                else if (intGroupId == 0 && intGroupId2 != 0)
+                else if (intGroupId == 0 && intGroupIdHidden != 0)
                 {
                     // Clearing the group removes only the membership under the old group id.
                     strQuery = "DELETE FROM tblUserNameGroup WHERE UserName=@UserName AND GroupId=@GroupIdHidden";
@@ -1399,11 +1397,11 @@ namespace Group_Administrator
                     prm = cmd.CreateParameter();
                     prm.DbType = DbType.String;
                     prm.ParameterName = "@GroupIdHidden";
-                    prm.Value = intGroupId2;
+                    prm.Value = intGroupIdHidden;
                     cmd.Parameters.Add(prm);
                     db.ExecuteNonQuery(cmd, transaction);
                 }
-                else if (intGroupId != 0 && intGroupId2 == 0)
+                else if (intGroupId != 0 && intGroupIdHidden == 0)
                 {
                     strQuery = "SELECT Count(UserName) FROM tblUserNameGroup WHERE UserName=@UserName AND GroupId=@GroupId";
                     strQuery = SetLanguageToQuery(db, strQuery);
@@ -1418,9 +1416,9 @@ namespace Group_Administrator
                     prm.ParameterName = "@GroupId";
                     prm.Value = intGroupId;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblUserNameGroup (UserName,GroupId) VALUES(@UserName,@GroupId)";
                     }
@@ -1443,7 +1441,7 @@ namespace Group_Administrator
                     cmd.Parameters.Add(prm);
                     db.ExecuteNonQuery(cmd, transaction);
                 }
-                else if (intGroupId == 0 && intGroupId2 == 0)
+                else if (intGroupId == 0 && intGroupIdHidden == 0)
                 {
                     // There is neither an old nor a new group, so there is nothing to store.
                     return true;
@@ -1511,8 +1509,7 @@ namespace Group_Administrator
                 cmd.Parameters.Add(prm);
                 // With no matching group, the id is 0. The membership delete then removes nothing,
                 // and the group delete after it also finds nothing.
-                object blnGroupId = db.ExecuteScalar(cmd, transaction);
-                int intGroupId = System.Convert.ToInt32(blnGroupId);
+                int intGroupId = Convert.ToInt32(db.ExecuteScalar(cmd, transaction));
                 cmd = db.GetSqlStringCommand(strQuery1);
                 prm = cmd.CreateParameter();
                 prm.DbType = DbType.String;
@@ -1558,8 +1555,7 @@ namespace Group_Administrator
                 prm.ParameterName = "@GroupName";
                 prm.Value = strUserGroup;
                 cmd.Parameters.Add(prm);
-                object blnGroupId = db.ExecuteScalar(cmd, transaction);
-                int intGroupId = System.Convert.ToInt32(blnGroupId);
+                int intGroupId = Convert.ToInt32(db.ExecuteScalar(cmd, transaction));
                 cmd = db.GetSqlStringCommand(strQuery1);
                 prm = cmd.CreateParameter();
                 prm.DbType = DbType.String;
@@ -1657,10 +1653,10 @@ namespace Group_Administrator
                     prm.Value = HostIPv6Hidden;
                     cmd.Parameters.Add(prm);
 
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // No match on the old name and addresses turns the edit into an insert.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblHostDetails (HostName,HostDescription1,HostDescription2,HostIPv4,HostIPv6) VALUES(@HostName,@HostDescription1,@HostDescription2,@HostIPv4,@HostIPv6)";
                     }
@@ -1774,11 +1770,11 @@ namespace Group_Administrator
                     prm.ParameterName = "@HostGroupNameHidden";
                     prm.Value = strUserHostGroupHidden;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // When the old host group is missing, it is inserted and the wildcard rename
                     // is skipped.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblHostGroups (HostGroupName,HostGroupDescription,MaxLic) VALUES(@HostGroupName,@HostGroupDescription,@MaxLic)";
                     }
@@ -1866,7 +1862,7 @@ namespace Group_Administrator
         {
             string strQuery = string.Empty;
             int intHostGroupId = 0;
-            int intHostGroupId2 = 0;
+            int intHostGroupIdHidden = 0;
             DbCommand cmd;
             DbParameter prm;
 
@@ -1880,8 +1876,7 @@ namespace Group_Administrator
                 prm.ParameterName = "@HostGroupName";
                 prm.Value = strHostGroupName;
                 cmd.Parameters.Add(prm);
-                object blnGroupId = db.ExecuteScalar(cmd, transaction);
-                intHostGroupId = System.Convert.ToInt32(blnGroupId);
+                intHostGroupId = Convert.ToInt32(db.ExecuteScalar(cmd, transaction));
             }
             // With no previous group, the old id stays 0.
             if (strHostGroupNameHidden != string.Empty)
@@ -1893,14 +1888,13 @@ namespace Group_Administrator
                 prm.ParameterName = "@HostGroupName";
                 prm.Value = strHostGroupNameHidden;
                 cmd.Parameters.Add(prm);
-                object blnGroupId2 = db.ExecuteScalar(cmd, transaction);
-                intHostGroupId2 = System.Convert.ToInt32(blnGroupId2);
+                intHostGroupIdHidden = Convert.ToInt32(db.ExecuteScalar(cmd, transaction));
             }
             try
             {
                 // Same id rules as the user membership method. An unknown or "None" group gives id
                 // 0. Equal non-zero ids match no branch and leave the row as it is.
-                if (intHostGroupId != 0 && intHostGroupId2 != 0 && intHostGroupId != intHostGroupId2)
+                if (intHostGroupId != 0 && intHostGroupIdHidden != 0 && intHostGroupId != intHostGroupIdHidden)
                 {
                     strQuery = "SELECT Count(HostName) FROM tblUserNameHostGroup WHERE HostName=@HostName AND HostGroupId=@GroupId";
                     strQuery = SetLanguageToQuery(db, strQuery);
@@ -1915,11 +1909,11 @@ namespace Group_Administrator
                     prm.ParameterName = "@GroupId";
                     prm.Value = intHostGroupId;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // If the host is already in the new group, the method returns early. The row
                     // under the old group id stays as it was.
-                    if ((blnExist.Equals(DBNull.Value)) || (!blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (!objCount.Equals(0)))
                     {
                         return true;
                     }
@@ -1939,11 +1933,11 @@ namespace Group_Administrator
                     prm = cmd.CreateParameter();
                     prm.DbType = DbType.String;
                     prm.ParameterName = "@GroupIdHidden";
-                    prm.Value = intHostGroupId2;
+                    prm.Value = intHostGroupIdHidden;
                     cmd.Parameters.Add(prm);
                     db.ExecuteNonQuery(cmd, transaction);
                 }
-                else if (intHostGroupId == 0 && intHostGroupId2 != 0)
+                else if (intHostGroupId == 0 && intHostGroupIdHidden != 0)
                 {
                     // Clearing the host's group removes only its row for the old group id.
                     strQuery = "DELETE FROM tblUserNameHostGroup WHERE HostName=@HostName AND HostGroupId=@GroupIdHidden";
@@ -1957,11 +1951,11 @@ namespace Group_Administrator
                     prm = cmd.CreateParameter();
                     prm.DbType = DbType.String;
                     prm.ParameterName = "@GroupIdHidden";
-                    prm.Value = intHostGroupId2;
+                    prm.Value = intHostGroupIdHidden;
                     cmd.Parameters.Add(prm);
                     db.ExecuteNonQuery(cmd, transaction);
                 }
-                else if (intHostGroupId != 0 && intHostGroupId2 == 0)
+                else if (intHostGroupId != 0 && intHostGroupIdHidden == 0)
                 {
                     strQuery = "SELECT Count(HostName) FROM tblUserNameHostGroup WHERE HostName=@HostName AND HostGroupId=@GroupId";
                     strQuery = SetLanguageToQuery(db, strQuery);
@@ -1976,9 +1970,9 @@ namespace Group_Administrator
                     prm.ParameterName = "@GroupId";
                     prm.Value = intHostGroupId;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblUserNameHostGroup (HostName,HostGroupId) VALUES(@HostName,@GroupId)";
                     }
@@ -2002,7 +1996,7 @@ namespace Group_Administrator
                     cmd.Parameters.Add(prm);
                     db.ExecuteNonQuery(cmd, transaction);
                 }
-                else if (intHostGroupId == 0 && intHostGroupId2 == 0)
+                else if (intHostGroupId == 0 && intHostGroupIdHidden == 0)
                 {
                     // There is no old and no new host group, so nothing is stored.
                     return true;
@@ -2068,8 +2062,7 @@ namespace Group_Administrator
                 cmd.Parameters.Add(prm);
                 // The host group id is read before its memberships and then the group are removed.
                 // Reversing this order would leave the id unreadable.
-                object blnGroupId = db.ExecuteScalar(cmd, transaction);
-                int intGroupId = System.Convert.ToInt32(blnGroupId);
+                int intGroupId = Convert.ToInt32(db.ExecuteScalar(cmd, transaction));
                 cmd = db.GetSqlStringCommand(strQuery1);
                 prm = cmd.CreateParameter();
                 prm.DbType = DbType.String;
@@ -2115,8 +2108,7 @@ namespace Group_Administrator
                 prm.ParameterName = "@HostGroupName";
                 prm.Value = strHostGroup;
                 cmd.Parameters.Add(prm);
-                object blnGroupId = db.ExecuteScalar(cmd, transaction);
-                int intGroupId = System.Convert.ToInt32(blnGroupId);
+                int intGroupId = Convert.ToInt32(db.ExecuteScalar(cmd, transaction));
                 cmd = db.GetSqlStringCommand(strQuery1);
                 prm = cmd.CreateParameter();
                 prm.DbType = DbType.String;
@@ -2273,11 +2265,11 @@ namespace Group_Administrator
                     prm.Value = strItemGroupHidden;
                     cmd.Parameters.Add(prm);
 
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // If the old rule is no longer present, the edit becomes an insert of the new
                     // rule.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblWildcard (ItemType,Wildcard,ItemGroup) VALUES(@ItemType,@Wildcard,@ItemGroup)";
                         strQuery = SetLanguageToQuery(db, strQuery);
@@ -2420,7 +2412,7 @@ namespace Group_Administrator
             // and outside any caller transaction. They show committed data only, not changes still
             // pending in an open transaction.
             Database db = DatabaseFactory.CreateDatabase();
-            string strLanguage = string.Empty; ;
+            string strLanguage = string.Empty;
             try
             {
                 // This uses the same provider test as SetLanguageToQuery. Keep the two in step so
