@@ -19,8 +19,7 @@ namespace Group_Administrator
         {
             try
             {
-                string strQuery = string.Empty;
-                strQuery = ("SELECT AppName,Description,MaxLic FROM tblAppName ORDER BY AppName");
+                string strQuery = "SELECT AppName,Description,MaxLic FROM tblAppName ORDER BY AppName";
                 return ExcecuteDataSet(strQuery, "GetAppNameList");
             }
             catch (Exception)
@@ -31,8 +30,7 @@ namespace Group_Administrator
 
         public DataSet GetAppGroupList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT AppGroupName,Description,MaxLic FROM tblAppGroups ORDER BY AppGroupName");
+            string strQuery = "SELECT AppGroupName,Description,MaxLic FROM tblAppGroups ORDER BY AppGroupName";
             return ExcecuteDataSet(strQuery, "GetAppGroupList");
         }
 
@@ -42,8 +40,7 @@ namespace Group_Administrator
         /// </summary>
         public DataSet GetAppGroupJunctionList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT tblAppName.AppName,tblAppGroupsJunction.AppGroupName FROM tblAppName LEFT JOIN tblAppGroupsJunction ON tblAppName.AppName = tblAppGroupsJunction.AppName ORDER BY tblAppName.AppName");
+            string strQuery = "SELECT tblAppName.AppName,tblAppGroupsJunction.AppGroupName FROM tblAppName LEFT JOIN tblAppGroupsJunction ON tblAppName.AppName = tblAppGroupsJunction.AppName ORDER BY tblAppName.AppName";
             return ExcecuteDataSet(strQuery, "GetAppGroupJunctionList");
         }
 
@@ -53,8 +50,7 @@ namespace Group_Administrator
         /// </summary>
         public DataSet GetAppGroupJunctionListFiltered()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT AppName,'' AS AppGroupName FROM tblAppName WHERE appname NOT IN (SELECT AppName FROM tblAppGroupsJunction) ORDER BY AppName");
+            string strQuery = "SELECT AppName,'' AS AppGroupName FROM tblAppName WHERE appname NOT IN (SELECT AppName FROM tblAppGroupsJunction) ORDER BY AppName";
             return ExcecuteDataSet(strQuery, "GetAppGroupJunctionList");
         }
 
@@ -546,22 +542,19 @@ namespace Group_Administrator
 
         public DataSet GetServerNameList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT ServerName,Description,MaxLic FROM tblServerNames ORDER BY ServerName");
+            string strQuery = "SELECT ServerName,Description,MaxLic FROM tblServerNames ORDER BY ServerName";
             return ExcecuteDataSet(strQuery, "GetServerNameList");
         }
 
         public DataSet GetServerGroupList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT  ServerGroupName,Description,MaxLic FROM tblServerGroups ORDER BY ServerGroupName");
+            string strQuery = "SELECT  ServerGroupName,Description,MaxLic FROM tblServerGroups ORDER BY ServerGroupName";
             return ExcecuteDataSet(strQuery, "GetServerGroupList");
         }
 
         public DataSet GetServerGroupJunctionList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT tblServerNames.ServerName, tblServerGroupsJunction.ServerGroupName FROM tblServerNames LEFT JOIN tblServerGroupsJunction ON tblServerNames.ServerName = tblServerGroupsJunction.ServerName ORDER BY tblServerNames.ServerName");
+            string strQuery = "SELECT tblServerNames.ServerName, tblServerGroupsJunction.ServerGroupName FROM tblServerNames LEFT JOIN tblServerGroupsJunction ON tblServerNames.ServerName = tblServerGroupsJunction.ServerName ORDER BY tblServerNames.ServerName";
             return ExcecuteDataSet(strQuery, "GetServerGroupJunctionList");
         }
 
@@ -571,8 +564,7 @@ namespace Group_Administrator
         /// </summary>
         public DataSet GetServerGroupJunctionListFiltered()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT ServerName,'' AS ServerGroupName FROM tblServerNames WHERE ServerName NOT IN (SELECT ServerName FROM tblServerGroupsJunction) ORDER BY ServerName");
+            string strQuery = "SELECT ServerName,'' AS ServerGroupName FROM tblServerNames WHERE ServerName NOT IN (SELECT ServerName FROM tblServerGroupsJunction) ORDER BY ServerName";
             return ExcecuteDataSet(strQuery, "GetServerGroupJunctionList");
         }
 
@@ -1042,15 +1034,13 @@ namespace Group_Administrator
 
         public DataSet GetUserList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT UserName,UserDescription1,UserDescription2,UserDescription3 FROM tblUserDetails ORDER BY UserName");
+            string strQuery = "SELECT UserName,UserDescription1,UserDescription2,UserDescription3 FROM tblUserDetails ORDER BY UserName";
             return ExcecuteDataSet(strQuery, "GetUserList");
         }
 
         public DataSet GetUserGroupList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT GroupName,GroupDescription,MaxLic FROM tblGroups ORDER BY GroupName");
+            string strQuery = "SELECT GroupName,GroupDescription,MaxLic FROM tblGroups ORDER BY GroupName";
             return ExcecuteDataSet(strQuery, "GetDataAppNameDesc");
         }
 
@@ -1060,8 +1050,7 @@ namespace Group_Administrator
         /// </summary>
         public DataSet GetUserNameGroupList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT tblUserDetails.UserName, tblGroups.GroupName FROM (tblUserDetails LEFT JOIN tblUserNameGroup ON tblUserDetails.UserName = tblUserNameGroup.UserName) LEFT JOIN tblGroups ON tblUserNameGroup.GroupId =  tblGroups.GroupId ORDER BY tblUserDetails.UserName");
+            string strQuery = "SELECT tblUserDetails.UserName, tblGroups.GroupName FROM (tblUserDetails LEFT JOIN tblUserNameGroup ON tblUserDetails.UserName = tblUserNameGroup.UserName) LEFT JOIN tblGroups ON tblUserNameGroup.GroupId =  tblGroups.GroupId ORDER BY tblUserDetails.UserName";
             return ExcecuteDataSet(strQuery, "GetUserNameGroupList");
         }
 
@@ -1070,8 +1059,7 @@ namespace Group_Administrator
         /// </summary>
         public DataSet GetUserNameGroupListFiltered()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT UserName,'' AS GroupName FROM tblUserDetails WHERE UserName NOT IN (SELECT UserName FROM tblUserNameGroup) ORDER BY UserName");
+            string strQuery = "SELECT UserName,'' AS GroupName FROM tblUserDetails WHERE UserName NOT IN (SELECT UserName FROM tblUserNameGroup) ORDER BY UserName";
             return ExcecuteDataSet(strQuery, "GetUserNameGroupList");
         }
 
@@ -1580,15 +1568,13 @@ namespace Group_Administrator
 
         public DataSet GetHostList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT HostName,HostDescription1,HostDescription2,HostIPv4,HostIPv6 FROM tblHostDetails ORDER BY HostName");
+            string strQuery = "SELECT HostName,HostDescription1,HostDescription2,HostIPv4,HostIPv6 FROM tblHostDetails ORDER BY HostName";
             return ExcecuteDataSet(strQuery, "GetHostList");
         }
 
         public DataSet GetHostGroupList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT HostGroupName,HostGroupDescription,MaxLic FROM tblHostGroups ORDER BY HostGroupName");
+            string strQuery = "SELECT HostGroupName,HostGroupDescription,MaxLic FROM tblHostGroups ORDER BY HostGroupName";
             return ExcecuteDataSet(strQuery, "GetHostGroupList");
         }
 
