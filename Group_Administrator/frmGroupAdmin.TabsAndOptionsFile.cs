@@ -23,7 +23,7 @@ namespace Group_Administrator
 
         private void DoYouWantToSave(object sender, EventArgs e)
         {
-            Row row = (gridGroupAdmin.CurrentRow as Row);
+            Row row = gridGroupAdmin.CurrentRow;
             // A row still being typed into the insertion row is committed first. Any failure doing
             // so is ignored, so the prompt below still runs.
             if (row is InsertionRow && ((CellRow)row).IsBeingEdited)
@@ -292,7 +292,7 @@ namespace Group_Administrator
             {
                 OpenFileDialog loFileDialog = new OpenFileDialog();
                 string strOptFilePath = string.Empty, strLine = string.Empty;
-                ArrayList loStreamReader = new ArrayList();
+                ArrayList loLines = new ArrayList();
                 string[] strArrCols;
 
                 int i = 0;
@@ -320,10 +320,10 @@ namespace Group_Administrator
                             {
                                 strLine = loReaderLine.ReadLine();
                                 if (strLine != null)
-                                    loStreamReader.Add(strLine);
+                                    loLines.Add(strLine);
                             }
                             loReaderLine.Close();
-                            if (loStreamReader.Count > 0)
+                            if (loLines.Count > 0)
                             {
                                 // On the pair lists, the import replaces the grid contents, and
                                 // the name and group pickers are disabled meanwhile. On the other
@@ -342,14 +342,13 @@ namespace Group_Administrator
                                     btnDelete.Enabled = false;
                                     gridGroupAdmin.DataRows.Clear();
                                 }
-                                for (i = 0; i < loStreamReader.Count; i++)
+                                for (i = 0; i < loLines.Count; i++)
                                 {
                                     if (grpPanelAdministrator.Text == "User" || grpPanelAdministrator.Text == "User and Group List")
                                     {
                                         //Here if the User Group Name column or User Name & User Group Name added to grid then if we read the USER_GROUP strings separately and updating into grid then error message will be raised.
                                         // In the above case we have to concat the 2 GROUP strings and then Updated that one into grid. 
-                                        strLine = string.Empty;
-                                        strLine = loStreamReader[i].ToString();
+                                        strLine = loLines[i].ToString();
                                         // The trailing space in "GROUP " and "USER_GROUP " keeps
                                         // longer keywords that only share the prefix from
                                         // matching. The length checks run first so that Substring
@@ -372,14 +371,14 @@ namespace Group_Administrator
                                                 // i is advanced past the joined lines, so the outer
                                                 // loop resumes after the last line of this entry.
                                                 i++;
-                                                while (i < loStreamReader.Count && loStreamReader[i].ToString().Contains("\\"))
+                                                while (i < loLines.Count && loLines[i].ToString().Contains("\\"))
                                                 {
-                                                    strnew = strnew + " " + loStreamReader[i].ToString();
+                                                    strnew = strnew + " " + loLines[i].ToString();
                                                     strnew = strnew.Replace("\\", "");
                                                     i++;                                                    
                                                 }
-                                                if (i < loStreamReader.Count)
-                                                    strnew = strnew + " " + loStreamReader[i].ToString();
+                                                if (i < loLines.Count)
+                                                    strnew = strnew + " " + loLines[i].ToString();
                                                 strnew = strnew.Replace("\"", "");                                               
                                                 strLine = strnew;
                                             }
@@ -476,8 +475,7 @@ namespace Group_Administrator
                                     else if (grpPanelAdministrator.Text == "Host" || grpPanelAdministrator.Text == "Host and Group List")
                                     {                                        
                                         
-                                        strLine = string.Empty;
-                                        strLine = loStreamReader[i].ToString();
+                                        strLine = loLines[i].ToString();
                                         // Only lines starting with "HOST_GROUP " are taken. Lines
                                         // are joined and split the same way as in the user branch
                                         // above.
@@ -488,14 +486,14 @@ namespace Group_Administrator
                                                 string strnew = strLine;
                                                 strnew = strnew.Replace("\\", "");
                                                 i++;
-                                                while (i < loStreamReader.Count && loStreamReader[i].ToString().Contains("\\"))
+                                                while (i < loLines.Count && loLines[i].ToString().Contains("\\"))
                                                 {
-                                                    strnew = strnew + " " + loStreamReader[i].ToString();
+                                                    strnew = strnew + " " + loLines[i].ToString();
                                                     strnew = strnew.Replace("\\", "");
                                                     i++;
                                                 }
-                                                if (i < loStreamReader.Count)
-                                                    strnew = strnew + " " + loStreamReader[i].ToString();
+                                                if (i < loLines.Count)
+                                                    strnew = strnew + " " + loLines[i].ToString();
                                                 strnew = strnew.Replace("\"", "");
                                                 strLine = strnew;
                                             }
