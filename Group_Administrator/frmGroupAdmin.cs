@@ -407,13 +407,13 @@ namespace Group_Administrator
             // pairwise, each earlier row against every later one.
             for(int i=0; i<DRCollection.Count; i++)
             {
-                Xceed.Grid.DataRow result1, result2;
+                Xceed.Grid.DataRow drEarlier, drLater;
 
-                result1 = DRCollection[i];
+                drEarlier = DRCollection[i];
 
                 for (int j = i + 1; j < DRCollection.Count; j++)
                 {
-                    result2 = DRCollection[j];
+                    drLater = DRCollection[j];
 
                     // The rules depend on strCurrentItem, which is matched exactly. Any other
                     // value, including an empty string, uses the name/group rules in the else
@@ -427,46 +427,46 @@ namespace Group_Administrator
                         {
                             // Both rows' cells are null-checked; a pair with a null cell is
                             // skipped rather than compared.
-                            if (result2.Cells[1].Value != null && result1.Cells[1].Value != null)
-                                if (result1.Cells[1].Value.ToString() == result2.Cells[1].Value.ToString())
-                                    if (result2.Cells[3].Value != null && result1.Cells[3].Value != null)
-                                        if (result1.Cells[3].Value.ToString() == result2.Cells[3].Value.ToString())
+                            if (drLater.Cells[1].Value != null && drEarlier.Cells[1].Value != null)
+                                if (drEarlier.Cells[1].Value.ToString() == drLater.Cells[1].Value.ToString())
+                                    if (drLater.Cells[3].Value != null && drEarlier.Cells[3].Value != null)
+                                        if (drEarlier.Cells[3].Value.ToString() == drLater.Cells[3].Value.ToString())
                                         {
-                                            result2.Remove();
+                                            drLater.Remove();
                                             bCheck = true;
                                         }
 
                         }
                         else if (strCurrentItem == "Wildcard Host")
                         {
-                            if (result2.Cells[1].Value != null && result1.Cells[1].Value != null)
-                                if (result1.Cells[1].Value.ToString() == result2.Cells[1].Value.ToString())
-                                    if (result2.Cells[4].Value != null && result1.Cells[4].Value != null)
-                                        if (result1.Cells[4].Value.ToString() == result2.Cells[4].Value.ToString())
+                            if (drLater.Cells[1].Value != null && drEarlier.Cells[1].Value != null)
+                                if (drEarlier.Cells[1].Value.ToString() == drLater.Cells[1].Value.ToString())
+                                    if (drLater.Cells[4].Value != null && drEarlier.Cells[4].Value != null)
+                                        if (drEarlier.Cells[4].Value.ToString() == drLater.Cells[4].Value.ToString())
                                         {
-                                            result2.Remove();
+                                            drLater.Remove();
                                             bCheck = true;
                                         }
                         }
                         else if (strCurrentItem == "Wildcard Server")
                         {
-                            if (result2.Cells[1].Value != null && result1.Cells[1].Value != null)
-                                if (result1.Cells[1].Value.ToString() == result2.Cells[1].Value.ToString())
-                                    if (result2.Cells[3].Value != null && result1.Cells[3].Value != null)
-                                        if (result1.Cells[3].Value.ToString() == result2.Cells[3].Value.ToString())
+                            if (drLater.Cells[1].Value != null && drEarlier.Cells[1].Value != null)
+                                if (drEarlier.Cells[1].Value.ToString() == drLater.Cells[1].Value.ToString())
+                                    if (drLater.Cells[3].Value != null && drEarlier.Cells[3].Value != null)
+                                        if (drEarlier.Cells[3].Value.ToString() == drLater.Cells[3].Value.ToString())
                                         {
-                                            result2.Remove();
+                                            drLater.Remove();
                                             bCheck = true;
                                         }
                         }
                         else
                         {
-                            if (result2.Cells[1].Value != null && result1.Cells[1].Value != null)
-                                if (result1.Cells[1].Value.ToString() == result2.Cells[1].Value.ToString())
-                                    if (result2.Cells[3].Value != null && result1.Cells[3].Value != null)
-                                        if (result1.Cells[3].Value.ToString() == result2.Cells[3].Value.ToString())
+                            if (drLater.Cells[1].Value != null && drEarlier.Cells[1].Value != null)
+                                if (drEarlier.Cells[1].Value.ToString() == drLater.Cells[1].Value.ToString())
+                                    if (drLater.Cells[3].Value != null && drEarlier.Cells[3].Value != null)
+                                        if (drEarlier.Cells[3].Value.ToString() == drLater.Cells[3].Value.ToString())
                                         {
-                                            result2.Remove();
+                                            drLater.Remove();
                                             bCheck = true;
                                         }
                         }
@@ -477,29 +477,29 @@ namespace Group_Administrator
                         // The non-wildcard rules ignore case, and Convert.ToString turns a null
                         // cell into an empty string. For example, rows ("Alice", "Admins") and
                         // ("alice", "Ops"): the second row is removed and the first is kept.
-                        if (Convert.ToString(result2.Cells[0].Value).ToLower() == Convert.ToString(result1.Cells[0].Value).ToLower())
+                        if (Convert.ToString(drLater.Cells[0].Value).ToLower() == Convert.ToString(drEarlier.Cells[0].Value).ToLower())
                         {
-                            result2.Remove();
+                            drLater.Remove();
                             bCheck = true;
                         }
-                        else if (Convert.ToString(result1.Cells[1].Value).ToLower() == Convert.ToString(result2.Cells[0].Value).ToLower())
+                        else if (Convert.ToString(drEarlier.Cells[1].Value).ToLower() == Convert.ToString(drLater.Cells[0].Value).ToLower())
                         {
-                            result1.Cells[1].Value = string.Empty;
+                            drEarlier.Cells[1].Value = string.Empty;
                             bCheck = true;
                         }
-                        else if (Convert.ToString(result1.Cells[0].Value).ToLower() == Convert.ToString(result2.Cells[1].Value).ToLower())
+                        else if (Convert.ToString(drEarlier.Cells[0].Value).ToLower() == Convert.ToString(drLater.Cells[1].Value).ToLower())
                         {
-                            result2.Cells[1].Value = string.Empty;
+                            drLater.Cells[1].Value = string.Empty;
                             bCheck = true;
                         }
-                        else if (!string.IsNullOrEmpty(Convert.ToString(result1.Cells[1].Value)) && !string.IsNullOrEmpty(Convert.ToString(result2.Cells[1].Value)) && Convert.ToString(result2.Cells[1].Value).ToLower() == Convert.ToString(result1.Cells[1].Value).ToLower())
+                        else if (!string.IsNullOrEmpty(Convert.ToString(drEarlier.Cells[1].Value)) && !string.IsNullOrEmpty(Convert.ToString(drLater.Cells[1].Value)) && Convert.ToString(drLater.Cells[1].Value).ToLower() == Convert.ToString(drEarlier.Cells[1].Value).ToLower())
                         {
-                            result2.Cells[1].Value = string.Empty;
+                            drLater.Cells[1].Value = string.Empty;
                             bCheck = true;
                         }
                     }
 
-                    // The return comes straight after the first change. result2.Remove() shifts
+                    // The return comes straight after the first change. drLater.Remove() shifts
                     // the later indices and Count, so the loops must not go on with the old
                     // positions.
                     if (bCheck)
