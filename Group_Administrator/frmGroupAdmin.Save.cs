@@ -1,12 +1,8 @@
-#region
-
 using System;
 using System.Windows.Forms;
 using DevComponents.DotNetBar;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using DataRow = Xceed.Grid.DataRow;
-
-#endregion
 
 namespace Group_Administrator
 {
@@ -408,7 +404,6 @@ namespace Group_Administrator
                                                 dr.Cells["Item Group"].Value != null &&
                                                 dr.Cells["Item Group"].Value.ToString().Trim() != string.Empty)
                                             {
-                                                // Create null objects
                                                 string strWildcardNameHidden = string.Empty;
                                                 // A null hidden cell, as on a row not yet saved, is
                                                 // sent as an empty previous value.
@@ -773,7 +768,6 @@ namespace Group_Administrator
                                                 dr.Cells["Item Group"].Value != null &&
                                                 dr.Cells["Item Group"].Value.ToString().Trim() != string.Empty)
                                             {
-                                                // Create null objects
                                                 string strWildcardNameHidden = string.Empty;
                                                 string strGroupNameHidden = string.Empty;
 
@@ -1160,7 +1154,6 @@ namespace Group_Administrator
                                                 dr.Cells["Item Group"].Value != null &&
                                                 dr.Cells["Item Group"].Value.ToString().Trim() != string.Empty)
                                             {
-                                                // Create null objects
                                                 string strWildcardNameHidden = string.Empty;
                                                 string strGroupNameHidden = string.Empty;
 
@@ -1614,7 +1607,6 @@ namespace Group_Administrator
                                                 dr.Cells["Item Group"].Value != null &&
                                                 dr.Cells["Item Group"].Value.ToString().Trim() != string.Empty)
                                             {
-                                                // Create null objects
                                                 string strWildcardNameHidden = string.Empty;
                                                 // A null hidden cell, as on a row not yet saved, is
                                                 // sent as an empty previous value.
