@@ -108,19 +108,19 @@ namespace Group_Administrator
                     // A fixed 34 pixels is kept out of the width shared among the columns.
                     gridWidth = gridWidth - 34;
                     int width = 0;
-                    // Integer division truncates before Convert.ToInt32 runs, so any remainder
+                    // Integer division truncates, so any remainder
                     // stays unused. For example, (834 - 34) / 3 = 266 for a 5-column grid whose
                     // last column is hidden. With the last column visible, every column counts.
                     // Otherwise the divisor depends only on the column count: 5 gives Count - 2, 6
                     // or 8 gives Count - 3, and any other count gives Count - 1.
                     if (gridGroupAdmin.Columns[gridGroupAdmin.Columns.Count - 1].Visible == true)
-                        width = Convert.ToInt32(gridWidth / gridGroupAdmin.Columns.Count);
+                        width = gridWidth / gridGroupAdmin.Columns.Count;
                     else if (gridGroupAdmin.Columns.Count == 5)
-                        width = Convert.ToInt32(gridWidth / (gridGroupAdmin.Columns.Count - 2));
+                        width = gridWidth / (gridGroupAdmin.Columns.Count - 2);
                     else if (gridGroupAdmin.Columns.Count == 6 || gridGroupAdmin.Columns.Count == 8)
-                        width = Convert.ToInt32(gridWidth / (gridGroupAdmin.Columns.Count - 3));
+                        width = gridWidth / (gridGroupAdmin.Columns.Count - 3);
                     else
-                        width = Convert.ToInt32(gridWidth / (gridGroupAdmin.Columns.Count - 1));
+                        width = gridWidth / (gridGroupAdmin.Columns.Count - 1);
                     foreach (Column col in gridGroupAdmin.Columns)
                     {
                         // Hidden columns keep their width and are not counted in the share.
@@ -160,14 +160,14 @@ namespace Group_Administrator
                     // gridGroupAdmin_Resize, because the resized column is left out. With 4
                     // columns and the last visible, 600 / 3 = 200 goes to each of the other three.
                     if (gridGroupAdmin.Columns[gridGroupAdmin.Columns.Count - 1].Visible == true) 
-                        width = Convert.ToInt32(gridWidth / (gridGroupAdmin.Columns.Count - 1));
+                        width = gridWidth / (gridGroupAdmin.Columns.Count - 1);
                     // If the gridGroupAdmin does not contain all the columns but some of the columns then below else if blocks are used
                     else if (gridGroupAdmin.Columns.Count == 5)
-                        width = Convert.ToInt32(gridWidth / (gridGroupAdmin.Columns.Count - 3));
+                        width = gridWidth / (gridGroupAdmin.Columns.Count - 3);
                     else if (gridGroupAdmin.Columns.Count == 6 || gridGroupAdmin.Columns.Count == 8)
-                        width = Convert.ToInt32(gridWidth / (gridGroupAdmin.Columns.Count - 4));
+                        width = gridWidth / (gridGroupAdmin.Columns.Count - 4);
                     else
-                        width = Convert.ToInt32(gridWidth / (gridGroupAdmin.Columns.Count - 2));
+                        width = gridWidth / (gridGroupAdmin.Columns.Count - 2);
                     foreach (Column col1 in gridGroupAdmin.Columns)
                     {
                         // Only visible columns other than the resized one are given the shared
