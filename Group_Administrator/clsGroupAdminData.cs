@@ -19,8 +19,7 @@ namespace Group_Administrator
         {
             try
             {
-                string strQuery = string.Empty;
-                strQuery = ("SELECT AppName,Description,MaxLic FROM tblAppName ORDER BY AppName");
+                string strQuery = "SELECT AppName,Description,MaxLic FROM tblAppName ORDER BY AppName";
                 return ExcecuteDataSet(strQuery, "GetAppNameList");
             }
             catch (Exception)
@@ -31,8 +30,7 @@ namespace Group_Administrator
 
         public DataSet GetAppGroupList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT AppGroupName,Description,MaxLic FROM tblAppGroups ORDER BY AppGroupName");
+            string strQuery = "SELECT AppGroupName,Description,MaxLic FROM tblAppGroups ORDER BY AppGroupName";
             return ExcecuteDataSet(strQuery, "GetAppGroupList");
         }
 
@@ -42,8 +40,7 @@ namespace Group_Administrator
         /// </summary>
         public DataSet GetAppGroupJunctionList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT tblAppName.AppName,tblAppGroupsJunction.AppGroupName FROM tblAppName LEFT JOIN tblAppGroupsJunction ON tblAppName.AppName = tblAppGroupsJunction.AppName ORDER BY tblAppName.AppName");
+            string strQuery = "SELECT tblAppName.AppName,tblAppGroupsJunction.AppGroupName FROM tblAppName LEFT JOIN tblAppGroupsJunction ON tblAppName.AppName = tblAppGroupsJunction.AppName ORDER BY tblAppName.AppName";
             return ExcecuteDataSet(strQuery, "GetAppGroupJunctionList");
         }
 
@@ -53,8 +50,7 @@ namespace Group_Administrator
         /// </summary>
         public DataSet GetAppGroupJunctionListFiltered()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT AppName,'' AS AppGroupName FROM tblAppName WHERE appname NOT IN (SELECT AppName FROM tblAppGroupsJunction) ORDER BY AppName");
+            string strQuery = "SELECT AppName,'' AS AppGroupName FROM tblAppName WHERE appname NOT IN (SELECT AppName FROM tblAppGroupsJunction) ORDER BY AppName";
             return ExcecuteDataSet(strQuery, "GetAppGroupJunctionList");
         }
 
@@ -80,11 +76,11 @@ namespace Group_Administrator
                     prm.ParameterName = "@AppNameHidden";
                     prm.Value = strAppNameHidden;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // COUNT returns a boxed int. Zero or DBNull means the old name no longer
                     // exists, so the edited values are inserted as a new row instead of updated.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblAppName (AppName,Description,MaxLic) VALUES(@AppName,@Description,@MaxLic)";
                     }
@@ -190,11 +186,11 @@ namespace Group_Administrator
                     prm.ParameterName = "@AppGroupNameHidden";
                     prm.Value = strAppGroupHidden;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // When the old group row is gone, the values are inserted instead. The
                     // wildcard and junction renames are skipped because strQuery1 stays empty.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblAppGroups (AppGroupName,Description,MaxLic) VALUES(@AppGroupName,@Description,@MaxLic)";
                     }
@@ -331,11 +327,11 @@ namespace Group_Administrator
                     prm.ParameterName = "@AppGroupName";
                     prm.Value = strAppGroup;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // A pair that already exists stops the method here, before the update. The row
                     // for the old group name is kept unchanged.
-                    if ((blnExist.Equals(DBNull.Value)) || (!blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (!objCount.Equals(0)))
                     {
                         return true;
                     }
@@ -395,9 +391,9 @@ namespace Group_Administrator
                     prm.ParameterName = "@AppGroupName";
                     prm.Value = strAppGroup;
                     cmd.Parameters.Add(prm);
-                    object blnExist2 = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
-                    if ((blnExist2.Equals(DBNull.Value)) || (blnExist2.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblAppGroupsJunction (AppName,AppGroupName) VALUES(@AppName,@AppGroupName)";
                     }
@@ -546,22 +542,19 @@ namespace Group_Administrator
 
         public DataSet GetServerNameList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT ServerName,Description,MaxLic FROM tblServerNames ORDER BY ServerName");
+            string strQuery = "SELECT ServerName,Description,MaxLic FROM tblServerNames ORDER BY ServerName";
             return ExcecuteDataSet(strQuery, "GetServerNameList");
         }
 
         public DataSet GetServerGroupList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT  ServerGroupName,Description,MaxLic FROM tblServerGroups ORDER BY ServerGroupName");
+            string strQuery = "SELECT  ServerGroupName,Description,MaxLic FROM tblServerGroups ORDER BY ServerGroupName";
             return ExcecuteDataSet(strQuery, "GetServerGroupList");
         }
 
         public DataSet GetServerGroupJunctionList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT tblServerNames.ServerName, tblServerGroupsJunction.ServerGroupName FROM tblServerNames LEFT JOIN tblServerGroupsJunction ON tblServerNames.ServerName = tblServerGroupsJunction.ServerName ORDER BY tblServerNames.ServerName");
+            string strQuery = "SELECT tblServerNames.ServerName, tblServerGroupsJunction.ServerGroupName FROM tblServerNames LEFT JOIN tblServerGroupsJunction ON tblServerNames.ServerName = tblServerGroupsJunction.ServerName ORDER BY tblServerNames.ServerName";
             return ExcecuteDataSet(strQuery, "GetServerGroupJunctionList");
         }
 
@@ -571,8 +564,7 @@ namespace Group_Administrator
         /// </summary>
         public DataSet GetServerGroupJunctionListFiltered()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT ServerName,'' AS ServerGroupName FROM tblServerNames WHERE ServerName NOT IN (SELECT ServerName FROM tblServerGroupsJunction) ORDER BY ServerName");
+            string strQuery = "SELECT ServerName,'' AS ServerGroupName FROM tblServerNames WHERE ServerName NOT IN (SELECT ServerName FROM tblServerGroupsJunction) ORDER BY ServerName";
             return ExcecuteDataSet(strQuery, "GetServerGroupJunctionList");
         }
 
@@ -597,10 +589,10 @@ namespace Group_Administrator
                     prm.ParameterName = "@ServerNameHidden";
                     prm.Value = strServerNameHidden;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // When the old server name is missing, the edit becomes an insert.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblServerNames (ServerName,Description,MaxLic) VALUES(@ServerName,@Description,@MaxLic)";
                     }
@@ -704,11 +696,11 @@ namespace Group_Administrator
                     prm.ParameterName = "@ServerGroupNameHidden";
                     prm.Value = strServerGroupHidden;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // When the old server group is gone, the edit becomes an insert, and no
                     // wildcard or junction renames run.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblServerGroups (ServerGroupName,Description,MaxLic) VALUES(@ServerGroupName,@Description,@MaxLic)";
                     }
@@ -838,11 +830,11 @@ namespace Group_Administrator
                     prm.ParameterName = "@ServerGroupName";
                     prm.Value = strServerGroupName;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // If the server already has the new group, the method returns with the old
                     // membership row left in place.
-                    if ((blnExist.Equals(DBNull.Value)) || (!blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (!objCount.Equals(0)))
                     {
                         return true;
                     }
@@ -899,9 +891,9 @@ namespace Group_Administrator
                     prm.ParameterName = "@ServerGroupName";
                     prm.Value = strServerGroupName;
                     cmd.Parameters.Add(prm);
-                    object blnExist2 = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
-                    if ((blnExist2.Equals(DBNull.Value)) || (blnExist2.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblServerGroupsJunction (ServerName,ServerGroupName) VALUES(@ServerName,@ServerGroupName)";
                     }
@@ -1042,15 +1034,13 @@ namespace Group_Administrator
 
         public DataSet GetUserList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT UserName,UserDescription1,UserDescription2,UserDescription3 FROM tblUserDetails ORDER BY UserName");
+            string strQuery = "SELECT UserName,UserDescription1,UserDescription2,UserDescription3 FROM tblUserDetails ORDER BY UserName";
             return ExcecuteDataSet(strQuery, "GetUserList");
         }
 
         public DataSet GetUserGroupList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT GroupName,GroupDescription,MaxLic FROM tblGroups ORDER BY GroupName");
+            string strQuery = "SELECT GroupName,GroupDescription,MaxLic FROM tblGroups ORDER BY GroupName";
             return ExcecuteDataSet(strQuery, "GetDataAppNameDesc");
         }
 
@@ -1060,8 +1050,7 @@ namespace Group_Administrator
         /// </summary>
         public DataSet GetUserNameGroupList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT tblUserDetails.UserName, tblGroups.GroupName FROM (tblUserDetails LEFT JOIN tblUserNameGroup ON tblUserDetails.UserName = tblUserNameGroup.UserName) LEFT JOIN tblGroups ON tblUserNameGroup.GroupId =  tblGroups.GroupId ORDER BY tblUserDetails.UserName");
+            string strQuery = "SELECT tblUserDetails.UserName, tblGroups.GroupName FROM (tblUserDetails LEFT JOIN tblUserNameGroup ON tblUserDetails.UserName = tblUserNameGroup.UserName) LEFT JOIN tblGroups ON tblUserNameGroup.GroupId =  tblGroups.GroupId ORDER BY tblUserDetails.UserName";
             return ExcecuteDataSet(strQuery, "GetUserNameGroupList");
         }
 
@@ -1070,8 +1059,7 @@ namespace Group_Administrator
         /// </summary>
         public DataSet GetUserNameGroupListFiltered()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT UserName,'' AS GroupName FROM tblUserDetails WHERE UserName NOT IN (SELECT UserName FROM tblUserNameGroup) ORDER BY UserName");
+            string strQuery = "SELECT UserName,'' AS GroupName FROM tblUserDetails WHERE UserName NOT IN (SELECT UserName FROM tblUserNameGroup) ORDER BY UserName";
             return ExcecuteDataSet(strQuery, "GetUserNameGroupList");
         }
 
@@ -1096,10 +1084,10 @@ namespace Group_Administrator
                     prm.ParameterName = "@UserNameHidden";
                     prm.Value = strUserNameHidden;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // When the old user name is missing, the values are inserted instead.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblUserDetails (UserName,UserDescription1,UserDescription2,UserDescription3) VALUES(@UserName,@UserDescription1,@UserDescription2,@UserDescription3)";
                     }
@@ -1212,11 +1200,11 @@ namespace Group_Administrator
                     prm.ParameterName = "@GroupNameHidden";
                     prm.Value = strUserGroupHidden;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // When the old group is missing, the edit becomes an insert and the wildcard
                     // rename is skipped.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblGroups (GroupName,GroupDescription,MaxLic) VALUES(@GroupName,@GroupDescription,@MaxLic)";
                     }
@@ -1304,7 +1292,7 @@ namespace Group_Administrator
         {
             string strQuery = string.Empty;
             int intGroupId = 0;
-            int intGroupId2 = 0;
+            int intGroupIdHidden = 0;
             DbCommand cmd;
             DbParameter prm;
 
@@ -1318,8 +1306,7 @@ namespace Group_Administrator
                 prm.ParameterName = "@GroupName";
                 prm.Value = strGroupName;
                 cmd.Parameters.Add(prm);
-                object blnGroupId = db.ExecuteScalar(cmd, transaction);
-                intGroupId = System.Convert.ToInt32(blnGroupId);
+                intGroupId = Convert.ToInt32(db.ExecuteScalar(cmd, transaction));
             }
             // An empty hidden name leaves the old group id at 0, which means there was no previous
             // group.
@@ -1332,8 +1319,7 @@ namespace Group_Administrator
                 prm.ParameterName = "@GroupName";
                 prm.Value = strGroupNameHidden;
                 cmd.Parameters.Add(prm);
-                object blnGroupId2 = db.ExecuteScalar(cmd, transaction);
-                intGroupId2 = System.Convert.ToInt32(blnGroupId2);
+                intGroupIdHidden = Convert.ToInt32(db.ExecuteScalar(cmd, transaction));
             }
             try
             {
@@ -1341,7 +1327,7 @@ namespace Group_Administrator
                 // gives id 0 because Convert.ToInt32(null) is 0, so an unknown name or "None"
                 // counts as no group. When both ids are equal and non-zero, no branch below
                 // matches and nothing is written.
-                if (intGroupId != 0 && intGroupId2 != 0 && intGroupId != intGroupId2)
+                if (intGroupId != 0 && intGroupIdHidden != 0 && intGroupId != intGroupIdHidden)
                 {
                     strQuery = "SELECT Count(UserName) FROM tblUserNameGroup WHERE UserName=@UserName AND GroupId=@GroupId";
                     strQuery = SetLanguageToQuery(db, strQuery);
@@ -1356,12 +1342,12 @@ namespace Group_Administrator
                     prm.ParameterName = "@GroupId";
                     prm.Value = intGroupId;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // If the user already belongs to the new group, the method returns before the
                     // update. The old membership under GroupIdHidden is then left untouched, so
                     // the user keeps both rows.
-                    if ((blnExist.Equals(DBNull.Value)) || (!blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (!objCount.Equals(0)))
                     {
                         return true;
                     }
@@ -1381,11 +1367,11 @@ namespace Group_Administrator
                     prm = cmd.CreateParameter();
                     prm.DbType = DbType.String;
                     prm.ParameterName = "@GroupIdHidden";
-                    prm.Value = intGroupId2;
+                    prm.Value = intGroupIdHidden;
                     cmd.Parameters.Add(prm);
                     db.ExecuteNonQuery(cmd, transaction);
                 }
-                else if (intGroupId == 0 && intGroupId2 != 0)
+                else if (intGroupId == 0 && intGroupIdHidden != 0)
                 {
                     // Clearing the group removes only the membership under the old group id.
                     strQuery = "DELETE FROM tblUserNameGroup WHERE UserName=@UserName AND GroupId=@GroupIdHidden";
@@ -1399,11 +1385,11 @@ namespace Group_Administrator
                     prm = cmd.CreateParameter();
                     prm.DbType = DbType.String;
                     prm.ParameterName = "@GroupIdHidden";
-                    prm.Value = intGroupId2;
+                    prm.Value = intGroupIdHidden;
                     cmd.Parameters.Add(prm);
                     db.ExecuteNonQuery(cmd, transaction);
                 }
-                else if (intGroupId != 0 && intGroupId2 == 0)
+                else if (intGroupId != 0 && intGroupIdHidden == 0)
                 {
                     strQuery = "SELECT Count(UserName) FROM tblUserNameGroup WHERE UserName=@UserName AND GroupId=@GroupId";
                     strQuery = SetLanguageToQuery(db, strQuery);
@@ -1418,9 +1404,9 @@ namespace Group_Administrator
                     prm.ParameterName = "@GroupId";
                     prm.Value = intGroupId;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblUserNameGroup (UserName,GroupId) VALUES(@UserName,@GroupId)";
                     }
@@ -1443,7 +1429,7 @@ namespace Group_Administrator
                     cmd.Parameters.Add(prm);
                     db.ExecuteNonQuery(cmd, transaction);
                 }
-                else if (intGroupId == 0 && intGroupId2 == 0)
+                else if (intGroupId == 0 && intGroupIdHidden == 0)
                 {
                     // There is neither an old nor a new group, so there is nothing to store.
                     return true;
@@ -1511,8 +1497,7 @@ namespace Group_Administrator
                 cmd.Parameters.Add(prm);
                 // With no matching group, the id is 0. The membership delete then removes nothing,
                 // and the group delete after it also finds nothing.
-                object blnGroupId = db.ExecuteScalar(cmd, transaction);
-                int intGroupId = System.Convert.ToInt32(blnGroupId);
+                int intGroupId = Convert.ToInt32(db.ExecuteScalar(cmd, transaction));
                 cmd = db.GetSqlStringCommand(strQuery1);
                 prm = cmd.CreateParameter();
                 prm.DbType = DbType.String;
@@ -1558,8 +1543,7 @@ namespace Group_Administrator
                 prm.ParameterName = "@GroupName";
                 prm.Value = strUserGroup;
                 cmd.Parameters.Add(prm);
-                object blnGroupId = db.ExecuteScalar(cmd, transaction);
-                int intGroupId = System.Convert.ToInt32(blnGroupId);
+                int intGroupId = Convert.ToInt32(db.ExecuteScalar(cmd, transaction));
                 cmd = db.GetSqlStringCommand(strQuery1);
                 prm = cmd.CreateParameter();
                 prm.DbType = DbType.String;
@@ -1584,15 +1568,13 @@ namespace Group_Administrator
 
         public DataSet GetHostList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT HostName,HostDescription1,HostDescription2,HostIPv4,HostIPv6 FROM tblHostDetails ORDER BY HostName");
+            string strQuery = "SELECT HostName,HostDescription1,HostDescription2,HostIPv4,HostIPv6 FROM tblHostDetails ORDER BY HostName";
             return ExcecuteDataSet(strQuery, "GetHostList");
         }
 
         public DataSet GetHostGroupList()
         {
-            string strQuery = string.Empty;
-            strQuery = ("SELECT HostGroupName,HostGroupDescription,MaxLic FROM tblHostGroups ORDER BY HostGroupName");
+            string strQuery = "SELECT HostGroupName,HostGroupDescription,MaxLic FROM tblHostGroups ORDER BY HostGroupName";
             return ExcecuteDataSet(strQuery, "GetHostGroupList");
         }
 
@@ -1657,10 +1639,10 @@ namespace Group_Administrator
                     prm.Value = HostIPv6Hidden;
                     cmd.Parameters.Add(prm);
 
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // No match on the old name and addresses turns the edit into an insert.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblHostDetails (HostName,HostDescription1,HostDescription2,HostIPv4,HostIPv6) VALUES(@HostName,@HostDescription1,@HostDescription2,@HostIPv4,@HostIPv6)";
                     }
@@ -1774,11 +1756,11 @@ namespace Group_Administrator
                     prm.ParameterName = "@HostGroupNameHidden";
                     prm.Value = strUserHostGroupHidden;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // When the old host group is missing, it is inserted and the wildcard rename
                     // is skipped.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblHostGroups (HostGroupName,HostGroupDescription,MaxLic) VALUES(@HostGroupName,@HostGroupDescription,@MaxLic)";
                     }
@@ -1866,7 +1848,7 @@ namespace Group_Administrator
         {
             string strQuery = string.Empty;
             int intHostGroupId = 0;
-            int intHostGroupId2 = 0;
+            int intHostGroupIdHidden = 0;
             DbCommand cmd;
             DbParameter prm;
 
@@ -1880,8 +1862,7 @@ namespace Group_Administrator
                 prm.ParameterName = "@HostGroupName";
                 prm.Value = strHostGroupName;
                 cmd.Parameters.Add(prm);
-                object blnGroupId = db.ExecuteScalar(cmd, transaction);
-                intHostGroupId = System.Convert.ToInt32(blnGroupId);
+                intHostGroupId = Convert.ToInt32(db.ExecuteScalar(cmd, transaction));
             }
             // With no previous group, the old id stays 0.
             if (strHostGroupNameHidden != string.Empty)
@@ -1893,14 +1874,13 @@ namespace Group_Administrator
                 prm.ParameterName = "@HostGroupName";
                 prm.Value = strHostGroupNameHidden;
                 cmd.Parameters.Add(prm);
-                object blnGroupId2 = db.ExecuteScalar(cmd, transaction);
-                intHostGroupId2 = System.Convert.ToInt32(blnGroupId2);
+                intHostGroupIdHidden = Convert.ToInt32(db.ExecuteScalar(cmd, transaction));
             }
             try
             {
                 // Same id rules as the user membership method. An unknown or "None" group gives id
                 // 0. Equal non-zero ids match no branch and leave the row as it is.
-                if (intHostGroupId != 0 && intHostGroupId2 != 0 && intHostGroupId != intHostGroupId2)
+                if (intHostGroupId != 0 && intHostGroupIdHidden != 0 && intHostGroupId != intHostGroupIdHidden)
                 {
                     strQuery = "SELECT Count(HostName) FROM tblUserNameHostGroup WHERE HostName=@HostName AND HostGroupId=@GroupId";
                     strQuery = SetLanguageToQuery(db, strQuery);
@@ -1915,11 +1895,11 @@ namespace Group_Administrator
                     prm.ParameterName = "@GroupId";
                     prm.Value = intHostGroupId;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // If the host is already in the new group, the method returns early. The row
                     // under the old group id stays as it was.
-                    if ((blnExist.Equals(DBNull.Value)) || (!blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (!objCount.Equals(0)))
                     {
                         return true;
                     }
@@ -1939,11 +1919,11 @@ namespace Group_Administrator
                     prm = cmd.CreateParameter();
                     prm.DbType = DbType.String;
                     prm.ParameterName = "@GroupIdHidden";
-                    prm.Value = intHostGroupId2;
+                    prm.Value = intHostGroupIdHidden;
                     cmd.Parameters.Add(prm);
                     db.ExecuteNonQuery(cmd, transaction);
                 }
-                else if (intHostGroupId == 0 && intHostGroupId2 != 0)
+                else if (intHostGroupId == 0 && intHostGroupIdHidden != 0)
                 {
                     // Clearing the host's group removes only its row for the old group id.
                     strQuery = "DELETE FROM tblUserNameHostGroup WHERE HostName=@HostName AND HostGroupId=@GroupIdHidden";
@@ -1957,11 +1937,11 @@ namespace Group_Administrator
                     prm = cmd.CreateParameter();
                     prm.DbType = DbType.String;
                     prm.ParameterName = "@GroupIdHidden";
-                    prm.Value = intHostGroupId2;
+                    prm.Value = intHostGroupIdHidden;
                     cmd.Parameters.Add(prm);
                     db.ExecuteNonQuery(cmd, transaction);
                 }
-                else if (intHostGroupId != 0 && intHostGroupId2 == 0)
+                else if (intHostGroupId != 0 && intHostGroupIdHidden == 0)
                 {
                     strQuery = "SELECT Count(HostName) FROM tblUserNameHostGroup WHERE HostName=@HostName AND HostGroupId=@GroupId";
                     strQuery = SetLanguageToQuery(db, strQuery);
@@ -1976,9 +1956,9 @@ namespace Group_Administrator
                     prm.ParameterName = "@GroupId";
                     prm.Value = intHostGroupId;
                     cmd.Parameters.Add(prm);
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblUserNameHostGroup (HostName,HostGroupId) VALUES(@HostName,@GroupId)";
                     }
@@ -2002,7 +1982,7 @@ namespace Group_Administrator
                     cmd.Parameters.Add(prm);
                     db.ExecuteNonQuery(cmd, transaction);
                 }
-                else if (intHostGroupId == 0 && intHostGroupId2 == 0)
+                else if (intHostGroupId == 0 && intHostGroupIdHidden == 0)
                 {
                     // There is no old and no new host group, so nothing is stored.
                     return true;
@@ -2068,8 +2048,7 @@ namespace Group_Administrator
                 cmd.Parameters.Add(prm);
                 // The host group id is read before its memberships and then the group are removed.
                 // Reversing this order would leave the id unreadable.
-                object blnGroupId = db.ExecuteScalar(cmd, transaction);
-                int intGroupId = System.Convert.ToInt32(blnGroupId);
+                int intGroupId = Convert.ToInt32(db.ExecuteScalar(cmd, transaction));
                 cmd = db.GetSqlStringCommand(strQuery1);
                 prm = cmd.CreateParameter();
                 prm.DbType = DbType.String;
@@ -2115,8 +2094,7 @@ namespace Group_Administrator
                 prm.ParameterName = "@HostGroupName";
                 prm.Value = strHostGroup;
                 cmd.Parameters.Add(prm);
-                object blnGroupId = db.ExecuteScalar(cmd, transaction);
-                int intGroupId = System.Convert.ToInt32(blnGroupId);
+                int intGroupId = Convert.ToInt32(db.ExecuteScalar(cmd, transaction));
                 cmd = db.GetSqlStringCommand(strQuery1);
                 prm = cmd.CreateParameter();
                 prm.DbType = DbType.String;
@@ -2273,11 +2251,11 @@ namespace Group_Administrator
                     prm.Value = strItemGroupHidden;
                     cmd.Parameters.Add(prm);
 
-                    object blnExist = db.ExecuteScalar(cmd, transaction);
+                    object objCount = db.ExecuteScalar(cmd, transaction);
 
                     // If the old rule is no longer present, the edit becomes an insert of the new
                     // rule.
-                    if ((blnExist.Equals(DBNull.Value)) || (blnExist.Equals(0)))
+                    if ((objCount.Equals(DBNull.Value)) || (objCount.Equals(0)))
                     {
                         strQuery = "INSERT INTO tblWildcard (ItemType,Wildcard,ItemGroup) VALUES(@ItemType,@Wildcard,@ItemGroup)";
                         strQuery = SetLanguageToQuery(db, strQuery);
@@ -2420,7 +2398,7 @@ namespace Group_Administrator
             // and outside any caller transaction. They show committed data only, not changes still
             // pending in an open transaction.
             Database db = DatabaseFactory.CreateDatabase();
-            string strLanguage = string.Empty; ;
+            string strLanguage = string.Empty;
             try
             {
                 // This uses the same provider test as SetLanguageToQuery. Keep the two in step so

@@ -1,25 +1,15 @@
-#region
-
 using System;
 using System.Windows.Forms;
 using DevComponents.DotNetBar;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using DataRow = Xceed.Grid.DataRow;
 
-#endregion
-
 namespace Group_Administrator
 {
 	/// <summary>
 	///     This class is the main form for the application. It implements the user interface.
 	/// </summary>
-	public partial class frmGroupAdmin
-        :
-          #region
-
-        Office2007RibbonForm
-
-        #endregion
+	public partial class frmGroupAdmin : Office2007RibbonForm
     {
         #region Methods
 
@@ -99,21 +89,19 @@ namespace Group_Administrator
                         Cursor.Current = Cursors.WaitCursor;
 
                         // Create a new database connection and open the database.
-                        Database objSqlString = DatabaseFactory.CreateDatabase();
+                        Database db = DatabaseFactory.CreateDatabase();
 
-                        objSqlString.CreateConnection();
-
-                        // objSqlString is the default database that
+                        // db is the default database that
                         // DatabaseFactory.CreateDatabase() built from the application's data
                         // configuration. The using block disposes this connection only after the
                         // switch ends. Every reload handler and list refresh called from the cases
                         // below therefore runs while this connection is still open.
-                        using (var objSqlConnection = objSqlString.CreateConnection())
+                        using (var objSqlConnection = db.CreateConnection())
                         {
                             // BeginTransaction needs an open connection, and ADO.NET throws
                             // InvalidOperationException on a closed one. Every case begins its
                             // transaction on this connection and passes that same transaction,
-                            // together with objSqlString, to each clsGroupAdminData call it makes.
+                            // together with db, to each clsGroupAdminData call it makes.
                             objSqlConnection.Open();
 
                             // Save the database record entries.
@@ -175,7 +163,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Add the Feature records to the database
-                                                objclsGroupAdminData.AddUpdateAppName(objSqlString,
+                                                objclsGroupAdminData.AddUpdateAppName(db,
                                                                                       objFeatureAddOrUpdate,
                                                                                       dr.Cells["Feature Name"].Value.
                                                                                           ToString().Trim(),
@@ -258,7 +246,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Add the feature group records to the database
-                                                objclsGroupAdminData.AddUpdateAppGroupName(objSqlString,
+                                                objclsGroupAdminData.AddUpdateAppGroupName(db,
                                                                                            objFeatureGroupAddOrUpdate,
                                                                                            dr.Cells["Feature Group Name"]
                                                                                                .Value.ToString().Trim(),
@@ -300,7 +288,7 @@ namespace Group_Administrator
                                     // of a switch share one declaration space. Both branches below
                                     // reassign them for every row, so no value carries over from
                                     // the previous row.
-                                    string strAppNameTemp = string.Empty;
+                                    string strAppGroupNameHiddenTemp = string.Empty;
                                     string strAppGroupNameTemp = string.Empty;
 
                                     // Setup a database transaction for the UpdateAppOrAppGroupJunction update block
@@ -323,28 +311,28 @@ namespace Group_Administrator
                                                         dr.Cells["Feature Group Name"].Value.ToString().Trim();
                                                 }
 
-                                                // strAppNameTemp takes Feature Group Name Hidden,
-                                                // which is the group this row held at the last save,
-                                                // not a feature name. It becomes the third argument
-                                                // of the junction call.
+                                                // strAppGroupNameHiddenTemp takes Feature Group Name
+                                                // Hidden, which is the group this row held at the
+                                                // last save. It becomes the third argument of the
+                                                // junction call.
                                                 if (dr.Cells["Feature Group Name Hidden"].Value == null)
                                                 {
-                                                    strAppNameTemp = string.Empty;
+                                                    strAppGroupNameHiddenTemp = string.Empty;
                                                 }
                                                 else
                                                 {
-                                                    strAppNameTemp =
+                                                    strAppGroupNameHiddenTemp =
                                                         dr.Cells["Feature Group Name Hidden"].Value.ToString().Trim();
                                                 }
 
                                                 // Update the feature and feature group junction
-                                                objclsGroupAdminData.AddUpdateAppGroupsJunction(objSqlString,
+                                                objclsGroupAdminData.AddUpdateAppGroupsJunction(db,
                                                                                                 objFeatureAndFeatureGroupAddOrUpdate,
                                                                                                 dr.Cells["Feature Name"]
                                                                                                     .Value.ToString().Trim
                                                                                                     (),
                                                                                                 strAppGroupNameTemp,
-                                                                                                strAppNameTemp);
+                                                                                                strAppGroupNameHiddenTemp);
 
 
                                                 // A group of "None" is stored in the hidden cell as
@@ -416,7 +404,6 @@ namespace Group_Administrator
                                                 dr.Cells["Item Group"].Value != null &&
                                                 dr.Cells["Item Group"].Value.ToString().Trim() != string.Empty)
                                             {
-                                                // Create null objects
                                                 string strWildcardNameHidden = string.Empty;
                                                 // A null hidden cell, as on a row not yet saved, is
                                                 // sent as an empty previous value.
@@ -437,7 +424,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Update the wildcard feature list
-                                                objclsGroupAdminData.AddWildcardFeatureList(objSqlString,
+                                                objclsGroupAdminData.AddWildcardFeatureList(db,
                                                                                             objWildcardFeatureAddOrUpdate,
                                                                                             "Feature",
                                                                                             dr.Cells["Wildcard"].Value.
@@ -480,7 +467,7 @@ namespace Group_Administrator
                                     if (lBoxFeatureName.SelectedItems.Count > 0 && lBoxFeatureGroup.SelectedItems.Count > 0)
                                     {
                                         // Setup a database transaction
-                                        var objFeatureName = objSqlConnection.BeginTransaction();
+                                        var objFeatureOrFeatureGroupJunction = objSqlConnection.BeginTransaction();
                                         // One failing pair rolls back every pair of this save, and
                                         // the exception is shown.
                                         try
@@ -496,8 +483,8 @@ namespace Group_Administrator
                                                 foreach (string strFeatureGroupName in lBoxFeatureGroup.SelectedItems)
                                                 {
                                                     // Add or update the junction between the feature and the feature group.
-                                                    objclsGroupAdminData.AddUpdateAppGroupsJunction(objSqlString,
-                                                                                                    objFeatureName,
+                                                    objclsGroupAdminData.AddUpdateAppGroupsJunction(db,
+                                                                                                    objFeatureOrFeatureGroupJunction,
                                                                                                     strFeatureName,
                                                                                                     strFeatureGroupName,
                                                                                                     string.Empty);
@@ -506,11 +493,11 @@ namespace Group_Administrator
                                             }
                                             // The commit is reached only when every pair went
                                             // through.
-                                            objFeatureName.Commit();
+                                            objFeatureOrFeatureGroupJunction.Commit();
                                         }
                                         catch
                                         {
-                                            objFeatureName.Rollback();
+                                            objFeatureOrFeatureGroupJunction.Rollback();
                                             throw;
                                         }
                                     }
@@ -524,7 +511,6 @@ namespace Group_Administrator
                                     break;
                                 #endregion
                                 #region Group Update FlexLM
-                                #region Block 10
 
                                 // Add the Server records to the Sql database
                                 case "Server":
@@ -563,7 +549,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Add the Server records to the database
-                                                objclsGroupAdminData.AddUpdateServerName(objSqlString,
+                                                objclsGroupAdminData.AddUpdateServerName(db,
                                                                                          objServerAddOrUpdate,
                                                                                          dr.Cells["Server Name"].Value.
                                                                                              ToString().Trim(),
@@ -595,10 +581,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-
-                                    #endregion
-
-                                #region Block 10
 
                                 // Add the Server Group records to the Sql database 
 
@@ -638,7 +620,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Add the Server Group records to the database
-                                                objclsGroupAdminData.AddUpdateServerGroupName(objSqlString,
+                                                objclsGroupAdminData.AddUpdateServerGroupName(db,
                                                                                               objServerGroupAddOrUpdate,
                                                                                               dr.Cells[
                                                                                                   "Server Group Name"].
@@ -680,7 +662,7 @@ namespace Group_Administrator
                                     // the switch. Both branches reassign them for every row, so
                                     // nothing carries over between rows.
                                     string strServerGroupNameTemp = string.Empty;
-                                    string strServerNameTemp = string.Empty;
+                                    string strServerGroupNameHiddenTemp = string.Empty;
 
                                     // Setup a database transaction for the server and server group junction update block
                                     var objServerAndServerGroupAddOrUpdate = objSqlConnection.BeginTransaction();
@@ -702,28 +684,28 @@ namespace Group_Administrator
                                                         dr.Cells["Server Group Name"].Value.ToString().Trim();
                                                 }
 
-                                                // strServerNameTemp takes Server Group Name Hidden,
-                                                // the group this row held at the last save, not a
-                                                // server name.
+                                                // strServerGroupNameHiddenTemp takes Server Group
+                                                // Name Hidden, the group this row held at the last
+                                                // save.
                                                 if (dr.Cells["Server Group Name Hidden"].Value == null)
                                                 {
-                                                    strServerNameTemp = string.Empty;
+                                                    strServerGroupNameHiddenTemp = string.Empty;
                                                 }
                                                 else
                                                 {
-                                                    strServerNameTemp =
+                                                    strServerGroupNameHiddenTemp =
                                                         dr.Cells["Server Group Name Hidden"].Value.ToString().Trim();
                                                 }
 
                                                 // Update the Server and Server group junction
                                                 objclsGroupAdminData.AddUpdateServerGroupsJunction(
-                                                                                                   objSqlString,
+                                                                                                   db,
                                                                                                    objServerAndServerGroupAddOrUpdate,
                                                                                                    dr.Cells["Server Name"]
                                                                                                        .Value.ToString().
                                                                                                        Trim(),
                                                                                                    strServerGroupNameTemp,
-                                                                                                   strServerNameTemp);
+                                                                                                   strServerGroupNameHiddenTemp);
 
 
                                                 // As on the feature junction grid, "None" is sent
@@ -769,10 +751,6 @@ namespace Group_Administrator
                                     bNewRowAddCheck = false;
                                     break;
 
-                                    #endregion
-
-                                #region Block 11
-
                                 // Wildcard Server rows go through AddWildcardFeatureList with the
                                 // type string "Server". The rules match the Wildcard Feature grid:
                                 // Wildcard and Item Group must both be non-blank, and the last
@@ -790,7 +768,6 @@ namespace Group_Administrator
                                                 dr.Cells["Item Group"].Value != null &&
                                                 dr.Cells["Item Group"].Value.ToString().Trim() != string.Empty)
                                             {
-                                                // Create null objects
                                                 string strWildcardNameHidden = string.Empty;
                                                 string strGroupNameHidden = string.Empty;
 
@@ -811,7 +788,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Update the wildcard server list
-                                                objclsGroupAdminData.AddWildcardFeatureList(objSqlString,
+                                                objclsGroupAdminData.AddWildcardFeatureList(db,
                                                                                             objWildcardServerAddOrUpdate,
                                                                                             "Server",
                                                                                             dr.Cells["Wildcard"].Value.
@@ -844,10 +821,6 @@ namespace Group_Administrator
                                     bNewRowAddCheck = false;
                                     break;
 
-                                    #endregion
-
-                                #region Block 12
-
                                 // On tabServerAndGroupList, every selected server is joined to
                                 // every selected group with an empty previous group. If either
                                 // list has no selection, no transaction begins and nothing is
@@ -857,7 +830,7 @@ namespace Group_Administrator
                                     if (lBoxServerName.SelectedItems.Count > 0 && lBoxServerGroup.SelectedItems.Count > 0)
                                     {
                                         // Setup a database transaction
-                                        var objServerName = objSqlConnection.BeginTransaction();
+                                        var objServerOrServerGroupJunction = objSqlConnection.BeginTransaction();
                                         // One failing pair rolls back every pair, and the exception
                                         // is shown.
                                         try
@@ -871,8 +844,8 @@ namespace Group_Administrator
                                                 foreach (string strServerGroupName in lBoxServerGroup.SelectedItems)
                                                 {
                                                     // Add or update the junction between the server and the server group.
-                                                    objclsGroupAdminData.AddUpdateServerGroupsJunction(objSqlString,
-                                                                                                       objServerName,
+                                                    objclsGroupAdminData.AddUpdateServerGroupsJunction(db,
+                                                                                                       objServerOrServerGroupJunction,
                                                                                                        strServerName,
                                                                                                        strServerGroupName,
                                                                                                        string.Empty);
@@ -881,12 +854,12 @@ namespace Group_Administrator
                                             }
                                             // The commit is reached only when every pair went
                                             // through.
-                                            objServerName.Commit();
+                                            objServerOrServerGroupJunction.Commit();
 
                                         }
                                         catch
                                         {
-                                            objServerName.Rollback();
+                                            objServerOrServerGroupJunction.Rollback();
                                             throw;
                                         }
 
@@ -900,12 +873,9 @@ namespace Group_Administrator
                                     bNewRowAddCheck = false;
                                     break;
 
-                                    #endregion
-
                                 #endregion FlexLM
 
                                 #region Group Update UserHost
-                                #region Block 13
 
                                 // Add the User records to the Sql database
                                 case "User":
@@ -967,7 +937,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Add the user name records to the database
-                                                objclsGroupAdminData.AddUpdateUserName(objSqlString, objUserAddOrUpdate,
+                                                objclsGroupAdminData.AddUpdateUserName(db, objUserAddOrUpdate,
                                                                                        strUserName,
                                                                                        strUserDesc1,
                                                                                        strUserDesc2,
@@ -1003,10 +973,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-
-                                    #endregion
-
-                                #region Blocl 14
 
                                 // Add the User Group records to the Sql database
                                 case "User Group":
@@ -1045,7 +1011,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Add the User Group records to the database
-                                                objclsGroupAdminData.AddUpdateUserGroupName(objSqlString,
+                                                objclsGroupAdminData.AddUpdateUserGroupName(db,
                                                                                             objUserGroupAddOrUpdate,
                                                                                             dr.Cells["User Group Name"].
                                                                                                 Value.ToString().Trim(),
@@ -1080,17 +1046,13 @@ namespace Group_Administrator
                                     bNewRowAddCheck = false;
                                     break;
 
-                                    #endregion
-
-                                #region Block 15
-
                                 // Add the User and User Group records to the Sql database
                                 case "User and Group":
                                     
-                                    // strUserNameInTemp will hold the previous group from User
-                                    // Group Name Hidden, not a user name. Both variables are
-                                    // reassigned for every row.
-                                    string strUserNameInTemp = string.Empty;
+                                    // strUserGroupNameHiddenTemp will hold the previous group from
+                                    // User Group Name Hidden. Both variables are reassigned for
+                                    // every row.
+                                    string strUserGroupNameHiddenTemp = string.Empty;
                                     string strUserGroupNameTemp = string.Empty;
 
                                     // Setup a database transaction for the user and user group junction update block
@@ -1118,22 +1080,22 @@ namespace Group_Administrator
                                                 // A null hidden cell sends an empty previous group.
                                                 if (dr.Cells["User Group Name Hidden"].Value == null)
                                                 {
-                                                    strUserNameInTemp = string.Empty;
+                                                    strUserGroupNameHiddenTemp = string.Empty;
                                                 }
                                                 else
                                                 {
-                                                    strUserNameInTemp =
+                                                    strUserGroupNameHiddenTemp =
                                                         dr.Cells["User Group Name Hidden"].Value.ToString().Trim();
                                                 }
 
                                                 // Update the User and User group junction
-                                                objclsGroupAdminData.AddUpdateUserNameGroupJunction(objSqlString,
+                                                objclsGroupAdminData.AddUpdateUserNameGroupJunction(db,
                                                                                                     objUserAndUserGroupAddOrUpdate,
                                                                                                     dr.Cells["User Name"]
                                                                                                         .Value.ToString().
                                                                                                         Trim(),
                                                                                                     strUserGroupNameTemp,
-                                                                                                    strUserNameInTemp);
+                                                                                                    strUserGroupNameHiddenTemp);
 
 
                                                 // "None" is sent unchanged, but the hidden cell is
@@ -1175,9 +1137,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-                                    #endregion
-
-                                #region Block 16
 
                                 // Wildcard User rows go through AddWildcardFeatureList with the
                                 // type string "User". Both Wildcard and Item Group must be
@@ -1195,7 +1154,6 @@ namespace Group_Administrator
                                                 dr.Cells["Item Group"].Value != null &&
                                                 dr.Cells["Item Group"].Value.ToString().Trim() != string.Empty)
                                             {
-                                                // Create null objects
                                                 string strWildcardNameHidden = string.Empty;
                                                 string strGroupNameHidden = string.Empty;
 
@@ -1214,7 +1172,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Update the wildcard User list
-                                                objclsGroupAdminData.AddWildcardFeatureList(objSqlString,
+                                                objclsGroupAdminData.AddWildcardFeatureList(db,
                                                                                              objWildcardUserAddOrUpdate,
                                                                                              "User",
                                                                                              dr.Cells["Wildcard"].Value.
@@ -1246,9 +1204,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-                                    #endregion
-
-                                #region Block 17
 
                                 // Unlike the feature and server tabs, this transaction begins
                                 // before the selection test. It is therefore always committed or
@@ -1278,7 +1233,7 @@ namespace Group_Administrator
                                                 foreach (string strUserGroupName in lBoxUserGroup.SelectedItems)
                                                 {
                                                     // Add or update the junction between the user and the user group.
-                                                    objclsGroupAdminData.AddUpdateUserNameGroupJunction(objSqlString,
+                                                    objclsGroupAdminData.AddUpdateUserNameGroupJunction(db,
                                                                                                         objUserOrUserGroupJunction,
                                                                                                         strUserName,
                                                                                                         strUserGroupName,
@@ -1315,7 +1270,7 @@ namespace Group_Administrator
 
 
                                                     // Update or add the User Id to the database
-                                                    objclsGroupAdminData.AddUpdateUserOptionFileData(objSqlString,
+                                                    objclsGroupAdminData.AddUpdateUserOptionFileData(db,
                                                                                                      objUserOrUserGroupJunction,
                                                                                                      dr.Cells["User Name"]
                                                                                                          .Value.ToString().
@@ -1352,13 +1307,9 @@ namespace Group_Administrator
                                     bNewRowAddCheck = false;
                                     break;
 
-                                    #endregion
-
                                  #endregion UserHost
 
                                 #region Update UserHost
-
-                                #region Block 19
 
                                 // Add the Host records to the Sql database
                                 case "Host":
@@ -1442,7 +1393,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Add the host name records to the database
-                                                objclsGroupAdminData.AddUpdateHostName(objSqlString,
+                                                objclsGroupAdminData.AddUpdateHostName(db,
                                                                                        objHostAddOrUpdate,
                                                                                        strHostName,
                                                                                        strHostDesc1,
@@ -1477,9 +1428,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-                                    #endregion
-
-                                #region Block 20
 
                                 // Add the host Group records to the Sql database
 
@@ -1518,7 +1466,7 @@ namespace Group_Administrator
                                                 }
 
                                                 // Add the Host Group records to the database
-                                                objclsGroupAdminData.AddUpdateUserHostGroupName(objSqlString,
+                                                objclsGroupAdminData.AddUpdateUserHostGroupName(db,
                                                                                                 objHostGroupAddOrUpdate,
                                                                                                 dr.Cells["Host Group Name"]
                                                                                                     .Value.ToString().Trim
@@ -1550,17 +1498,14 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-                                    #endregion
-
-                                #region Block 21
 
                                 // Add the Host and Host Group records to the Sql database
                                 case "Host and Group":
-                                    // strUserNameTemp will hold the previous host group from Host
-                                    // Group Name Hidden, not a user name. Both variables are
-                                    // reassigned for every row.
+                                    // strHostGroupNameHiddenTemp will hold the previous host group
+                                    // from Host Group Name Hidden. Both variables are reassigned
+                                    // for every row.
                                     string strHostGroupNameTemp = string.Empty;
-                                    string strUserNameTemp = string.Empty;
+                                    string strHostGroupNameHiddenTemp = string.Empty;
 
                                     // Setup a database transaction for the host and host group junction update block
                                     var objHostAndHostGroupAddOrUpdate = objSqlConnection.BeginTransaction();
@@ -1587,22 +1532,22 @@ namespace Group_Administrator
                                                 // A null hidden cell sends an empty previous group.
                                                 if (dr.Cells["Host Group Name Hidden"].Value == null)
                                                 {
-                                                    strUserNameTemp = string.Empty;
+                                                    strHostGroupNameHiddenTemp = string.Empty;
                                                 }
                                                 else
                                                 {
-                                                    strUserNameTemp =
+                                                    strHostGroupNameHiddenTemp =
                                                         dr.Cells["Host Group Name Hidden"].Value.ToString().Trim();
                                                 }
 
                                                 // Update the Host and Host group junction
-                                                objclsGroupAdminData.AddUpdateUserNameHostGroupJunction(objSqlString,
+                                                objclsGroupAdminData.AddUpdateUserNameHostGroupJunction(db,
                                                                                                         objHostAndHostGroupAddOrUpdate,
                                                                                                         dr.Cells["Host Name"
                                                                                                             ].Value.ToString
                                                                                                             ().Trim(),
                                                                                                         strHostGroupNameTemp,
-                                                                                                        strUserNameTemp);
+                                                                                                        strHostGroupNameHiddenTemp);
 
 
                                                 // "None" is sent unchanged but stored in the hidden
@@ -1643,9 +1588,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-                                    #endregion
-
-                                #region Block 22
 
                                 // Add the wildcard host records to the Sql database
                                 case "Wildcard Host":
@@ -1665,7 +1607,6 @@ namespace Group_Administrator
                                                 dr.Cells["Item Group"].Value != null &&
                                                 dr.Cells["Item Group"].Value.ToString().Trim() != string.Empty)
                                             {
-                                                // Create null objects
                                                 string strWildcardNameHidden = string.Empty;
                                                 // A null hidden cell, as on a row not yet saved, is
                                                 // sent as an empty previous value.
@@ -1704,7 +1645,7 @@ namespace Group_Administrator
                                                                              strWildcardItemType;
 
                                                 // Update the wildcard host list
-                                                objclsGroupAdminData.AddWildcardFeatureList(objSqlString,
+                                                objclsGroupAdminData.AddWildcardFeatureList(db,
                                                                                             objWildcardHostAddOrUpdate,
                                                                                             strWildcardItemType,
                                                                                             dr.Cells["Wildcard"].Value.
@@ -1735,9 +1676,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-                                    #endregion
-
-                                #region Block 23
 
                                 // On tabHostAndGroupList, the transaction begins before the
                                 // selection test, so it is always committed or rolled back. With
@@ -1766,7 +1704,7 @@ namespace Group_Administrator
                                                 foreach (string strHostGroupName in lBoxHostGroup.SelectedItems)
                                                 {
                                                     // Add or update the junction between the host and the host group.
-                                                    objclsGroupAdminData.AddUpdateUserNameHostGroupJunction(objSqlString,
+                                                    objclsGroupAdminData.AddUpdateUserNameHostGroupJunction(db,
                                                                                                       objHostOrHostGroupJunction,
                                                                                                       strHostName,
                                                                                                       strHostGroupName,
@@ -1799,7 +1737,7 @@ namespace Group_Administrator
                                                     }
 
                                                     // Update or add the Host Name to the database
-                                                    objclsGroupAdminData.AddUpdateHostOptionFileData(objSqlString,
+                                                    objclsGroupAdminData.AddUpdateHostOptionFileData(db,
                                                                                                      objHostOrHostGroupJunction, dr.Cells["Host Name"].Value.ToString().Trim(), strHostGroupTemp);
                                                 }
                                             }
@@ -1823,7 +1761,6 @@ namespace Group_Administrator
 
                                     bNewRowAddCheck = false;
                                     break;
-                                    #endregion
 
                                 #endregion UpdateUserHost
                             }

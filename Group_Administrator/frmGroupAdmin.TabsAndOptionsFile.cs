@@ -23,7 +23,7 @@ namespace Group_Administrator
 
         private void DoYouWantToSave(object sender, EventArgs e)
         {
-            Row row = (gridGroupAdmin.CurrentRow as Row);
+            Row row = gridGroupAdmin.CurrentRow;
             // A row still being typed into the insertion row is committed first. Any failure doing
             // so is ignored, so the prompt below still runs.
             if (row is InsertionRow && ((CellRow)row).IsBeingEdited)
@@ -108,19 +108,19 @@ namespace Group_Administrator
                     // A fixed 34 pixels is kept out of the width shared among the columns.
                     gridWidth = gridWidth - 34;
                     int width = 0;
-                    // Integer division truncates before Convert.ToInt32 runs, so any remainder
+                    // Integer division truncates, so any remainder
                     // stays unused. For example, (834 - 34) / 3 = 266 for a 5-column grid whose
                     // last column is hidden. With the last column visible, every column counts.
                     // Otherwise the divisor depends only on the column count: 5 gives Count - 2, 6
                     // or 8 gives Count - 3, and any other count gives Count - 1.
                     if (gridGroupAdmin.Columns[gridGroupAdmin.Columns.Count - 1].Visible == true)
-                        width = Convert.ToInt32(gridWidth / gridGroupAdmin.Columns.Count);
+                        width = gridWidth / gridGroupAdmin.Columns.Count;
                     else if (gridGroupAdmin.Columns.Count == 5)
-                        width = Convert.ToInt32(gridWidth / (gridGroupAdmin.Columns.Count - 2));
+                        width = gridWidth / (gridGroupAdmin.Columns.Count - 2);
                     else if (gridGroupAdmin.Columns.Count == 6 || gridGroupAdmin.Columns.Count == 8)
-                        width = Convert.ToInt32(gridWidth / (gridGroupAdmin.Columns.Count - 3));
+                        width = gridWidth / (gridGroupAdmin.Columns.Count - 3);
                     else
-                        width = Convert.ToInt32(gridWidth / (gridGroupAdmin.Columns.Count - 1));
+                        width = gridWidth / (gridGroupAdmin.Columns.Count - 1);
                     foreach (Column col in gridGroupAdmin.Columns)
                     {
                         // Hidden columns keep their width and are not counted in the share.
@@ -160,14 +160,14 @@ namespace Group_Administrator
                     // gridGroupAdmin_Resize, because the resized column is left out. With 4
                     // columns and the last visible, 600 / 3 = 200 goes to each of the other three.
                     if (gridGroupAdmin.Columns[gridGroupAdmin.Columns.Count - 1].Visible == true) 
-                        width = Convert.ToInt32(gridWidth / (gridGroupAdmin.Columns.Count - 1));
+                        width = gridWidth / (gridGroupAdmin.Columns.Count - 1);
                     // If the gridGroupAdmin does not contain all the columns but some of the columns then below else if blocks are used
                     else if (gridGroupAdmin.Columns.Count == 5)
-                        width = Convert.ToInt32(gridWidth / (gridGroupAdmin.Columns.Count - 3));
+                        width = gridWidth / (gridGroupAdmin.Columns.Count - 3);
                     else if (gridGroupAdmin.Columns.Count == 6 || gridGroupAdmin.Columns.Count == 8)
-                        width = Convert.ToInt32(gridWidth / (gridGroupAdmin.Columns.Count - 4));
+                        width = gridWidth / (gridGroupAdmin.Columns.Count - 4);
                     else
-                        width = Convert.ToInt32(gridWidth / (gridGroupAdmin.Columns.Count - 2));
+                        width = gridWidth / (gridGroupAdmin.Columns.Count - 2);
                     foreach (Column col1 in gridGroupAdmin.Columns)
                     {
                         // Only visible columns other than the resized one are given the shared
@@ -292,7 +292,7 @@ namespace Group_Administrator
             {
                 OpenFileDialog loFileDialog = new OpenFileDialog();
                 string strOptFilePath = string.Empty, strLine = string.Empty;
-                ArrayList loStreamReader = new ArrayList();
+                ArrayList loLines = new ArrayList();
                 string[] strArrCols;
 
                 int i = 0;
@@ -320,10 +320,10 @@ namespace Group_Administrator
                             {
                                 strLine = loReaderLine.ReadLine();
                                 if (strLine != null)
-                                    loStreamReader.Add(strLine);
+                                    loLines.Add(strLine);
                             }
                             loReaderLine.Close();
-                            if (loStreamReader.Count > 0)
+                            if (loLines.Count > 0)
                             {
                                 // On the pair lists, the import replaces the grid contents, and
                                 // the name and group pickers are disabled meanwhile. On the other
@@ -342,14 +342,13 @@ namespace Group_Administrator
                                     btnDelete.Enabled = false;
                                     gridGroupAdmin.DataRows.Clear();
                                 }
-                                for (i = 0; i < loStreamReader.Count; i++)
+                                for (i = 0; i < loLines.Count; i++)
                                 {
                                     if (grpPanelAdministrator.Text == "User" || grpPanelAdministrator.Text == "User and Group List")
                                     {
                                         //Here if the User Group Name column or User Name & User Group Name added to grid then if we read the USER_GROUP strings separately and updating into grid then error message will be raised.
                                         // In the above case we have to concat the 2 GROUP strings and then Updated that one into grid. 
-                                        strLine = string.Empty;
-                                        strLine = loStreamReader[i].ToString();
+                                        strLine = loLines[i].ToString();
                                         // The trailing space in "GROUP " and "USER_GROUP " keeps
                                         // longer keywords that only share the prefix from
                                         // matching. The length checks run first so that Substring
@@ -372,14 +371,14 @@ namespace Group_Administrator
                                                 // i is advanced past the joined lines, so the outer
                                                 // loop resumes after the last line of this entry.
                                                 i++;
-                                                while (i < loStreamReader.Count && loStreamReader[i].ToString().Contains("\\"))
+                                                while (i < loLines.Count && loLines[i].ToString().Contains("\\"))
                                                 {
-                                                    strnew = strnew + " " + loStreamReader[i].ToString();
+                                                    strnew = strnew + " " + loLines[i].ToString();
                                                     strnew = strnew.Replace("\\", "");
                                                     i++;                                                    
                                                 }
-                                                if (i < loStreamReader.Count)
-                                                    strnew = strnew + " " + loStreamReader[i].ToString();
+                                                if (i < loLines.Count)
+                                                    strnew = strnew + " " + loLines[i].ToString();
                                                 strnew = strnew.Replace("\"", "");                                               
                                                 strLine = strnew;
                                             }
@@ -476,8 +475,7 @@ namespace Group_Administrator
                                     else if (grpPanelAdministrator.Text == "Host" || grpPanelAdministrator.Text == "Host and Group List")
                                     {                                        
                                         
-                                        strLine = string.Empty;
-                                        strLine = loStreamReader[i].ToString();
+                                        strLine = loLines[i].ToString();
                                         // Only lines starting with "HOST_GROUP " are taken. Lines
                                         // are joined and split the same way as in the user branch
                                         // above.
@@ -488,14 +486,14 @@ namespace Group_Administrator
                                                 string strnew = strLine;
                                                 strnew = strnew.Replace("\\", "");
                                                 i++;
-                                                while (i < loStreamReader.Count && loStreamReader[i].ToString().Contains("\\"))
+                                                while (i < loLines.Count && loLines[i].ToString().Contains("\\"))
                                                 {
-                                                    strnew = strnew + " " + loStreamReader[i].ToString();
+                                                    strnew = strnew + " " + loLines[i].ToString();
                                                     strnew = strnew.Replace("\\", "");
                                                     i++;
                                                 }
-                                                if (i < loStreamReader.Count)
-                                                    strnew = strnew + " " + loStreamReader[i].ToString();
+                                                if (i < loLines.Count)
+                                                    strnew = strnew + " " + loLines[i].ToString();
                                                 strnew = strnew.Replace("\"", "");
                                                 strLine = strnew;
                                             }
