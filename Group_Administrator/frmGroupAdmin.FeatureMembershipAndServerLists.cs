@@ -105,7 +105,7 @@ namespace Group_Administrator
                     // reattached only inside this branch, so when the query returns no rows they
                     // are neither removed nor added.
                     gridGroupAdmin.InitializingNewDataRow -= new Xceed.Grid.InitializingNewDataRowEventHandler(this.gridGroupAdmin_InitializingNewDataRow);
-                    this.dataRowTemplate1.CellValueChanged -= new global::System.EventHandler(this.dataRowTemplate1_CellValueChanged);
+                    this.dataRowTemplate1.CellValueChanged -= new System.EventHandler(this.dataRowTemplate1_CellValueChanged);
 
                     for (int iRow = 0; iRow < dsApps.Tables[0].Rows.Count; iRow++)
                     {
@@ -115,18 +115,18 @@ namespace Group_Administrator
                         // holding no data rows before the loop. The row added in pass iRow must
                         // sit at index iRow, otherwise the values land in another row.
                         this.gridGroupAdmin.DataRows.AddNew();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).BeginEdit();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).Cells["Feature Name"].Value = dsApps.Tables[0].Rows[iRow]["AppName"].ToString();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).Cells["Feature Group Name"].Value = dsApps.Tables[0].Rows[iRow]["AppGroupName"].ToString();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).Cells["Feature Group Name Hidden"].Value = dsApps.Tables[0].Rows[iRow]["AppGroupName"].ToString();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).EndEdit();
+                        gridGroupAdmin.DataRows[iRow].BeginEdit();
+                        gridGroupAdmin.DataRows[iRow].Cells["Feature Name"].Value = dsApps.Tables[0].Rows[iRow]["AppName"].ToString();
+                        gridGroupAdmin.DataRows[iRow].Cells["Feature Group Name"].Value = dsApps.Tables[0].Rows[iRow]["AppGroupName"].ToString();
+                        gridGroupAdmin.DataRows[iRow].Cells["Feature Group Name Hidden"].Value = dsApps.Tables[0].Rows[iRow]["AppGroupName"].ToString();
+                        gridGroupAdmin.DataRows[iRow].EndEdit();
 
                         gridGroupAdmin.EndInit();
                     }
 
                     // Focus goes to the last loaded row's "Feature Group Name" cell, column index
                     // 1. Editing starts only if that cell is not read-only.
-                    gridGroupAdmin.CurrentCell = ((Xceed.Grid.CellRow)((Xceed.Grid.DataRow)(gridGroupAdmin.DataRows[gridGroupAdmin.DataRows.Count - 1]))).Cells[1];
+                    gridGroupAdmin.CurrentCell = gridGroupAdmin.DataRows[gridGroupAdmin.DataRows.Count - 1].Cells[1];
                     if (!gridGroupAdmin.CurrentCell.IsReadOnlyAmbient)
                     {
                         gridGroupAdmin.CurrentCell.EnterEdit();
@@ -134,7 +134,7 @@ namespace Group_Administrator
                     // Each handler is added back exactly once for the single removal above. Adding
                     // without the matching removal would make it run twice per event.
                     gridGroupAdmin.InitializingNewDataRow += new Xceed.Grid.InitializingNewDataRowEventHandler(this.gridGroupAdmin_InitializingNewDataRow);
-                    this.dataRowTemplate1.CellValueChanged += new global::System.EventHandler(this.dataRowTemplate1_CellValueChanged);
+                    this.dataRowTemplate1.CellValueChanged += new System.EventHandler(this.dataRowTemplate1_CellValueChanged);
                 }
 
                 //Populate a combo box for allowing selection of the app to associate with a group
@@ -253,30 +253,30 @@ namespace Group_Administrator
                 if (dsApps.Tables[0].Rows.Count > 0)
                 {
                     gridGroupAdmin.InitializingNewDataRow -= new Xceed.Grid.InitializingNewDataRowEventHandler(this.gridGroupAdmin_InitializingNewDataRow);
-                    this.dataRowTemplate1.CellValueChanged -= new global::System.EventHandler(this.dataRowTemplate1_CellValueChanged);
+                    this.dataRowTemplate1.CellValueChanged -= new System.EventHandler(this.dataRowTemplate1_CellValueChanged);
 
                     for (int iRow = 0; iRow < dsApps.Tables[0].Rows.Count; iRow++)
                     {
                         gridGroupAdmin.BeginInit();
 
                         this.gridGroupAdmin.DataRows.AddNew();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).BeginEdit();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).Cells["Feature Name"].Value = dsApps.Tables[0].Rows[iRow]["AppName"].ToString();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).Cells["Feature Group Name"].Value = dsApps.Tables[0].Rows[iRow]["AppGroupName"].ToString();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).Cells["Feature Group Name Hidden"].Value = dsApps.Tables[0].Rows[iRow]["AppGroupName"].ToString();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).EndEdit();
+                        gridGroupAdmin.DataRows[iRow].BeginEdit();
+                        gridGroupAdmin.DataRows[iRow].Cells["Feature Name"].Value = dsApps.Tables[0].Rows[iRow]["AppName"].ToString();
+                        gridGroupAdmin.DataRows[iRow].Cells["Feature Group Name"].Value = dsApps.Tables[0].Rows[iRow]["AppGroupName"].ToString();
+                        gridGroupAdmin.DataRows[iRow].Cells["Feature Group Name Hidden"].Value = dsApps.Tables[0].Rows[iRow]["AppGroupName"].ToString();
+                        gridGroupAdmin.DataRows[iRow].EndEdit();
 
                         gridGroupAdmin.EndInit();
                     }
 
-                    gridGroupAdmin.CurrentCell = ((Xceed.Grid.CellRow)((Xceed.Grid.DataRow)(gridGroupAdmin.DataRows[gridGroupAdmin.DataRows.Count - 1]))).Cells[1];
+                    gridGroupAdmin.CurrentCell = gridGroupAdmin.DataRows[gridGroupAdmin.DataRows.Count - 1].Cells[1];
                     if (!gridGroupAdmin.CurrentCell.IsReadOnlyAmbient)
                     {
                         gridGroupAdmin.CurrentCell.EnterEdit();
                     }
 
                     gridGroupAdmin.InitializingNewDataRow += new Xceed.Grid.InitializingNewDataRowEventHandler(this.gridGroupAdmin_InitializingNewDataRow);
-                    this.dataRowTemplate1.CellValueChanged += new global::System.EventHandler(this.dataRowTemplate1_CellValueChanged);
+                    this.dataRowTemplate1.CellValueChanged += new System.EventHandler(this.dataRowTemplate1_CellValueChanged);
                 }
 
                 GridSizeCall();
@@ -365,46 +365,46 @@ namespace Group_Administrator
 
 
                 objclsGroupAdminData = new clsGroupAdminData();
-                DataSet dsApps = objclsGroupAdminData.GetServerNameList();
-                if (dsApps.Tables[0].Rows.Count > 0)
+                DataSet dsServers = objclsGroupAdminData.GetServerNameList();
+                if (dsServers.Tables[0].Rows.Count > 0)
                 {
                     gridGroupAdmin.InitializingNewDataRow -= new Xceed.Grid.InitializingNewDataRowEventHandler(this.gridGroupAdmin_InitializingNewDataRow);
-                    this.dataRowTemplate1.CellValueChanged -= new global::System.EventHandler(this.dataRowTemplate1_CellValueChanged);
+                    this.dataRowTemplate1.CellValueChanged -= new System.EventHandler(this.dataRowTemplate1_CellValueChanged);
 
                     // A null MaxLic is loaded as 0, so in the grid a server with no override looks
                     // the same as one overridden to 0.
-                    for (int iRow = 0; iRow < dsApps.Tables[0].Rows.Count; iRow++)
+                    for (int iRow = 0; iRow < dsServers.Tables[0].Rows.Count; iRow++)
                     {
                         gridGroupAdmin.BeginInit();
 
                         gridGroupAdmin.DataRows.AddNew();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).BeginEdit();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).Cells["Server Name"].Value = dsApps.Tables[0].Rows[iRow]["ServerName"].ToString();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).Cells["Server Name Hidden"].Value = dsApps.Tables[0].Rows[iRow]["ServerName"].ToString();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).Cells["Server Description"].Value = dsApps.Tables[0].Rows[iRow]["Description"].ToString();
+                        gridGroupAdmin.DataRows[iRow].BeginEdit();
+                        gridGroupAdmin.DataRows[iRow].Cells["Server Name"].Value = dsServers.Tables[0].Rows[iRow]["ServerName"].ToString();
+                        gridGroupAdmin.DataRows[iRow].Cells["Server Name Hidden"].Value = dsServers.Tables[0].Rows[iRow]["ServerName"].ToString();
+                        gridGroupAdmin.DataRows[iRow].Cells["Server Description"].Value = dsServers.Tables[0].Rows[iRow]["Description"].ToString();
                         // Can't just use the data row, as it will give a cast error, cast on a null data value.  Check for nultl first
-                        if (dsApps.Tables[0].Rows[iRow]["MaxLic"] != System.DBNull.Value)
+                        if (dsServers.Tables[0].Rows[iRow]["MaxLic"] != System.DBNull.Value)
                         {
-                            ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).Cells["Override Available Licenses"].Value = Convert.ToInt32(dsApps.Tables[0].Rows[iRow]["MaxLic"]);
+                            gridGroupAdmin.DataRows[iRow].Cells["Override Available Licenses"].Value = Convert.ToInt32(dsServers.Tables[0].Rows[iRow]["MaxLic"]);
                         }
                         else
                         {
-                            ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).Cells["Override Available Licenses"].Value = 0;
+                            gridGroupAdmin.DataRows[iRow].Cells["Override Available Licenses"].Value = 0;
                         }
 
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).EndEdit();
+                        gridGroupAdmin.DataRows[iRow].EndEdit();
 
                         gridGroupAdmin.EndInit();
                     }
                     // Focus goes to the last row's name cell, index 0, where the feature pages use
                     // the group cell.
-                    gridGroupAdmin.CurrentCell = ((Xceed.Grid.CellRow)((Xceed.Grid.DataRow)(gridGroupAdmin.DataRows[gridGroupAdmin.DataRows.Count - 1]))).Cells[0];
+                    gridGroupAdmin.CurrentCell = gridGroupAdmin.DataRows[gridGroupAdmin.DataRows.Count - 1].Cells[0];
                     if (!gridGroupAdmin.CurrentCell.IsReadOnlyAmbient)
                     {
                         gridGroupAdmin.CurrentCell.EnterEdit();
                     }
                     gridGroupAdmin.InitializingNewDataRow += new Xceed.Grid.InitializingNewDataRowEventHandler(this.gridGroupAdmin_InitializingNewDataRow);
-                    this.dataRowTemplate1.CellValueChanged += new global::System.EventHandler(this.dataRowTemplate1_CellValueChanged);
+                    this.dataRowTemplate1.CellValueChanged += new System.EventHandler(this.dataRowTemplate1_CellValueChanged);
                 }
 
                 GridSizeCall();
@@ -488,44 +488,44 @@ namespace Group_Administrator
 
 
                 objclsGroupAdminData = new clsGroupAdminData();
-                DataSet dsApps = objclsGroupAdminData.GetServerGroupList();
+                DataSet dsServerGroups = objclsGroupAdminData.GetServerGroupList();
 
-                if (dsApps.Tables[0].Rows.Count > 0)
+                if (dsServerGroups.Tables[0].Rows.Count > 0)
                 {
                     gridGroupAdmin.InitializingNewDataRow -= new Xceed.Grid.InitializingNewDataRowEventHandler(this.gridGroupAdmin_InitializingNewDataRow);
-                    this.dataRowTemplate1.CellValueChanged -= new global::System.EventHandler(this.dataRowTemplate1_CellValueChanged);
+                    this.dataRowTemplate1.CellValueChanged -= new System.EventHandler(this.dataRowTemplate1_CellValueChanged);
 
                     // A null MaxLic is loaded as 0 here too, so no override and an override of 0
                     // look alike.
-                    for (int iRow = 0; iRow < dsApps.Tables[0].Rows.Count; iRow++)
+                    for (int iRow = 0; iRow < dsServerGroups.Tables[0].Rows.Count; iRow++)
                     {
                         gridGroupAdmin.BeginInit();
 
                         gridGroupAdmin.DataRows.AddNew();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).BeginEdit();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).Cells["Server Group Name"].Value = dsApps.Tables[0].Rows[iRow]["ServerGroupName"].ToString();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).Cells["Server Group Name Hidden"].Value = dsApps.Tables[0].Rows[iRow]["ServerGroupName"].ToString();
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).Cells["Server Group Description"].Value = dsApps.Tables[0].Rows[iRow]["Description"].ToString();
+                        gridGroupAdmin.DataRows[iRow].BeginEdit();
+                        gridGroupAdmin.DataRows[iRow].Cells["Server Group Name"].Value = dsServerGroups.Tables[0].Rows[iRow]["ServerGroupName"].ToString();
+                        gridGroupAdmin.DataRows[iRow].Cells["Server Group Name Hidden"].Value = dsServerGroups.Tables[0].Rows[iRow]["ServerGroupName"].ToString();
+                        gridGroupAdmin.DataRows[iRow].Cells["Server Group Description"].Value = dsServerGroups.Tables[0].Rows[iRow]["Description"].ToString();
                         // Can't just use the data row, as it will give a cast error, cast on a null data value.  Check for nultl first
-                        if (dsApps.Tables[0].Rows[iRow]["MaxLic"] != System.DBNull.Value)
+                        if (dsServerGroups.Tables[0].Rows[iRow]["MaxLic"] != System.DBNull.Value)
                         {
-                            ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).Cells["Override Available Licenses"].Value = Convert.ToInt32(dsApps.Tables[0].Rows[iRow]["MaxLic"]);
+                            gridGroupAdmin.DataRows[iRow].Cells["Override Available Licenses"].Value = Convert.ToInt32(dsServerGroups.Tables[0].Rows[iRow]["MaxLic"]);
                         }
                         else
                         {
-                            ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).Cells["Override Available Licenses"].Value = 0;
+                            gridGroupAdmin.DataRows[iRow].Cells["Override Available Licenses"].Value = 0;
                         }
 
-                        ((Xceed.Grid.CellRow)(gridGroupAdmin.DataRows[iRow])).EndEdit();
+                        gridGroupAdmin.DataRows[iRow].EndEdit();
                         gridGroupAdmin.EndInit();
                     }
-                    gridGroupAdmin.CurrentCell = ((Xceed.Grid.CellRow)((Xceed.Grid.DataRow)(gridGroupAdmin.DataRows[gridGroupAdmin.DataRows.Count - 1]))).Cells[0];
+                    gridGroupAdmin.CurrentCell = gridGroupAdmin.DataRows[gridGroupAdmin.DataRows.Count - 1].Cells[0];
                     if (!gridGroupAdmin.CurrentCell.IsReadOnlyAmbient)
                     {
                         gridGroupAdmin.CurrentCell.EnterEdit();
                     }
                     gridGroupAdmin.InitializingNewDataRow += new Xceed.Grid.InitializingNewDataRowEventHandler(this.gridGroupAdmin_InitializingNewDataRow);
-                    this.dataRowTemplate1.CellValueChanged += new global::System.EventHandler(this.dataRowTemplate1_CellValueChanged);
+                    this.dataRowTemplate1.CellValueChanged += new System.EventHandler(this.dataRowTemplate1_CellValueChanged);
                 }
 
 
