@@ -27,10 +27,10 @@ namespace Group_Administrator
                 // A null e is a programmatic call, and a sender reading "Read from Options File"
                 // is the options-file import; neither asks to save. Any other sender goes to the
                 // Delete test below.
-                if (!(e == null) && (!(sender.ToString() == "Read from Options File")))
+                if (e != null && sender.ToString() != "Read from Options File")
                 {
                     // if the below test is satisified then a special situation is in play ; "delete" versus other buttons being called
-                    if ((!(sender.ToString() == "DevComponents.DotNetBar.ButtonX")) | ((sender.ToString() == "DevComponents.DotNetBar.ButtonX") && !(((ButtonX)sender).Text == "Delete")))
+                    if (sender.ToString() != "DevComponents.DotNetBar.ButtonX" | (sender.ToString() == "DevComponents.DotNetBar.ButtonX" && ((ButtonX)sender).Text != "Delete"))
                     {
                         DoYouWantToSave(sender, e);
                     }
@@ -100,7 +100,7 @@ namespace Group_Administrator
                     // setup or count as a user edit. Both handlers are attached again once loading
                     // ends.
                     this.gridGroupAdmin.InitializingNewDataRow -= new Xceed.Grid.InitializingNewDataRowEventHandler(this.gridGroupAdmin_InitializingNewDataRow);
-                    ((CellRow)this.dataRowTemplate1).CellValueChanged -= new System.EventHandler(dataRowTemplate1_CellValueChanged);
+                    this.dataRowTemplate1.CellValueChanged -= new System.EventHandler(dataRowTemplate1_CellValueChanged);
 
                     // DataRows[rowIndex] is the row just added only when the grid has no data rows
                     // before the loop.
@@ -130,7 +130,7 @@ namespace Group_Administrator
                     }
 
                     this.gridGroupAdmin.InitializingNewDataRow += new Xceed.Grid.InitializingNewDataRowEventHandler(this.gridGroupAdmin_InitializingNewDataRow);
-                    ((CellRow)this.dataRowTemplate1).CellValueChanged += new System.EventHandler(dataRowTemplate1_CellValueChanged);
+                    this.dataRowTemplate1.CellValueChanged += new System.EventHandler(dataRowTemplate1_CellValueChanged);
                 }
 
                 // The combo combobox editors need a template column ; which does nothing except provide a value until the real selecting occurs ; this is just a XCeed thing
@@ -191,9 +191,9 @@ namespace Group_Administrator
 
                 Cursor.Current = Cursors.Default;
             }
-            catch (Exception a)
+            catch (Exception ex)
             {
-                MessageBoxEx.Show(this, a.Message, "FENROTOR Group Admin", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
+                MessageBoxEx.Show(this, ex.Message, "FENROTOR Group Admin", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
             }
         }
 
@@ -243,7 +243,7 @@ namespace Group_Administrator
                 if (ds.Tables[0].Rows.Count > 0)
                 {
                     this.gridGroupAdmin.InitializingNewDataRow -= new Xceed.Grid.InitializingNewDataRowEventHandler(this.gridGroupAdmin_InitializingNewDataRow);
-                    ((CellRow)this.dataRowTemplate1).CellValueChanged -= new System.EventHandler(dataRowTemplate1_CellValueChanged);
+                    this.dataRowTemplate1.CellValueChanged -= new System.EventHandler(dataRowTemplate1_CellValueChanged);
 
                     // As above, DataRows[rowIndex] is the row just added only when the grid starts
                     // with no data rows.
@@ -269,7 +269,7 @@ namespace Group_Administrator
                         gridGroupAdmin.CurrentCell.EnterEdit();
                     }
                     this.gridGroupAdmin.InitializingNewDataRow += new Xceed.Grid.InitializingNewDataRowEventHandler(this.gridGroupAdmin_InitializingNewDataRow);
-                    ((CellRow)this.dataRowTemplate1).CellValueChanged += new System.EventHandler(dataRowTemplate1_CellValueChanged);
+                    this.dataRowTemplate1.CellValueChanged += new System.EventHandler(dataRowTemplate1_CellValueChanged);
                 }
                 GridSizeCall();
                 // Called with null arguments because there is no triggering event.
@@ -278,9 +278,9 @@ namespace Group_Administrator
                 // before building.
                 gridGroupAdmin.FooterRows.Clear();
             }
-            catch (Exception a)
+            catch (Exception ex)
             {
-                MessageBoxEx.Show(this, a.Message, "FENROTOR Group Admin", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
+                MessageBoxEx.Show(this, ex.Message, "FENROTOR Group Admin", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
             }
         }
 
@@ -293,10 +293,10 @@ namespace Group_Administrator
             {
                 // Same save-prompt rule as the server view: programmatic calls, the options-file
                 // import and the Delete button skip DoYouWantToSave.
-                if (!(e == null) && (!(sender.ToString() == "Read from Options File")))
+                if (e != null && sender.ToString() != "Read from Options File")
                 {
                     // if the below test is satisified then a special situation is in play ; "delete" versus other buttons being called
-                    if ((!(sender.ToString() == "DevComponents.DotNetBar.ButtonX")) | ((sender.ToString() == "DevComponents.DotNetBar.ButtonX") && !(((ButtonX)sender).Text == "Delete")))
+                    if (sender.ToString() != "DevComponents.DotNetBar.ButtonX" | (sender.ToString() == "DevComponents.DotNetBar.ButtonX" && ((ButtonX)sender).Text != "Delete"))
                     {
                         DoYouWantToSave(sender, e);
                     }
@@ -359,7 +359,7 @@ namespace Group_Administrator
                 {
                     // Detached during loading for the same reason as in the server grid.
                     this.gridGroupAdmin.InitializingNewDataRow -= new Xceed.Grid.InitializingNewDataRowEventHandler(this.gridGroupAdmin_InitializingNewDataRow);
-                    ((CellRow)this.dataRowTemplate1).CellValueChanged -= new System.EventHandler(dataRowTemplate1_CellValueChanged);
+                    this.dataRowTemplate1.CellValueChanged -= new System.EventHandler(dataRowTemplate1_CellValueChanged);
 
                     for (int rowIndex = 0; rowIndex < ds.Tables[0].Rows.Count; rowIndex++)
                     {
@@ -386,15 +386,15 @@ namespace Group_Administrator
                     }
 
                     this.gridGroupAdmin.InitializingNewDataRow += new Xceed.Grid.InitializingNewDataRowEventHandler(this.gridGroupAdmin_InitializingNewDataRow);
-                    ((CellRow)this.dataRowTemplate1).CellValueChanged += new System.EventHandler(dataRowTemplate1_CellValueChanged);
+                    this.dataRowTemplate1.CellValueChanged += new System.EventHandler(dataRowTemplate1_CellValueChanged);
                 }
                 GridSizeCall();
                 gridGroupAdmin_Resize(sender, e);
                 Cursor.Current = Cursors.Default;
             }
-            catch (Exception a)
+            catch (Exception ex)
             {
-                MessageBoxEx.Show(this, a.Message, "FENROTOR Group Admin", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
+                MessageBoxEx.Show(this, ex.Message, "FENROTOR Group Admin", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
             }
         }
 
@@ -406,10 +406,10 @@ namespace Group_Administrator
             try
             {
                 // Same save-prompt rule as the other views.
-                if (!(e == null) && (!(sender.ToString() == "Read from Options File")))
+                if (e != null && sender.ToString() != "Read from Options File")
                 {
                     // if the below test is satisified then a special situation is in play ; "delete" versus other buttons being called
-                    if ((!(sender.ToString() == "DevComponents.DotNetBar.ButtonX")) | ((sender.ToString() == "DevComponents.DotNetBar.ButtonX") && !(((ButtonX)sender).Text == "Delete")))
+                    if (sender.ToString() != "DevComponents.DotNetBar.ButtonX" | (sender.ToString() == "DevComponents.DotNetBar.ButtonX" && ((ButtonX)sender).Text != "Delete"))
                     {
                         DoYouWantToSave(sender, e);
                     }
@@ -464,7 +464,7 @@ namespace Group_Administrator
                 {
                     // Detached during loading for the same reason as in the server grid.
                     this.gridGroupAdmin.InitializingNewDataRow -= new Xceed.Grid.InitializingNewDataRowEventHandler(this.gridGroupAdmin_InitializingNewDataRow);
-                    ((CellRow)this.dataRowTemplate1).CellValueChanged -= new System.EventHandler(dataRowTemplate1_CellValueChanged);
+                    this.dataRowTemplate1.CellValueChanged -= new System.EventHandler(dataRowTemplate1_CellValueChanged);
 
                     for (int rowIndex = 0; rowIndex < ds.Tables[0].Rows.Count; rowIndex++)
                     {
@@ -499,15 +499,15 @@ namespace Group_Administrator
                     }
 
                     this.gridGroupAdmin.InitializingNewDataRow += new Xceed.Grid.InitializingNewDataRowEventHandler(this.gridGroupAdmin_InitializingNewDataRow);
-                    ((CellRow)this.dataRowTemplate1).CellValueChanged += new System.EventHandler(dataRowTemplate1_CellValueChanged);
+                    this.dataRowTemplate1.CellValueChanged += new System.EventHandler(dataRowTemplate1_CellValueChanged);
                 }
                 GridSizeCall();
                 gridGroupAdmin_Resize(sender, e);
                 Cursor.Current = Cursors.Default;
             }
-            catch (Exception a)
+            catch (Exception ex)
             {
-                MessageBoxEx.Show(this, a.Message, "FENROTOR Group Admin", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
+                MessageBoxEx.Show(this, ex.Message, "FENROTOR Group Admin", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
             }
         }
 
