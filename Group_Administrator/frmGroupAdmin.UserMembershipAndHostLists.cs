@@ -52,7 +52,7 @@ namespace Group_Administrator
                     ButtonItem btnItem = ((ButtonItem)sender);
                     // The user view is identified by the button's Tag, while the host views below
                     // use the button Text.
-                    strCurrentItem = ((object)btnItem.Tag).ToString();
+                    strCurrentItem = btnItem.Tag.ToString();
 
                     UncheckAllButtons();
 
@@ -357,39 +357,39 @@ namespace Group_Administrator
 
                 btnHostReadFromOptionFile.Enabled = true;
 
-                Xceed.Grid.Column cmbColumn1 = new Xceed.Grid.Column("Host Name", typeof(string));
-                cmbColumn1.Width = 400;
-                gridGroupAdmin.Columns.Add(cmbColumn1);
+                Xceed.Grid.Column columnHostName = new Xceed.Grid.Column("Host Name", typeof(string));
+                columnHostName.Width = 400;
+                gridGroupAdmin.Columns.Add(columnHostName);
 
-                Xceed.Grid.Column cmbColumn2 = new Xceed.Grid.Column("Host Description1", typeof(string));
-                cmbColumn2.Width = 400;
-                gridGroupAdmin.Columns.Add(cmbColumn2);
+                Xceed.Grid.Column columnHostDescription1 = new Xceed.Grid.Column("Host Description1", typeof(string));
+                columnHostDescription1.Width = 400;
+                gridGroupAdmin.Columns.Add(columnHostDescription1);
 
-                Xceed.Grid.Column cmbColumn3 = new Xceed.Grid.Column("Host Description2", typeof(string));
-                cmbColumn3.Width = 400;
-                gridGroupAdmin.Columns.Add(cmbColumn3);
+                Xceed.Grid.Column columnHostDescription2 = new Xceed.Grid.Column("Host Description2", typeof(string));
+                columnHostDescription2.Width = 400;
+                gridGroupAdmin.Columns.Add(columnHostDescription2);
 
-                Xceed.Grid.Column cmbColumn4 = new Xceed.Grid.Column("Host IPv4", typeof(string));
-                cmbColumn4.Width = 400;
-                gridGroupAdmin.Columns.Add(cmbColumn4);
+                Xceed.Grid.Column columnHostIPv4 = new Xceed.Grid.Column("Host IPv4", typeof(string));
+                columnHostIPv4.Width = 400;
+                gridGroupAdmin.Columns.Add(columnHostIPv4);
 
-                Xceed.Grid.Column cmbColumn5 = new Xceed.Grid.Column("Host IPv6", typeof(string));
-                cmbColumn5.Width = 400;
-                gridGroupAdmin.Columns.Add(cmbColumn5);
+                Xceed.Grid.Column columnHostIPv6 = new Xceed.Grid.Column("Host IPv6", typeof(string));
+                columnHostIPv6.Width = 400;
+                gridGroupAdmin.Columns.Add(columnHostIPv6);
 
                 // Hidden, read-only, one-pixel columns hold the host name and addresses as loaded,
                 // kept apart from the editable copies.
-                Xceed.Grid.Column cmbColumn6 = new Xceed.Grid.Column("Host Name Hidden", typeof(string));
-                cmbColumn6.Width = 1;
-                gridGroupAdmin.Columns.Add(cmbColumn6);
+                Xceed.Grid.Column columnHostNameHidden = new Xceed.Grid.Column("Host Name Hidden", typeof(string));
+                columnHostNameHidden.Width = 1;
+                gridGroupAdmin.Columns.Add(columnHostNameHidden);
 
-                Xceed.Grid.Column cmbColumn7 = new Xceed.Grid.Column("Host IPv4 Hidden", typeof(string));
-                cmbColumn7.Width = 1;
-                gridGroupAdmin.Columns.Add(cmbColumn7);
+                Xceed.Grid.Column columnHostIPv4Hidden = new Xceed.Grid.Column("Host IPv4 Hidden", typeof(string));
+                columnHostIPv4Hidden.Width = 1;
+                gridGroupAdmin.Columns.Add(columnHostIPv4Hidden);
 
-                Xceed.Grid.Column cmbColumn8 = new Xceed.Grid.Column("Host IPv6 Hidden", typeof(string));
-                cmbColumn8.Width = 1;
-                gridGroupAdmin.Columns.Add(cmbColumn8);
+                Xceed.Grid.Column columnHostIPv6Hidden = new Xceed.Grid.Column("Host IPv6 Hidden", typeof(string));
+                columnHostIPv6Hidden.Width = 1;
+                gridGroupAdmin.Columns.Add(columnHostIPv6Hidden);
 
                 gridGroupAdmin.Columns["Host Name"].VisibleIndex = 0;
                 gridGroupAdmin.Columns["Host Description1"].VisibleIndex = 1;
@@ -503,23 +503,23 @@ namespace Group_Administrator
 
                 btnHostReadFromOptionFile.Enabled = true;
 
-                Xceed.Grid.Column cmbColumn1 = new Xceed.Grid.Column("Host Group Name", typeof(string));
-                cmbColumn1.Width = 412;
-                gridGroupAdmin.Columns.Add(cmbColumn1);
+                Xceed.Grid.Column columnHostGroupName = new Xceed.Grid.Column("Host Group Name", typeof(string));
+                columnHostGroupName.Width = 412;
+                gridGroupAdmin.Columns.Add(columnHostGroupName);
 
-                Xceed.Grid.Column cmbColumn2 = new Xceed.Grid.Column("Host Group Description", typeof(string));
-                cmbColumn2.Width = 412;
-                gridGroupAdmin.Columns.Add(cmbColumn2);
+                Xceed.Grid.Column columnHostGroupDescription = new Xceed.Grid.Column("Host Group Description", typeof(string));
+                columnHostGroupDescription.Width = 412;
+                gridGroupAdmin.Columns.Add(columnHostGroupDescription);
 
                 // Typed as int so the grid holds override counts as numbers, not text.
-                Xceed.Grid.Column cmbColumn3 = new Xceed.Grid.Column("Override Available Licenses", typeof(int));
-                cmbColumn3.Width = 412;
-                gridGroupAdmin.Columns.Add(cmbColumn3);
+                Xceed.Grid.Column columnMaxLicense = new Xceed.Grid.Column("Override Available Licenses", typeof(int));
+                columnMaxLicense.Width = 412;
+                gridGroupAdmin.Columns.Add(columnMaxLicense);
 
                 // Keeps the group name as loaded while the visible name can be edited.
-                Xceed.Grid.Column cmbColumn4 = new Xceed.Grid.Column("Host Group Name Hidden", typeof(string));
-                cmbColumn4.Width = 412;
-                gridGroupAdmin.Columns.Add(cmbColumn4);
+                Xceed.Grid.Column columnHostGroupNameHidden = new Xceed.Grid.Column("Host Group Name Hidden", typeof(string));
+                columnHostGroupNameHidden.Width = 412;
+                gridGroupAdmin.Columns.Add(columnHostGroupNameHidden);
 
                 gridGroupAdmin.Columns["Host Group Name"].VisibleIndex = 0;
                 gridGroupAdmin.Columns["Host Group Description"].VisibleIndex = 1;
