@@ -83,18 +83,18 @@ namespace Group_Administrator
                 objclsGroupAdminData = new clsGroupAdminData();
                 // Filtered and full lists must both return the HostName and HostGroupName columns
                 // read below.
-                System.Data.DataSet PackageDetails;
+                System.Data.DataSet ds;
                 if (bFiltered)
                 {
-                    PackageDetails = objclsGroupAdminData.GetUserNameHostGroupListFiltered();
+                    ds = objclsGroupAdminData.GetUserNameHostGroupListFiltered();
                 }
                 else
                 {
-                    PackageDetails = objclsGroupAdminData.GetUserNameHostGroupList();
+                    ds = objclsGroupAdminData.GetUserNameHostGroupList();
                 }
 
                 // Show Rows From Database onto the grid
-                if (PackageDetails.Tables[0].Rows.Count > 0)
+                if (ds.Tables[0].Rows.Count > 0)
                 {
                     // Both handlers are detached while loaded rows are written, so filling the
                     // grid does not run new-row initialization or cell-change handling. Each -=
@@ -105,14 +105,14 @@ namespace Group_Administrator
                     // Index i addresses both the dataset row and the grid row, so the grid must
                     // hold no data rows when the loop starts. Otherwise DataRows[i] would be an
                     // older row and not the one just added.
-                    for (int i = 0, loopTo = PackageDetails.Tables[0].Rows.Count - 1; i <= loopTo; i++)
+                    for (int i = 0; i < ds.Tables[0].Rows.Count; i++)
                     {
                         gridGroupAdmin.BeginInit();
                         gridGroupAdmin.DataRows.AddNew();
                         gridGroupAdmin.DataRows[i].BeginEdit();
-                        gridGroupAdmin.DataRows[i].Cells["Host Name"].Value = PackageDetails.Tables[0].Rows[i]["HostName"].ToString();
-                        gridGroupAdmin.DataRows[i].Cells["Host Group Name"].Value = PackageDetails.Tables[0].Rows[i]["HostGroupName"].ToString();
-                        gridGroupAdmin.DataRows[i].Cells["Host Group Name Hidden"].Value = PackageDetails.Tables[0].Rows[i]["HostGroupName"].ToString();
+                        gridGroupAdmin.DataRows[i].Cells["Host Name"].Value = ds.Tables[0].Rows[i]["HostName"].ToString();
+                        gridGroupAdmin.DataRows[i].Cells["Host Group Name"].Value = ds.Tables[0].Rows[i]["HostGroupName"].ToString();
+                        gridGroupAdmin.DataRows[i].Cells["Host Group Name Hidden"].Value = ds.Tables[0].Rows[i]["HostGroupName"].ToString();
                         gridGroupAdmin.DataRows[i].EndEdit();
                         gridGroupAdmin.EndInit();
                     }
@@ -133,10 +133,10 @@ namespace Group_Administrator
                 // Host name combo box: every stored host, once each, in both views
                 comboEditor2 = new Xceed.Grid.Editors.ComboBoxEditor();
                 templateComboBox2 = new Xceed.Editors.WinComboBox();
-                PackageDetails = objclsGroupAdminData.GetHostList();
-                if (PackageDetails.Tables[0].Rows.Count > 0)
+                ds = objclsGroupAdminData.GetHostList();
+                if (ds.Tables[0].Rows.Count > 0)
                 {
-                    foreach (System.Data.DataRow Dr in PackageDetails.Tables[0].Rows)
+                    foreach (System.Data.DataRow Dr in ds.Tables[0].Rows)
                     {
                         templateComboBox2.Items.Add(Dr["HostName"].ToString());
                     }
@@ -155,18 +155,18 @@ namespace Group_Administrator
 
                 // Host Group Name combo box
                 objclsGroupAdminData = new clsGroupAdminData();
-                // PackageDetails is reused here. From this point it holds host groups, not host
+                // ds is reused here. From this point it holds host groups, not host
                 // rows.
-                PackageDetails = objclsGroupAdminData.GetHostGroupList();
+                ds = objclsGroupAdminData.GetHostGroupList();
                 comboEditor = new Xceed.Grid.Editors.ComboBoxEditor();
                 templateComboBox = new Xceed.Editors.WinComboBox();
-                if (PackageDetails.Tables[0].Rows.Count > 0)
+                if (ds.Tables[0].Rows.Count > 0)
                 {
                     // "None" is added ahead of the groups only when at least one group exists.
                     // With an empty group list the column becomes read-only and gets no combo at
                     // all.
                     templateComboBox.Items.Add("None");
-                    foreach (System.Data.DataRow Dr in PackageDetails.Tables[0].Rows)
+                    foreach (System.Data.DataRow Dr in ds.Tables[0].Rows)
                     {
                         templateComboBox.Items.Add(Dr["HostGroupName"].ToString());
                     }
@@ -240,21 +240,21 @@ namespace Group_Administrator
 
                 // Get Rows From Database
                 objclsGroupAdminData = new clsGroupAdminData();
-                System.Data.DataSet PackageDetails = objclsGroupAdminData.GetUserNameHostGroupList();
+                System.Data.DataSet ds = objclsGroupAdminData.GetUserNameHostGroupList();
 
                 // Show Rows From Database onto the grid
-                if (PackageDetails.Tables[0].Rows.Count > 0)
+                if (ds.Tables[0].Rows.Count > 0)
                 {
                     gridGroupAdmin.InitializingNewDataRow -= gridGroupAdmin_InitializingNewDataRow;
                     dataRowTemplate1.CellValueChanged -= dataRowTemplate1_CellValueChanged;
-                    for (int i = 0, loopTo = PackageDetails.Tables[0].Rows.Count - 1; i <= loopTo; i++)
+                    for (int i = 0; i < ds.Tables[0].Rows.Count; i++)
                     {
                         gridGroupAdmin.BeginInit();
                         gridGroupAdmin.DataRows.AddNew();
                         gridGroupAdmin.DataRows[i].BeginEdit();
-                        gridGroupAdmin.DataRows[i].Cells["Host Name"].Value = PackageDetails.Tables[0].Rows[i]["HostName"].ToString();
-                        gridGroupAdmin.DataRows[i].Cells["Host Group Name"].Value = PackageDetails.Tables[0].Rows[i]["HostGroupName"].ToString();
-                        gridGroupAdmin.DataRows[i].Cells["Host Group Name Hidden"].Value = PackageDetails.Tables[0].Rows[i]["HostGroupName"].ToString();
+                        gridGroupAdmin.DataRows[i].Cells["Host Name"].Value = ds.Tables[0].Rows[i]["HostName"].ToString();
+                        gridGroupAdmin.DataRows[i].Cells["Host Group Name"].Value = ds.Tables[0].Rows[i]["HostGroupName"].ToString();
+                        gridGroupAdmin.DataRows[i].Cells["Host Group Name Hidden"].Value = ds.Tables[0].Rows[i]["HostGroupName"].ToString();
                         gridGroupAdmin.DataRows[i].EndEdit();
                         gridGroupAdmin.EndInit();
                     }
@@ -369,22 +369,22 @@ namespace Group_Administrator
                 // Get Rows From Database
                 objclsGroupAdminData = new clsGroupAdminData();
                 // Only wildcards of item type "Feature" are loaded.
-                System.Data.DataSet PackageDetails = objclsGroupAdminData.GetWildcardList("Feature");
+                System.Data.DataSet ds = objclsGroupAdminData.GetWildcardList("Feature");
 
                 // Show Rows From Database onto the grid
-                if (PackageDetails.Tables[0].Rows.Count > 0)
+                if (ds.Tables[0].Rows.Count > 0)
                 {
                     gridGroupAdmin.InitializingNewDataRow -= gridGroupAdmin_InitializingNewDataRow;
                     dataRowTemplate1.CellValueChanged -= dataRowTemplate1_CellValueChanged;
-                    for (int i = 0, loopTo = PackageDetails.Tables[0].Rows.Count - 1; i <= loopTo; i++)
+                    for (int i = 0; i < ds.Tables[0].Rows.Count; i++)
                     {
                         gridGroupAdmin.BeginInit();
                         gridGroupAdmin.DataRows.AddNew();
                         gridGroupAdmin.DataRows[i].BeginEdit();
-                        gridGroupAdmin.DataRows[i].Cells["Wildcard"].Value = PackageDetails.Tables[0].Rows[i]["Wildcard"].ToString();
-                        gridGroupAdmin.DataRows[i].Cells["Wildcard Hidden"].Value = PackageDetails.Tables[0].Rows[i]["Wildcard"].ToString();
-                        gridGroupAdmin.DataRows[i].Cells["Item Group"].Value = PackageDetails.Tables[0].Rows[i]["ItemGroup"].ToString();
-                        gridGroupAdmin.DataRows[i].Cells["Item Group Hidden"].Value = PackageDetails.Tables[0].Rows[i]["ItemGroup"].ToString();
+                        gridGroupAdmin.DataRows[i].Cells["Wildcard"].Value = ds.Tables[0].Rows[i]["Wildcard"].ToString();
+                        gridGroupAdmin.DataRows[i].Cells["Wildcard Hidden"].Value = ds.Tables[0].Rows[i]["Wildcard"].ToString();
+                        gridGroupAdmin.DataRows[i].Cells["Item Group"].Value = ds.Tables[0].Rows[i]["ItemGroup"].ToString();
+                        gridGroupAdmin.DataRows[i].Cells["Item Group Hidden"].Value = ds.Tables[0].Rows[i]["ItemGroup"].ToString();
                         gridGroupAdmin.DataRows[i].EndEdit();
                         gridGroupAdmin.EndInit();
                     }
@@ -403,12 +403,12 @@ namespace Group_Administrator
                 objclsGroupAdminData = new clsGroupAdminData();
                 // Feature item groups come from the app group list. Unlike host groups, no "None"
                 // entry is offered.
-                PackageDetails = objclsGroupAdminData.GetAppGroupList();
+                ds = objclsGroupAdminData.GetAppGroupList();
                 comboEditor = new Xceed.Grid.Editors.ComboBoxEditor();
                 templateComboBox = new Xceed.Editors.WinComboBox();
-                if (PackageDetails.Tables[0].Rows.Count > 0)
+                if (ds.Tables[0].Rows.Count > 0)
                 {
-                    foreach (System.Data.DataRow Dr in PackageDetails.Tables[0].Rows)
+                    foreach (System.Data.DataRow Dr in ds.Tables[0].Rows)
                     {
                         templateComboBox.Items.Add(Dr["AppGroupName"].ToString());
                     }
@@ -520,22 +520,22 @@ namespace Group_Administrator
                 // Get Rows From Database
                 objclsGroupAdminData = new clsGroupAdminData();
                 // Only wildcards of item type "Server" are loaded.
-                System.Data.DataSet PackageDetails = objclsGroupAdminData.GetWildcardList("Server");
+                System.Data.DataSet ds = objclsGroupAdminData.GetWildcardList("Server");
 
                 // Show Rows From Database onto the grid
-                if (PackageDetails.Tables[0].Rows.Count > 0)
+                if (ds.Tables[0].Rows.Count > 0)
                 {
                     gridGroupAdmin.InitializingNewDataRow -= gridGroupAdmin_InitializingNewDataRow;
                     dataRowTemplate1.CellValueChanged -= dataRowTemplate1_CellValueChanged;
-                    for (int i = 0, loopTo = PackageDetails.Tables[0].Rows.Count - 1; i <= loopTo; i++)
+                    for (int i = 0; i < ds.Tables[0].Rows.Count; i++)
                     {
                         gridGroupAdmin.BeginInit();
                         gridGroupAdmin.DataRows.AddNew();
                         gridGroupAdmin.DataRows[i].BeginEdit();
-                        gridGroupAdmin.DataRows[i].Cells["Wildcard"].Value = PackageDetails.Tables[0].Rows[i]["Wildcard"].ToString();
-                        gridGroupAdmin.DataRows[i].Cells["Wildcard Hidden"].Value = PackageDetails.Tables[0].Rows[i]["Wildcard"].ToString();
-                        gridGroupAdmin.DataRows[i].Cells["Item Group"].Value = PackageDetails.Tables[0].Rows[i]["ItemGroup"].ToString();
-                        gridGroupAdmin.DataRows[i].Cells["Item Group Hidden"].Value = PackageDetails.Tables[0].Rows[i]["ItemGroup"].ToString();
+                        gridGroupAdmin.DataRows[i].Cells["Wildcard"].Value = ds.Tables[0].Rows[i]["Wildcard"].ToString();
+                        gridGroupAdmin.DataRows[i].Cells["Wildcard Hidden"].Value = ds.Tables[0].Rows[i]["Wildcard"].ToString();
+                        gridGroupAdmin.DataRows[i].Cells["Item Group"].Value = ds.Tables[0].Rows[i]["ItemGroup"].ToString();
+                        gridGroupAdmin.DataRows[i].Cells["Item Group Hidden"].Value = ds.Tables[0].Rows[i]["ItemGroup"].ToString();
                         gridGroupAdmin.DataRows[i].EndEdit();
                         gridGroupAdmin.EndInit();
                     }
@@ -552,12 +552,12 @@ namespace Group_Administrator
                 // Server Group Name combo box
                 objclsGroupAdminData = new clsGroupAdminData();
                 // Server item groups come from their own list. No "None" entry is offered.
-                PackageDetails = objclsGroupAdminData.GetServerGroupList();
+                ds = objclsGroupAdminData.GetServerGroupList();
                 comboEditor = new Xceed.Grid.Editors.ComboBoxEditor();
                 templateComboBox = new Xceed.Editors.WinComboBox();
-                if (PackageDetails.Tables[0].Rows.Count > 0)
+                if (ds.Tables[0].Rows.Count > 0)
                 {
-                    foreach (System.Data.DataRow Dr in PackageDetails.Tables[0].Rows)
+                    foreach (System.Data.DataRow Dr in ds.Tables[0].Rows)
                     {
                         templateComboBox.Items.Add(Dr["ServerGroupName"].ToString());
                     }
