@@ -36,7 +36,7 @@ namespace Group_Administrator
                 if (e != null && sender.ToString() != "Read from Options File")
                 {
                     //Exclude the delete button from this save clause
-                    if ((sender.ToString() != "DevComponents.DotNetBar.ButtonX" | (sender.ToString() == "DevComponents.DotNetBar.ButtonX" && ((System.Windows.Forms.Control)(sender as ButtonX)).Text != "Delete")))
+                    if (sender.ToString() != "DevComponents.DotNetBar.ButtonX" | (sender.ToString() == "DevComponents.DotNetBar.ButtonX" && (sender as ButtonX).Text != "Delete"))
                     {
                         // The save prompt runs only for real clicks. A null e, or a sender whose
                         // text is "Read from Options File", skips it. A ButtonX captioned "Delete"
@@ -251,7 +251,7 @@ namespace Group_Administrator
                 if (e != null && sender.ToString() != "Read from Options File")
                 {
                     //Exclude the delete button from this save clause
-                    if ((sender.ToString() != "DevComponents.DotNetBar.ButtonX" | (sender.ToString() == "DevComponents.DotNetBar.ButtonX" && ((System.Windows.Forms.Control)(sender as ButtonX)).Text != "Delete")))
+                    if (sender.ToString() != "DevComponents.DotNetBar.ButtonX" | (sender.ToString() == "DevComponents.DotNetBar.ButtonX" && (sender as ButtonX).Text != "Delete"))
                     {
                         DoYouWantToSave(sender, e);
                     }
@@ -593,7 +593,6 @@ namespace Group_Administrator
             {
                 // A null ActiveForm throws inside the try. The empty catch absorbs it, and the
                 // ribbon keeps its height.
-                ;
             }
         }
         #endregion
