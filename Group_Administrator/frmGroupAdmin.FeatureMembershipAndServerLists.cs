@@ -60,21 +60,21 @@ namespace Group_Administrator
                 btnDelete.Visible = false;
                 this.gridGroupAdmin.FooterRows.Clear();
 
-                Xceed.Grid.Column column1 = new Xceed.Grid.Column("Feature Name", typeof(string));
+                Xceed.Grid.Column columnAppName = new Xceed.Grid.Column("Feature Name", typeof(string));
                 // These are initial widths: three columns of 618 with one hidden leave 1236
                 // visible, the same as the three 412 columns on the server pages.
-                column1.Width = 618;
-                this.gridGroupAdmin.Columns.Add(column1);
+                columnAppName.Width = 618;
+                this.gridGroupAdmin.Columns.Add(columnAppName);
 
-                Xceed.Grid.Column column2 = new Xceed.Grid.Column("Feature Group Name", typeof(string));
-                column2.Width = 618;
-                this.gridGroupAdmin.Columns.Add(column2);
+                Xceed.Grid.Column columnAppGroupName = new Xceed.Grid.Column("Feature Group Name", typeof(string));
+                columnAppGroupName.Width = 618;
+                this.gridGroupAdmin.Columns.Add(columnAppGroupName);
 
                 // Holds a second copy of the group name as loaded. It is read-only and hidden, so
                 // edits in the visible column leave it unchanged.
-                Xceed.Grid.Column column3 = new Xceed.Grid.Column("Feature Group Name Hidden", typeof(string));
-                column3.Width = 618;
-                this.gridGroupAdmin.Columns.Add(column3);
+                Xceed.Grid.Column columnAppGroupNameHidden = new Xceed.Grid.Column("Feature Group Name Hidden", typeof(string));
+                columnAppGroupNameHidden.Width = 618;
+                this.gridGroupAdmin.Columns.Add(columnAppGroupNameHidden);
 
                 this.gridGroupAdmin.Columns["Feature Name"].VisibleIndex = 0;
                 this.gridGroupAdmin.Columns["Feature Group Name"].VisibleIndex = 1;
@@ -150,7 +150,7 @@ namespace Group_Administrator
                     }
                     templateComboBox2.AllowFreeText = false;
                     comboEditor2 = new ComboBoxEditor(templateComboBox2);
-                    column1.CellEditorManager = comboEditor2;
+                    columnAppName.CellEditorManager = comboEditor2;
                 }
                 else
                 {
@@ -177,7 +177,7 @@ namespace Group_Administrator
                     }
                     templateComboBox.AllowFreeText = false;
                     comboEditor = new ComboBoxEditor(templateComboBox);
-                    column2.CellEditorManager = comboEditor;
+                    columnAppGroupName.CellEditorManager = comboEditor;
                 }
                 else
                 {
@@ -224,17 +224,17 @@ namespace Group_Administrator
 
                 GridVisible();
 
-                Xceed.Grid.Column column1 = new Xceed.Grid.Column("Feature Name", typeof(string));
-                column1.Width = 618;
-                this.gridGroupAdmin.Columns.Add(column1);
+                Xceed.Grid.Column columnAppName = new Xceed.Grid.Column("Feature Name", typeof(string));
+                columnAppName.Width = 618;
+                this.gridGroupAdmin.Columns.Add(columnAppName);
 
-                Xceed.Grid.Column column2 = new Xceed.Grid.Column("Feature Group Name", typeof(string));
-                column2.Width = 618;
-                this.gridGroupAdmin.Columns.Add(column2);
+                Xceed.Grid.Column columnAppGroupName = new Xceed.Grid.Column("Feature Group Name", typeof(string));
+                columnAppGroupName.Width = 618;
+                this.gridGroupAdmin.Columns.Add(columnAppGroupName);
 
-                Xceed.Grid.Column column3 = new Xceed.Grid.Column("Feature Group Name Hidden", typeof(string));
-                column3.Width = 618;
-                this.gridGroupAdmin.Columns.Add(column3);
+                Xceed.Grid.Column columnAppGroupNameHidden = new Xceed.Grid.Column("Feature Group Name Hidden", typeof(string));
+                columnAppGroupNameHidden.Width = 618;
+                this.gridGroupAdmin.Columns.Add(columnAppGroupNameHidden);
 
                 this.gridGroupAdmin.Columns["Feature Name"].VisibleIndex = 0;
                 this.gridGroupAdmin.Columns["Feature Group Name"].VisibleIndex = 1;
@@ -329,23 +329,23 @@ namespace Group_Administrator
 
                 GridVisible();
 
-                Xceed.Grid.Column column1 = new Xceed.Grid.Column("Server Name", typeof(string));
-                column1.Width = 412;
-                this.gridGroupAdmin.Columns.Add(column1);
+                Xceed.Grid.Column columnServerName = new Xceed.Grid.Column("Server Name", typeof(string));
+                columnServerName.Width = 412;
+                this.gridGroupAdmin.Columns.Add(columnServerName);
 
-                Xceed.Grid.Column column2 = new Xceed.Grid.Column("Server Description", typeof(string));
-                column2.Width = 412;
-                this.gridGroupAdmin.Columns.Add(column2);
+                Xceed.Grid.Column columnServerDescription = new Xceed.Grid.Column("Server Description", typeof(string));
+                columnServerDescription.Width = 412;
+                this.gridGroupAdmin.Columns.Add(columnServerDescription);
 
-                Xceed.Grid.Column column3 = new Xceed.Grid.Column("Override Available Licenses", typeof(Int32));
-                column3.Width = 412;
-                this.gridGroupAdmin.Columns.Add(column3);
+                Xceed.Grid.Column columnMaxLicense = new Xceed.Grid.Column("Override Available Licenses", typeof(Int32));
+                columnMaxLicense.Width = 412;
+                this.gridGroupAdmin.Columns.Add(columnMaxLicense);
 
-                Xceed.Grid.Column column4 = new Xceed.Grid.Column("Server Name Hidden", typeof(string));
+                Xceed.Grid.Column columnServerNameHidden = new Xceed.Grid.Column("Server Name Hidden", typeof(string));
                 // Width 1 together with Visible false keeps this column out of view. It holds the
                 // server name as loaded, which edits in "Server Name" do not touch.
-                column4.Width = 1;
-                this.gridGroupAdmin.Columns.Add(column4);
+                columnServerNameHidden.Width = 1;
+                this.gridGroupAdmin.Columns.Add(columnServerNameHidden);
 
                 // Need to hardcode to not move columns around.  Eat too much time in code to attempt to determine
                 // the next available spot, so just hardcode it
@@ -454,22 +454,22 @@ namespace Group_Administrator
 
                 GridVisible();
 
-                Xceed.Grid.Column column1 = new Xceed.Grid.Column("Server Group Name", typeof(string));
-                column1.Width = 412;
-                this.gridGroupAdmin.Columns.Add(column1);
+                Xceed.Grid.Column columnServerGroupName = new Xceed.Grid.Column("Server Group Name", typeof(string));
+                columnServerGroupName.Width = 412;
+                this.gridGroupAdmin.Columns.Add(columnServerGroupName);
 
-                Xceed.Grid.Column column2 = new Xceed.Grid.Column("Server Group Description", typeof(string));
-                column2.Width = 412;
-                this.gridGroupAdmin.Columns.Add(column2);
+                Xceed.Grid.Column columnServerGroupDescription = new Xceed.Grid.Column("Server Group Description", typeof(string));
+                columnServerGroupDescription.Width = 412;
+                this.gridGroupAdmin.Columns.Add(columnServerGroupDescription);
 
-                Xceed.Grid.Column column3 = new Xceed.Grid.Column("Override Available Licenses", typeof(Int32));
-                column3.Width = 412;
-                this.gridGroupAdmin.Columns.Add(column3);
+                Xceed.Grid.Column columnMaxLicense = new Xceed.Grid.Column("Override Available Licenses", typeof(Int32));
+                columnMaxLicense.Width = 412;
+                this.gridGroupAdmin.Columns.Add(columnMaxLicense);
 
 
-                Xceed.Grid.Column column4 = new Xceed.Grid.Column("Server Group Name Hidden", typeof(string));
-                column4.Width = 1;
-                this.gridGroupAdmin.Columns.Add(column4);
+                Xceed.Grid.Column columnServerGroupNameHidden = new Xceed.Grid.Column("Server Group Name Hidden", typeof(string));
+                columnServerGroupNameHidden.Width = 1;
+                this.gridGroupAdmin.Columns.Add(columnServerGroupNameHidden);
 
                 // Need to hardcode to not move columns around.  Eat too much time in code to attempt to determine
                 // the next available spot, so just hardcode it

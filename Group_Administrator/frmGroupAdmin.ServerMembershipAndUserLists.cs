@@ -59,20 +59,20 @@ namespace Group_Administrator
                 
                 // Two visible columns of 618 give 1236 pixels. This matches the user grid (4 ×
                 // 309) and the user group grid (3 × 412).
-                Column col1 = new Column("Server Name", typeof(string));
-                col1.Width = 618;
+                Column columnServerName = new Column("Server Name", typeof(string));
+                columnServerName.Width = 618;
 
-                gridGroupAdmin.Columns.Add(col1);
-                Column col2 = new Column("Server Group Name",
+                gridGroupAdmin.Columns.Add(columnServerName);
+                Column columnServerGroupName = new Column("Server Group Name",
                     typeof(string));
-                col2.Width = 618;
-                gridGroupAdmin.Columns.Add(col2);
+                columnServerGroupName.Width = 618;
+                gridGroupAdmin.Columns.Add(columnServerGroupName);
 
                 // Used new column to track original server group name in case the server group gets updated to something else
-                Column col3 = new Column("Server Group Name Hidden",
+                Column columnServerGroupNameHidden = new Column("Server Group Name Hidden",
                     typeof(string));
-                col3.Width = 618;
-                gridGroupAdmin.Columns.Add(col3);
+                columnServerGroupNameHidden.Width = 618;
+                gridGroupAdmin.Columns.Add(columnServerGroupNameHidden);
 
                 gridGroupAdmin.Columns["Server Name"].VisibleIndex = 0;
                 gridGroupAdmin.Columns["Server Group Name"].VisibleIndex = 1;
@@ -150,7 +150,7 @@ namespace Group_Administrator
                     // With free text off, a cell can only take a value from the list.
                     templateComboBox2.AllowFreeText = false;
                     comboEditor2 = new ComboBoxEditor(templateComboBox2);
-                    col1.CellEditorManager = comboEditor2;
+                    columnServerName.CellEditorManager = comboEditor2;
                 }
                 else
                 {
@@ -173,7 +173,7 @@ namespace Group_Administrator
                     }
                     templateComboBox.AllowFreeText = false;
                     comboEditor = new ComboBoxEditor(templateComboBox);
-                    col2.CellEditorManager = comboEditor;
+                    columnServerGroupName.CellEditorManager = comboEditor;
                 }
                 else
                 {
@@ -209,20 +209,20 @@ namespace Group_Administrator
                 strCurrentItem = ribbonControl1.SelectedRibbonTabItem.Name;
                 GridVisible();
 
-                Column col1 = new Column("Server Name", typeof(string));
-                col1.Width = 618;
+                Column columnServerName = new Column("Server Name", typeof(string));
+                columnServerName.Width = 618;
 
-                gridGroupAdmin.Columns.Add(col1);
-                Column col2 = new Column("Server Group Name",
+                gridGroupAdmin.Columns.Add(columnServerName);
+                Column columnServerGroupName = new Column("Server Group Name",
                     typeof(string));
-                col2.Width = 618;
-                gridGroupAdmin.Columns.Add(col2);
+                columnServerGroupName.Width = 618;
+                gridGroupAdmin.Columns.Add(columnServerGroupName);
 
                 // Used new column to track original server group name in case the server group gets updated to something else
-                Column col3 = new Column("Server Group Name Hidden",
+                Column columnServerGroupNameHidden = new Column("Server Group Name Hidden",
                     typeof(string));
-                col3.Width = 618;
-                gridGroupAdmin.Columns.Add(col3);
+                columnServerGroupNameHidden.Width = 618;
+                gridGroupAdmin.Columns.Add(columnServerGroupNameHidden);
 
                 gridGroupAdmin.Columns["Server Name"].VisibleIndex = 0;
                 gridGroupAdmin.Columns["Server Group Name"].VisibleIndex = 1;
@@ -315,29 +315,29 @@ namespace Group_Administrator
                 // Enabled on entering this view.
                 btnUserReadFromOptionFile.Enabled = true;
 
-                Column col1 = new Column("User Name", typeof(string));
-                col1.Width = 309;
-                gridGroupAdmin.Columns.Add(col1);
+                Column columnUserName = new Column("User Name", typeof(string));
+                columnUserName.Width = 309;
+                gridGroupAdmin.Columns.Add(columnUserName);
 
-                Column col2 = new Column("User Description1", typeof(string));
-                col2.Width = 309;
-                gridGroupAdmin.Columns.Add(col2);
+                Column columnUserDescription1 = new Column("User Description1", typeof(string));
+                columnUserDescription1.Width = 309;
+                gridGroupAdmin.Columns.Add(columnUserDescription1);
 
-                Column col3 = new Column("User Description2", typeof(string));
-                col3.Width = 309;
-                gridGroupAdmin.Columns.Add(col3);    
+                Column columnUserDescription2 = new Column("User Description2", typeof(string));
+                columnUserDescription2.Width = 309;
+                gridGroupAdmin.Columns.Add(columnUserDescription2);    
 
-                Column col4 = new Column("User Description3", typeof(string));
-                col4.Width = 309;
-                gridGroupAdmin.Columns.Add(col4); 
+                Column columnUserDescription3 = new Column("User Description3", typeof(string));
+                columnUserDescription3.Width = 309;
+                gridGroupAdmin.Columns.Add(columnUserDescription3); 
 
                 // used to track what originalusername was so that it can be updated correctly
-                Column col5 = new Column("User Name Hidden",
+                Column columnUserNameHidden = new Column("User Name Hidden",
                     typeof(string));
                 // The hidden column gets a 1-pixel width and is also set invisible below, so it
                 // never takes visible space.
-                col5.Width = 1;
-                gridGroupAdmin.Columns.Add(col5);
+                columnUserNameHidden.Width = 1;
+                gridGroupAdmin.Columns.Add(columnUserNameHidden);
 
                 gridGroupAdmin.Columns["User Name"].VisibleIndex = 0;
                 gridGroupAdmin.Columns["User Description1"].VisibleIndex = 1;
@@ -427,24 +427,24 @@ namespace Group_Administrator
 
                 btnUserReadFromOptionFile.Enabled = true;
 
-                Column col1 = new Column("User Group Name", typeof(string));
-                col1.Width = 412;
-                gridGroupAdmin.Columns.Add(col1);
+                Column columnUserGroupName = new Column("User Group Name", typeof(string));
+                columnUserGroupName.Width = 412;
+                gridGroupAdmin.Columns.Add(columnUserGroupName);
 
-                Column col2 = new Column("User Group Description", typeof(string));
-                col2.Width = 412;
-                gridGroupAdmin.Columns.Add(col2);
+                Column columnUserGroupDescription = new Column("User Group Description", typeof(string));
+                columnUserGroupDescription.Width = 412;
+                gridGroupAdmin.Columns.Add(columnUserGroupDescription);
                 
                 // An int column, so the grid holds the override as a number.
-                Column col3 = new Column("Override Available Licenses", typeof(int));
-                col3.Width = 412;
-                gridGroupAdmin.Columns.Add(col3); 
+                Column columnMaxLicense = new Column("Override Available Licenses", typeof(int));
+                columnMaxLicense.Width = 412;
+                gridGroupAdmin.Columns.Add(columnMaxLicense); 
 
                 // used to track what originalusername was so that it can be updated correctly
-                Column col4 = new Column("User Group Name Hidden",
+                Column columnUserGroupNameHidden = new Column("User Group Name Hidden",
                     typeof(string));
-                col4.Width = 1;
-                gridGroupAdmin.Columns.Add(col4);
+                columnUserGroupNameHidden.Width = 1;
+                gridGroupAdmin.Columns.Add(columnUserGroupNameHidden);
 
                 gridGroupAdmin.Columns["User Group Name"].VisibleIndex = 0;
                 gridGroupAdmin.Columns["User Group Description"].VisibleIndex = 1;
