@@ -26,7 +26,7 @@ namespace LicmanDLL
                 DataTable ObjDataTableForOutPut3 = new DataTable();
                 DataTable ObjDataTableForOutPut4 = new DataTable();
                 DataSet ObjDataSet = new DataSet();
-                int numRows = 0;
+                int rowIndex = 0;
                 bool HasNewRows = true;
                 string CurrentDateTime = string.Empty;
                 string RequestType = string.Empty;
@@ -63,7 +63,7 @@ namespace LicmanDLL
                         }
                         StrRead.Close();
                     }
-                    numRows = 0;
+                    rowIndex = 0;
                     // Table 2 reuses the layout of table 1 because it lists full request lines,
                     // restricted to those still holding a licence.
                     ObjDataTableForOutPut1 = GetDataTableForOutPut1();
@@ -80,13 +80,13 @@ namespace LicmanDLL
                         if (LastrowID >= ObjAryListAllValue.Count)
                             HasNewRows = false;
                         else if (LastrowID > 0 && ObjAryListAllValue[Convert.ToInt32(LastrowID) - 1].ToString() == LastRowString)
-                            numRows = Convert.ToInt32(LastrowID);
+                            rowIndex = Convert.ToInt32(LastrowID);
                     }
                 }
                 if (HasNewRows && ObjAryListAllValue.Count > 0)
                 {
                   
-                    for (; numRows < ObjAryListAllValue.Count; numRows++)
+                    for (; rowIndex < ObjAryListAllValue.Count; rowIndex++)
                     {
                         CurrentDateTime = string.Empty;
                         RequestType = string.Empty;
@@ -97,17 +97,17 @@ namespace LicmanDLL
                         StrNoLic = string.Empty;
                         StrUseNoLic = string.Empty;
 
-                        TempStrValue = ObjAryListAllValue[numRows].ToString();
+                        TempStrValue = ObjAryListAllValue[rowIndex].ToString();
                         TempStrValue = RemoveExtraSpace(TempStrValue);
                         string[] StrSplit = TempStrValue.Split(' ');
 
                         // A record with fewer than 9 words is taken to continue on the next stored
-                        // line. The two lines are joined and split again, and numRows moves past
+                        // line. The two lines are joined and split again, and rowIndex moves past
                         // the line it consumed, so that line is never read as a record of its own.
                         if (StrSplit.Length < 9)
                         {
-                            numRows++;
-                            TempStrValue = TempStrValue + " " + ObjAryListAllValue[numRows].ToString();
+                            rowIndex++;
+                            TempStrValue = TempStrValue + " " + ObjAryListAllValue[rowIndex].ToString();
                             TempStrValue = RemoveExtraSpace(TempStrValue);
                             StrSplit = TempStrValue.Split(' ');
                         }
@@ -163,7 +163,7 @@ namespace LicmanDLL
                             // becomes one row of table 3, with the start time and end time. A
                             // request that never closes produces no row in table 3.
                             if (RequestType.Trim().Equals("1"))
-                                for (int i = numRows + 1; i < ObjAryListAllValue.Count; i++)
+                                for (int i = rowIndex + 1; i < ObjAryListAllValue.Count; i++)
                                 {
                                     CurrentDateTime1 = string.Empty;
                                     RequestType1 = string.Empty;
@@ -242,7 +242,7 @@ namespace LicmanDLL
                         // This scan runs from the end of the file backwards. The first line seen
                         // for each module is therefore its latest record, and the licence count in
                         // that line is taken as the number of licences held now.
-                        for (numRows = ObjAryListAllValue.Count - 1; numRows >= 0; numRows --)
+                        for (rowIndex = ObjAryListAllValue.Count - 1; rowIndex >= 0; rowIndex --)
                         {
                             CurrentDateTime = string.Empty;
                             RequestType = string.Empty;
@@ -255,7 +255,7 @@ namespace LicmanDLL
                             StrNoLic = string.Empty;
                             StrUseNoLic = string.Empty;
 
-                            TempStrValue = ObjAryListAllValue[numRows].ToString();
+                            TempStrValue = ObjAryListAllValue[rowIndex].ToString();
                             TempStrValue = RemoveExtraSpace(TempStrValue);
 
                             string[] StrSplit = TempStrValue.Split(' ');
@@ -267,8 +267,8 @@ namespace LicmanDLL
                             {
                                 if (StrSplit.Length < 9)
                                 {
-                                    numRows--;
-                                    TempStrValue = ObjAryListAllValue[numRows].ToString() + " " + TempStrValue;
+                                    rowIndex--;
+                                    TempStrValue = ObjAryListAllValue[rowIndex].ToString() + " " + TempStrValue;
                                     TempStrValue = RemoveExtraSpace(TempStrValue);
                                     StrSplit = TempStrValue.Split(' ');
                                 }
@@ -304,7 +304,7 @@ namespace LicmanDLL
                             if (!hTableLicuse.ContainsKey(ModuleNumber))
                             {
                                 clsFeatureInfo TempFeatureInfo = new clsFeatureInfo();
-                                TempFeatureInfo.RowNumber = numRows;
+                                TempFeatureInfo.RowNumber = rowIndex;
                                 TempFeatureInfo.NoOfLicUsed = Convert.ToInt32(StrUseNoLic);
                                 TempFeatureInfo.RowValue = TempStrValue;
                                 hTableLicuse.Add(ModuleNumber, TempFeatureInfo);
@@ -317,13 +317,13 @@ namespace LicmanDLL
                         foreach (DictionaryEntry de in hTableLicuse)
                         {
                             clsFeatureInfo TempFeatureInfo = (clsFeatureInfo)de.Value;
-                            numRows = TempFeatureInfo.RowNumber;
-                            int TempCOunt = 0;
+                            rowIndex = TempFeatureInfo.RowNumber;
+                            int TempCount = 0;
                             // Because the walk goes newest first, a "0" line is always met before
                             // the opening line it closes. Its matching opening row index goes into
                             // hTable, and that opening line is then passed over when it is
                             // reached.
-                            for (; numRows >= 0; numRows--)
+                            for (; rowIndex >= 0; rowIndex--)
                             {
                                 CurrentDateTime = string.Empty;
                                 RequestType = string.Empty;
@@ -336,15 +336,15 @@ namespace LicmanDLL
                                 StrNoLic = string.Empty;
                                 StrUseNoLic = string.Empty;
 
-                                TempStrValue = ObjAryListAllValue[numRows].ToString();
+                                TempStrValue = ObjAryListAllValue[rowIndex].ToString();
                                 TempStrValue = RemoveExtraSpace(TempStrValue);
                                 string[] StrSplit = TempStrValue.Split(' ');
                                 try
                                 {
                                     if (StrSplit.Length < 9)
                                     {
-                                        numRows--;
-                                        TempStrValue = ObjAryListAllValue[numRows].ToString() + " " + TempStrValue;
+                                        rowIndex--;
+                                        TempStrValue = ObjAryListAllValue[rowIndex].ToString() + " " + TempStrValue;
                                         TempStrValue = RemoveExtraSpace(TempStrValue);
                                         StrSplit = TempStrValue.Split(' ');
                                     }
@@ -381,11 +381,11 @@ namespace LicmanDLL
                                     // hTable is keyed by row index, shared across all modules. An
                                     // opening line found closed while walking one module is still
                                     // excluded if it is met again.
-                                    if (RequestType.Trim().Equals("1") && !hTable.ContainsKey(numRows))
+                                    if (RequestType.Trim().Equals("1") && !hTable.ContainsKey(rowIndex))
                                     {
                                         // This check comes before the add, so a count of 0 adds no
                                         // row for the module.
-                                        if (TempCOunt.Equals(TempFeatureInfo.NoOfLicUsed))
+                                        if (TempCount.Equals(TempFeatureInfo.NoOfLicUsed))
                                             break;
 
                                         DataRow NewDataRow = ObjDataTableForOutPut2.NewRow();
@@ -399,16 +399,16 @@ namespace LicmanDLL
                                         NewDataRow[7] = StrUseNoLic;
                                         ObjDataTableForOutPut2.Rows.Add(NewDataRow);
 
-                                        TempCOunt += 1;
+                                        TempCount += 1;
 
                                         // The walk stops as soon as the count is reached. Older
                                         // lines are then never examined for this module.
-                                        if (TempCOunt.Equals(TempFeatureInfo.NoOfLicUsed))
+                                        if (TempCount.Equals(TempFeatureInfo.NoOfLicUsed))
                                             break;
                                     }
                                     else
                                         if (RequestType.Trim().Equals("0"))
-                                            for (int i = numRows - 1; i >= 0; i--)
+                                            for (int i = rowIndex - 1; i >= 0; i--)
                                             {
                                                 CurrentDateTime1 = string.Empty;
                                                 RequestType1 = string.Empty;
