@@ -30,12 +30,12 @@ namespace VertexDLL
             string NumberofAvailableLic=string.Empty;
             Hashtable htOutputForAvailableLic = new Hashtable();
             string LicHandle=string.Empty;
-            string LciRecord = string.Empty;
+            string LicRecord = string.Empty;
             int i = 0;
             string[] TempArry;
             string[] UsageTokens;
             string HostField = string.Empty;
-            string RemoveString = string.Empty;
+            string CurrentLine = string.Empty;
             try
             {
                 if (FilePath.Trim() != string.Empty)
@@ -43,14 +43,14 @@ namespace VertexDLL
                     // Encoding.Default is the system ANSI code page, so non-ASCII names in the
                     // report depend on the machine's locale.
                     StatusFile = new StreamReader(FilePath,System.Text.Encoding.Default);
-                    while (LciRecord != null)
+                    while (LicRecord != null)
                     {
-                        LciRecord = StatusFile.ReadLine();
+                        LicRecord = StatusFile.ReadLine();
                         // Empty lines are skipped here. The parsers below therefore never see a
                         // blank line, even where their loop conditions test for one.
-                        if (LciRecord != null && LciRecord != string.Empty)
+                        if (LicRecord != null && LicRecord != string.Empty)
                         {
-                            FileContent.Add(LciRecord);
+                            FileContent.Add(LicRecord);
                         }
                     }
                     StatusFile.Close();
@@ -66,20 +66,20 @@ namespace VertexDLL
                     {
                         try
                         {
-                            RemoveString = FileContent[i].ToString();
+                            CurrentLine = FileContent[i].ToString();
                             //to find Total number of available licenses for each feature
-                            if (RemoveString.Trim().Equals("Total number of available licenses:"))
+                            if (CurrentLine.Trim().Equals("Total number of available licenses:"))
                             {
                                 i++;
-                                RemoveString = FileContent[i].ToString().Trim();
+                                CurrentLine = FileContent[i].ToString().Trim();
                                 // The loop reads feature/count pairs until it meets a blank line
                                 // or the "Current license usage:" header. Blank lines were dropped
                                 // at load, so in practice only the header stops it. If the header
                                 // is missing, i runs past the end and ArgumentOutOfRangeException
                                 // is thrown.
-                                while (!(RemoveString.Trim().Equals(string.Empty) || RemoveString.Trim().Equals("Current license usage:")))
+                                while (!(CurrentLine.Trim().Equals(string.Empty) || CurrentLine.Trim().Equals("Current license usage:")))
                                 {
-                                    TempArry = RemoveString.Split(' ');
+                                    TempArry = CurrentLine.Split(' ');
                                     if (TempArry.Length > 0)
                                     {
                                         // Hashtable.Add throws on a duplicate feature name. A line
@@ -88,12 +88,12 @@ namespace VertexDLL
                                         htOutputForAvailableLic.Add(TempArry[0], TempArry[1]);
                                     }
                                     i++;
-                                    RemoveString = FileContent[i].ToString().Trim();
+                                    CurrentLine = FileContent[i].ToString().Trim();
                                 }
                             }
 
                             //to find Fetaure and respected client information
-                            if (!(RemoveString.Trim().Equals(string.Empty)) && RemoveString.Trim().Equals("Current license usage:"))
+                            if (!(CurrentLine.Trim().Equals(string.Empty)) && CurrentLine.Trim().Equals("Current license usage:"))
                             {
                                 i++;
                                 // When the header is the last line, every feature gets one row
@@ -102,21 +102,21 @@ namespace VertexDLL
                                 {
                                     for (; i < FileContent.Count; i++)
                                     {
-                                        RemoveString = FileContent[i].ToString();
-                                        RemoveString = RemoveString.Trim();
+                                        CurrentLine = FileContent[i].ToString();
+                                        CurrentLine = CurrentLine.Trim();
                                         // A usage line is a feature header only if its text, with
                                         // ':' replaced by a space and then trimmed, is a key from
                                         // the availability section. Any other non-blank line is
                                         // read as a client line for the most recent FeatureName.
-                                        if (!(RemoveString.Trim().Equals(string.Empty)) && htOutputForAvailableLic.Contains(RemoveString.Replace(':', ' ').Trim()))
+                                        if (!(CurrentLine.Trim().Equals(string.Empty)) && htOutputForAvailableLic.Contains(CurrentLine.Replace(':', ' ').Trim()))
                                         {
-                                            FeatureName = RemoveString.Replace(':', ' ').Trim();
+                                            FeatureName = CurrentLine.Replace(':', ' ').Trim();
                                             // FeatureName and NumberofAvailableLic stay set for
                                             // every following client line until the next feature
                                             // header.
                                             NumberofAvailableLic = htOutputForAvailableLic[FeatureName].ToString();
                                         }
-                                        else if (!(RemoveString.Trim().Equals(string.Empty)))
+                                        else if (!(CurrentLine.Trim().Equals(string.Empty)))
                                         {
                                             //to remove extra tabs and spaces from readed line 
                                             UserName = string.Empty;
@@ -127,12 +127,12 @@ namespace VertexDLL
                                             // left after index 0, so every run of whitespace
                                             // becomes one space. The single Split(' ') below
                                             // depends on that.
-                                            while (RemoveString.LastIndexOf("  ") > 0 || RemoveString.LastIndexOf("\t") > 0)
+                                            while (CurrentLine.LastIndexOf("  ") > 0 || CurrentLine.LastIndexOf("\t") > 0)
                                             {
-                                                RemoveString = RemoveString.Replace("\t", " ");
-                                                RemoveString = RemoveString.Replace("  ", " ");
+                                                CurrentLine = CurrentLine.Replace("\t", " ");
+                                                CurrentLine = CurrentLine.Replace("  ", " ");
                                             }
-                                            UsageTokens = RemoveString.Split(' ');
+                                            UsageTokens = CurrentLine.Split(' ');
                                             if (UsageTokens.Length > 0)
                                             {
                                                 // Token 2 is the user field and token 3 is
