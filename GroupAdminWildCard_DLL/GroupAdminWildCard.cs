@@ -135,7 +135,7 @@ namespace GroupAdminWildCard_DLL
                     foreach (DataRow drWildcard in dsWildcard.Tables[0].Rows)
                     {
                         List<string> arrayWord = new List<string>();
-                        string Wildcharacter = string.Empty;
+                        string strLiteral = string.Empty;
                         string LastCharacter = string.Empty;
 
                         bool IsMatched = false;
@@ -171,18 +171,18 @@ namespace GroupAdminWildCard_DLL
                                         // token and why istar counts kept stars, not raw ones.
                                         if (!arrayWord[arrayWord.Count - 1].Equals("*"))
                                         {
-                                            if (!Wildcharacter.Equals(string.Empty))
+                                            if (!strLiteral.Equals(string.Empty))
                                             {
-                                                arrayWord.Add(Wildcharacter);
-                                                Wildcharacter = string.Empty;
+                                                arrayWord.Add(strLiteral);
+                                                strLiteral = string.Empty;
                                             }
                                             arrayWord.Add(Convert.ToString(strWildcard[i]));
                                             istar = istar + 1;
                                         }
-                                        else if (!Wildcharacter.Equals(string.Empty))
+                                        else if (!strLiteral.Equals(string.Empty))
                                         {
-                                            arrayWord.Add(Wildcharacter);
-                                            Wildcharacter = string.Empty;
+                                            arrayWord.Add(strLiteral);
+                                            strLiteral = string.Empty;
                                             arrayWord.Add(Convert.ToString(strWildcard[i]));
                                             istar = istar + 1;
                                         }
@@ -190,10 +190,10 @@ namespace GroupAdminWildCard_DLL
                                     else
                                     {
                                         // To Add the Star character if it is first character
-                                        if (!Wildcharacter.Equals(string.Empty))
+                                        if (!strLiteral.Equals(string.Empty))
                                         {
-                                            arrayWord.Add(Wildcharacter);
-                                            Wildcharacter = string.Empty;
+                                            arrayWord.Add(strLiteral);
+                                            strLiteral = string.Empty;
                                         }
                                         arrayWord.Add(Convert.ToString(strWildcard[i]));
                                         istar = istar + 1;
@@ -201,7 +201,7 @@ namespace GroupAdminWildCard_DLL
                                 }
                                 else
                                 {
-                                    Wildcharacter = Wildcharacter + strWildcard[i];
+                                    strLiteral = strLiteral + strWildcard[i];
                                 }
                                 // Holds the last character seen. After the loop it tells whether
                                 // the pattern ended in a star or in text.
@@ -210,9 +210,9 @@ namespace GroupAdminWildCard_DLL
                             // Any trailing literal text after the last star becomes the final
                             // token. A pattern ending in '*' leaves the buffer empty, so its last
                             // token stays "*".
-                            if (!Wildcharacter.Trim().Equals(string.Empty))
+                            if (!strLiteral.Trim().Equals(string.Empty))
                             {
-                                arrayWord.Add(Wildcharacter);
+                                arrayWord.Add(strLiteral);
                             }
                             else
                             {
@@ -245,18 +245,18 @@ namespace GroupAdminWildCard_DLL
                                     {
                                         if (!arrayWord[arrayWord.Count - 1].Equals("*"))
                                         {
-                                            if (!Wildcharacter.Equals(string.Empty))
+                                            if (!strLiteral.Equals(string.Empty))
                                             {
-                                                arrayWord.Add(Wildcharacter);
-                                                Wildcharacter = string.Empty;
+                                                arrayWord.Add(strLiteral);
+                                                strLiteral = string.Empty;
                                             }
                                             arrayWord.Add(Convert.ToString(strWildcard[i]));
                                             istar = istar + 1;
                                         }
-                                        else if (!Wildcharacter.Equals(string.Empty))
+                                        else if (!strLiteral.Equals(string.Empty))
                                         {
-                                            arrayWord.Add(Wildcharacter);
-                                            Wildcharacter = string.Empty;
+                                            arrayWord.Add(strLiteral);
+                                            strLiteral = string.Empty;
                                             arrayWord.Add(Convert.ToString(strWildcard[i]));
                                             istar = istar + 1;
                                         }
@@ -264,10 +264,10 @@ namespace GroupAdminWildCard_DLL
                                     else
                                     {
                                         // To Add the Star character if it is first character
-                                        if (!Wildcharacter.Equals(string.Empty))
+                                        if (!strLiteral.Equals(string.Empty))
                                         {
-                                            arrayWord.Add(Wildcharacter);
-                                            Wildcharacter = string.Empty;
+                                            arrayWord.Add(strLiteral);
+                                            strLiteral = string.Empty;
                                         }
                                         arrayWord.Add(Convert.ToString(strWildcard[i]));
                                         istar = istar + 1;
@@ -275,13 +275,13 @@ namespace GroupAdminWildCard_DLL
                                 }
                                 else
                                 {
-                                    Wildcharacter = Wildcharacter + strWildcard[i];
+                                    strLiteral = strLiteral + strWildcard[i];
                                 }
                                 LastCharacter = Convert.ToString(strWildcard[i]);
                             }
-                            if (!Wildcharacter.Trim().Equals(string.Empty))
+                            if (!strLiteral.Trim().Equals(string.Empty))
                             {
-                                arrayWord.Add(Wildcharacter);
+                                arrayWord.Add(strLiteral);
                             }
                             else
                             {
